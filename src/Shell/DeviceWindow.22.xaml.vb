@@ -1,0 +1,8 @@
+Imports System.Windows
+
+Namespace Shell
+Partial Public Class DeviceWindow
+    Inherits Window
+
+End Class
+End Namespace

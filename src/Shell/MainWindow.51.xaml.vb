@@ -1,0 +1,134 @@
+Imports System.Net.Sockets
+Imports System.Text.Json
+Imports System.Text.Json.Serialization
+Imports System.Windows
+Imports Alverix.Protocol
+Imports Alverix.Protocol.Admin
+Imports Alverix.Studio.Controls.AppCard
+Imports Alverix.Studio.Services
+Imports Microsoft.Win32
+Imports Alverix.Studio.Views.Forms.Dialogs
+
+Namespace Shell
+Partial Public Class MainWindow
+    Inherits Window
+
+    ''' <summary>
+    ''' Async Sub because WPF event handlers must return nothing. Steps run in order: selection,
+    ''' password dialog, reason prompt, then the call, and each cancel ends the click with nothing
+    ''' sent.
+    ''' </summary>
+    Private Async Sub SecurityResetPasswordButton_Click(sender As Object, e As RoutedEventArgs)
+        Dim user = GetSelectedSecurityUser(True)
+        If user Is Nothing Then
+            Return
+        End If
+
+        Dim dialog As New SecurityPasswordResetDialog(user.Username) With {.Owner = Me}
+        If Not dialog.ShowDialog().GetValueOrDefault(False) Then
+            Return
+        End If
+        ' The reason prompt opens only after the password dialog is accepted, so cancelling the
+        ' dialog never asks for a reason.
+        Dim reason = Await StudioReasonPromptService.EnsureReasonAsync(Me, _adminConnection, "security.user.resetpassword", "Reset Password", user.Username, _connectionCancellation.Token)
+        If reason.Cancelled Then
+            Return
+        End If
+
+        Await RunSecurityMutationAsync("Reset Password", Function() _adminConnection.Admin.ResetSecurityUserPasswordAsync(user.UserId, dialog.NewPassword, SecurityConfirmation(reason.Reason), _connectionCancellation.Token))
+    End Sub
+
+    Private Async Sub SecurityResetTwoFactorButton_Click(sender As Object, e As RoutedEventArgs)
+        Dim user = GetSelectedSecurityUser(True)
+        ' OrElse short-circuits, so the danger confirmation shows only once a user is selected.
+        If user Is Nothing OrElse Not AlverixDialogService.ConfirmDanger(Me, "Reset 2FA", "Reset two-factor authentication for this user?" & Environment.NewLine & Environment.NewLine & "They will need to set it up again before they can sign in if two-factor authentication is required.") Then
+            Return
+        End If
+        Dim reason = Await StudioReasonPromptService.EnsureReasonAsync(Me, _adminConnection, "auth.2fa.reset_by_admin", "Reset 2FA", user.Username, _connectionCancellation.Token)
+        If reason.Cancelled Then
+            Return
+        End If
+        Await RunSecurityMutationAsync("Reset 2FA", Function() _adminConnection.Admin.RequestSecurityUserTwoFactorResetAsync(user.UserId, SecurityConfirmation(reason.Reason), _connectionCancellation.Token))
+    End Sub
+
+    Private Async Sub SecurityAddUserRoleButton_Click(sender As Object, e As RoutedEventArgs)
+        Await SetSelectedUserRoleAsync(True)
+    End Sub
+
+    Private Async Sub SecurityRemoveUserRoleButton_Click(sender As Object, e As RoutedEventArgs)
+        Await SetSelectedUserRoleAsync(False)
+    End Sub
+
+    ''' <summary>
+    ''' Shared by the add and remove buttons. addRole picks the prompt title, the mutation label and
+    ''' which server call runs.
+    ''' </summary>
+    Private Async Function SetSelectedUserRoleAsync(addRole As Boolean) As Task
+        Dim user = GetSelectedSecurityUser(True)
+        If user Is Nothing Then
+            Return
+        End If
+        Dim roleName = PromptSecurityText(If(addRole, "Add Role", "Remove Role"), $"Role name for {user.Username}", String.Empty)
+        If String.IsNullOrWhiteSpace(roleName) Then
+            Return
+        End If
+        ' The role name is trimmed before sending, and each request carries a fixed reason text
+        ' rather than one entered through the reason prompt.
+        Await RunSecurityMutationAsync(If(addRole, "Add Role", "Remove Role"), Function()
+                                                                                    If addRole Then
+                                                                                        Return _adminConnection.Admin.AddSecurityUserRoleAsync(user.UserId, roleName.Trim(), New SecurityConfirmationRequestDto With {.Reason = "GUI security role assignment"}, _connectionCancellation.Token)
+                                                                                    End If
+                                                                                    Return _adminConnection.Admin.RemoveSecurityUserRoleAsync(user.UserId, roleName.Trim(), New SecurityConfirmationRequestDto With {.Reason = "GUI security role removal"}, _connectionCancellation.Token)
+                                                                                End Function)
+    End Function
+
+    Private Async Sub SecurityCreateRoleButton_Click(sender As Object, e As RoutedEventArgs)
+        Dim dialog As New SecurityRoleEditorDialog() With {.Owner = Me}
+        If Not dialog.ShowDialog().GetValueOrDefault(False) Then
+            Return
+        End If
+        ' Creation skips the reason prompt and sends a fixed confirmation text instead.
+        Await RunSecurityMutationAsync("Create Role", Function() _adminConnection.Admin.CreateSecurityRoleAsync(dialog.RoleName, dialog.RoleDescription, SecurityConfirmation("Create a security role."), _connectionCancellation.Token))
+    End Sub
+
+    Private Async Sub SecurityDeleteRoleButton_Click(sender As Object, e As RoutedEventArgs)
+        Dim role = GetSelectedSecurityRole(True)
+        If role Is Nothing Then
+            Return
+        End If
+        ' Protected roles are turned away before any confirmation or reason prompt opens.
+        If role.IsProtectedSystemRole Then
+            AlverixDialogService.ShowInfo(Me, "Delete Role", "System Administrator is a protected system role.")
+            Return
+        End If
+        If Not AlverixDialogService.ConfirmDanger(Me, "Delete Role", $"Delete role '{role.Name}'?") Then
+            Return
+        End If
+        Dim reason = Await StudioReasonPromptService.EnsureReasonAsync(Me, _adminConnection, "security.role.delete", "Delete Role", role.Name, _connectionCancellation.Token)
+        If reason.Cancelled Then
+            Return
+        End If
+        Await RunSecurityMutationAsync("Delete Role", Function() _adminConnection.Admin.DeleteSecurityRoleAsync(role.RoleId, SecurityConfirmation(reason.Reason), _connectionCancellation.Token))
+    End Sub
+
+    Private Async Sub SecurityRenameRoleButton_Click(sender As Object, e As RoutedEventArgs)
+        Dim role = GetSelectedSecurityRole(True)
+        If role Is Nothing Then
+            Return
+        End If
+        If role.IsProtectedSystemRole Then
+            AlverixDialogService.ShowInfo(Me, "Rename Role", "System Administrator is a protected system role.")
+            Return
+        End If
+        Dim newName = PromptSecurityText("Rename Role", "New role name", role.Name)
+        ' Blank input, or text identical to the current name, ends without a server call. The
+        ' comparison is ordinal, so a case-only change still goes through. Trimming happens only
+        ' when the name is sent.
+        If String.IsNullOrWhiteSpace(newName) OrElse String.Equals(newName, role.Name, StringComparison.Ordinal) Then
+            Return
+        End If
+        Await RunSecurityMutationAsync("Rename Role", Function() _adminConnection.Admin.UpdateSecurityRoleAsync(role.RoleId, newName.Trim(), role.Description, SecurityConfirmation("Rename a security role."), _connectionCancellation.Token))
+    End Sub
+
+End Class
+End Namespace
