@@ -174,7 +174,7 @@ Namespace Models
             Dim address As IPAddress = Nothing
             ' Empty, unparsable and IPv6 addresses all map to Long.MaxValue, so they sort after
             ' every IPv4 row.
-            If Not IPAddress.TryParse(If(value, String.Empty), address) OrElse address.AddressFamily <> System.Net.Sockets.AddressFamily.InterNetwork Then
+            If Not System.Net.IPAddress.TryParse(If(value, String.Empty), address) OrElse address.AddressFamily <> System.Net.Sockets.AddressFamily.InterNetwork Then
                 Return Long.MaxValue
             End If
 

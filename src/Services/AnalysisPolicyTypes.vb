@@ -7,10 +7,4 @@ Public Enum TaskProcessKillPolicyAction
     Warn = 1
     Block = 2
 End Enum
-
-Public Enum ServiceStartupPolicyAction
-    Allow = 0
-    Warn = 1
-    Block = 2
-End Enum
 End Namespace
