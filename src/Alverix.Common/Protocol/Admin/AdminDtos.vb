@@ -16,6 +16,12 @@ Namespace Protocol.Admin
         Public Property Nonce As Byte()
     End Class
 
+    Public Class AdminAuthenticateProofRequestDto
+        Public Property Username As String = String.Empty
+        Public Property ChallengeId As Guid
+        Public Property Proof As Byte()
+    End Class
+
     Public Class AdminAuthenticateResponseDto
         Public Property Authenticated As Boolean
         Public Property State As String
