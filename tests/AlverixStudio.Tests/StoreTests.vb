@@ -5,7 +5,7 @@ Imports Alverix.Studio.Services
 ''' <summary>
 ''' Points the user's local application data at a fresh temporary folder (on Linux .NET reads
 ''' XDG_DATA_HOME for it) and puts the old value back. Every test that uses it belongs to the
-''' "Environment variables" collection, so no two of them run at once.
+''' "LocalAppData" collection, so no two of them run at once.
 ''' </summary>
 Friend NotInheritable Class TempLocalAppData
     Implements IDisposable
@@ -26,7 +26,7 @@ Friend NotInheritable Class TempLocalAppData
     End Sub
 End Class
 
-<Collection("Environment variables")>
+<Collection("LocalAppData")>
 Public Class StoreTests
 
     <Fact>

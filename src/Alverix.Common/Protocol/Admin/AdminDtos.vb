@@ -150,6 +150,15 @@ Namespace Protocol.Admin
 
 #Region "Console"
 
+    Public Class ConsoleExecuteRequestDto
+        Public Property CommandText As String
+    End Class
+
+    Public Class ConsoleIntellisenseGetRequestDto
+        Public Property InputText As String
+        Public Property CaretIndex As Integer
+    End Class
+
     Public Class ConsoleExecuteResponseDto
         Public Property Output As ConsoleOutputDto
         Public Property StatusMessage As String

@@ -225,6 +225,11 @@ Namespace Protocol.Admin
         Public Property Message As String = String.Empty
     End Class
 
+    Public Class DeviceApproveAsRebuildRequestDto
+        Public Property PendingDeviceId As Guid
+        Public Property ExistingDeviceId As Guid
+    End Class
+
     Public Class DeviceRdpPortOverrideUpdateRequestDto
         Public Property DeviceId As Guid
         Public Property RdpPortOverride As Integer?
@@ -303,6 +308,10 @@ Namespace Protocol.Admin
     Public Class DeviceNetworkAdapterDto
         Public Property Name As String = String.Empty
         Public Property Description As String = String.Empty
+        ''' <summary>Operational status as Windows reports it: Up, Down, ...</summary>
+        Public Property Status As String = String.Empty
+        ''' <summary>Interface type as Windows reports it: Ethernet, Wireless80211, Loopback, Tunnel, ...</summary>
+        Public Property AdapterType As String = String.Empty
         Public Property MacAddress As String = String.Empty
         Public Property LinkSpeedBitsPerSecond As Long?
         Public Property WifiSsid As String = String.Empty
@@ -373,6 +382,8 @@ Namespace Protocol.Admin
 
     Public Class DeviceDriverWarningDto
         Public Property Name As String = String.Empty
+        Public Property Status As String = String.Empty
+        Public Property ProblemCode As Integer?
     End Class
 
 #End Region
@@ -574,6 +585,75 @@ Namespace Protocol.Admin
         Public Property MachineName As String = String.Empty
     End Class
 
+    ''' <summary>Names one device, for Device.Service.List and Device.Process.List.</summary>
+    Public Class DeviceQueryRequestDto
+        Public Property DeviceId As Guid
+    End Class
+
+    Public Class DeviceServiceActionRequestDto
+        Public Property DeviceId As Guid
+        Public Property ServiceName As String = String.Empty
+        Public Property StartupType As String = String.Empty
+        Public Property Force As Boolean
+        Public Property Reason As String = String.Empty
+    End Class
+
+    Public Class DeviceProcessKillRequestDto
+        Public Property DeviceId As Guid
+        Public Property ProcessIds As List(Of Integer) = New List(Of Integer)()
+        Public Property Reason As String = String.Empty
+    End Class
+
+    ''' <summary>RunAs is "System" or "LoggedInUser".</summary>
+    Public Class DeviceProcessStartRequestDto
+        Public Property DeviceId As Guid
+        Public Property CommandText As String = String.Empty
+        Public Property Arguments As String = String.Empty
+        Public Property WorkingDirectory As String = String.Empty
+        Public Property RunAs As String = String.Empty
+        Public Property Reason As String = String.Empty
+    End Class
+
+    Public Class DeviceProcessStartResponseDto
+        Public Property Success As Boolean
+        Public Property StatusMessage As String = String.Empty
+        Public Property ErrorMessage As String = String.Empty
+        Public Property ProcessId As Integer?
+    End Class
+
+    ''' <summary>Level is "All", "Error", "Warning" or "Information".</summary>
+    Public Class DeviceEventsQueryRequestDto
+        Public Property DeviceId As Guid
+        Public Property LogName As String = String.Empty
+        Public Property Level As String = String.Empty
+        Public Property MaxEvents As Integer
+        Public Property SearchText As String = String.Empty
+    End Class
+
+    ''' <summary>CommandId is chosen by Studio so that a running command can be cancelled.</summary>
+    Public Class DeviceRemoteConsoleExecuteRequestDto
+        Public Property DeviceId As Guid
+        Public Property CommandId As Guid
+        Public Property ShellKind As String = String.Empty
+        Public Property CommandText As String = String.Empty
+        Public Property CurrentDirectory As String = String.Empty
+        Public Property Reason As String = String.Empty
+    End Class
+
+    Public Class DeviceRemoteConsoleCancelRequestDto
+        Public Property DeviceId As Guid
+        Public Property CommandId As Guid
+        Public Property Reason As String = String.Empty
+    End Class
+
+    ''' <summary>State is "Cancelled", "AlreadyCompleted" or "NotFound".</summary>
+    Public Class DeviceRemoteConsoleCancelResponseDto
+        Public Property Cancelled As Boolean
+        Public Property State As String = String.Empty
+        Public Property StatusMessage As String = String.Empty
+        Public Property ErrorMessage As String = String.Empty
+    End Class
+
     Public Class DeviceRemoteConsoleExecuteResponseDto
         Public Property ShellKind As String = String.Empty
         Public Property UpdatedCurrentDirectory As String = String.Empty
@@ -587,6 +667,40 @@ Namespace Protocol.Admin
         Public Property ProcessStopped As Boolean
         Public Property Truncated As Boolean
         Public Property ErrorMessage As String = String.Empty
+    End Class
+
+#End Region
+
+#Region "Remote View sessions"
+
+    ''' <summary>Asks the Server to start Remote View on a device; port 0 lets the device choose.</summary>
+    Public Class RemoteViewSessionRequestDto
+        Public Property DeviceId As Guid
+        Public Property DeviceName As String = String.Empty
+        Public Property TargetHost As String = String.Empty
+        Public Property TargetPort As Integer
+        Public Property Fps As Integer
+        Public Property JpegQuality As Integer
+        Public Property ScalePercent As Integer
+        Public Property FrameMode As RemoteViewFrameMode
+        Public Property Mode As RemoteViewMode
+        Public Property RequestControl As Boolean
+        Public Property MonitorMode As RemoteViewMonitorMode
+        Public Property MonitorIndex As Integer?
+        Public Property Reason As String = String.Empty
+    End Class
+
+    Public Class RemoteViewSessionActionRequestDto
+        Public Property SessionId As Guid
+        Public Property Reason As String = String.Empty
+    End Class
+
+    ''' <summary>SessionToken is sent only when the session is created; the viewer presents it to the device.</summary>
+    Public Class RemoteViewSessionResponseDto
+        Public Property Success As Boolean
+        Public Property Message As String = String.Empty
+        Public Property SessionToken As String = String.Empty
+        Public Property Status As RemoteViewSessionStatus
     End Class
 
 #End Region

@@ -33,6 +33,16 @@ Namespace Protocol.Admin
         Public Property Tasks As List(Of ActiveTaskDto) = New List(Of ActiveTaskDto)()
     End Class
 
+    ''' <summary>Each reference is "Source|TaskId", as the task list builds it.</summary>
+    Public Class ActiveTaskActionRequestDto
+        Public Property TaskReferences As List(Of String) = New List(Of String)()
+    End Class
+
+    Public Class ActiveTaskActionResponseDto
+        Public Property StatusMessage As String = String.Empty
+        Public Property AffectedCount As Integer
+    End Class
+
 #End Region
 
 #Region "Dashboard"
@@ -252,6 +262,7 @@ Namespace Protocol.Admin
 
     Public Class GroupPackageListResponseDto
         Public Property Packages As List(Of GroupPackageRowDto) = New List(Of GroupPackageRowDto)()
+        Public Property Message As String = String.Empty
     End Class
 
     Public Class GroupPackageRowDto

@@ -84,6 +84,23 @@ Namespace Protocol.Admin
         Public Property Overwrite As Boolean
     End Class
 
+    Public Class FileCacheListRequestDto
+    End Class
+
+    Public Class FileCacheListResponseDto
+        Public Property Items As List(Of FileCacheItemDto) = New List(Of FileCacheItemDto)()
+    End Class
+
+    Public Class FileCacheDeleteRequestDto
+        Public Property PayloadIds As List(Of Guid) = New List(Of Guid)()
+        Public Property Reason As String
+    End Class
+
+    Public Class FileCacheDeleteResponseDto
+        Public Property DeletedCount As Integer
+        Public Property StatusMessage As String
+    End Class
+
 #End Region
 
 #Region "Packages"
@@ -190,6 +207,22 @@ Namespace Protocol.Admin
         Public Property OverwriteExisting As Boolean
         Public Property OriginalCommandText As String
         Public Property Reason As String
+    End Class
+
+    Public Class PackageAddFromPayloadResponseDto
+        Public Property Success As Boolean
+        Public Property Message As String
+        Public Property Status As String
+        Public Property PayloadId As Guid
+        Public Property Product As String
+        Public Property PackageId As String
+        Public Property Name As String
+        Public Property Notes As String
+        Public Property Version As String
+        Public Property PackageType As String
+        Public Property Architecture As String
+        Public Property Sha256 As String
+        Public Property SizeBytes As Long
     End Class
 
     Public Class PackageDownloadChunkRequestDto
@@ -399,6 +432,10 @@ Namespace Protocol.Admin
         Public Property ConditionField As String
         Public Property ConditionOperator As String
         Public Property ConditionValue As String
+        ''' <summary>The devices to run on, or else the group; set by the connection, not the dialog.</summary>
+        Public Property DeviceIds As List(Of Guid) = New List(Of Guid)()
+        Public Property GroupId As Guid?
+        Public Property Reason As String
     End Class
 
     Public Class RemoteExecuteTemplateDto
@@ -410,6 +447,22 @@ Namespace Protocol.Admin
         Public Property TimeoutSeconds As Integer?
         Public Property WorkingDirectory As String
         Public Property Hidden As Boolean
+    End Class
+
+    Public Class RemoteExecuteTemplateListRequestDto
+    End Class
+
+    Public Class RemoteExecuteTemplateListResponseDto
+        Public Property Templates As List(Of RemoteExecuteTemplateDto) = New List(Of RemoteExecuteTemplateDto)()
+    End Class
+
+    Public Class RemoteExecuteTemplateMutationRequestDto
+        Public Property TemplateId As Guid
+        Public Property Template As RemoteExecuteTemplateDto
+    End Class
+
+    Public Class RemoteExecuteTemplateMutationResponseDto
+        Public Property Template As RemoteExecuteTemplateDto
     End Class
 
     Public Class ScriptFolderDto
@@ -465,6 +518,28 @@ Namespace Protocol.Admin
         Public Property CreatedDateText As String
         Public Property ModifiedDateText As String
         Public Property Content As String
+    End Class
+
+    Public Class ScriptListRequestDto
+        Public Property FolderId As Guid?
+    End Class
+
+    Public Class ScriptListResponseDto
+        Public Property Scripts As List(Of ScriptSummaryDto) = New List(Of ScriptSummaryDto)()
+    End Class
+
+    ''' <summary>One request shape for get, create, save, rename, duplicate, move and delete; each kind reads its own fields.</summary>
+    Public Class ScriptMutationRequestDto
+        Public Property ScriptId As Guid
+        Public Property FolderId As Guid?
+        Public Property Name As String
+        Public Property ScriptType As String
+        Public Property RunContext As String
+        Public Property Script As ScriptDto
+    End Class
+
+    Public Class ScriptResponseDto
+        Public Property Script As ScriptDto
     End Class
 
 #End Region
