@@ -74,15 +74,27 @@ Module PackageEditorUtilities
 
     ''' <summary>
     ''' Extracts the value that follows a named argument from a normalized command string.
-    ''' Surrounding double quotes are removed from the returned value.
+    ''' Surrounding double quotes are removed from the returned value, and a PowerShell
+    ''' single-quoted literal is read back to its text.
     ''' </summary>
     Public Function ExtractPowerShellArgumentValue(command As String, argumentName As String) As String
-        Dim tokens = SplitCommandTokens(command)
+        Dim tokens = SplitCommandTokens(command, powerShellQuotes:=True)
         ' The loop stops one short of the end because a name in the last position has no value to
         ' return. The first match wins.
         For index = 0 To tokens.Count - 2
             If String.Equals(tokens(index).Trim(""""c), argumentName, StringComparison.OrdinalIgnoreCase) Then
-                Return tokens(index + 1).Trim(""""c)
+                Dim value = tokens(index + 1).Trim(""""c)
+                If value.Length >= 2 AndAlso value.StartsWith("'"c) AndAlso value.EndsWith("'"c) Then
+                    Return value.Substring(1, value.Length - 2).Replace("''", "'")
+                End If
+                Return value
+            End If
+            ' BuildPowerShellCommand puts the real command into one quoted -Command token with its
+            ' quotes doubled, so that token is searched as a command of its own.
+            Dim payload = tokens(index + 1)
+            If String.Equals(tokens(index), "-Command", StringComparison.OrdinalIgnoreCase) AndAlso payload.Length >= 2 AndAlso
+               payload.StartsWith(""""c) AndAlso payload.EndsWith(""""c) Then
+                Return ExtractPowerShellArgumentValue(payload.Substring(1, payload.Length - 2).Replace("""""", """"), argumentName)
             End If
         Next
 
@@ -295,21 +307,25 @@ Module PackageEditorUtilities
     ''' Quote characters are kept so later quoting decisions can distinguish
     ''' whether a path or property was already quoted.
     ''' </summary>
-    Public Function SplitCommandTokens(command As String) As List(Of String)
+    Public Function SplitCommandTokens(command As String, Optional powerShellQuotes As Boolean = False) As List(Of String)
         ' Every double quote toggles the quoted state and stays in the token, and a backslash
         ' before a quote is not an escape. An unbalanced quote keeps the rest of the line in one
         ' token. Example: msiexec /i "C:\My App\a.msi" gives three tokens, the last one still
-        ' quoted.
+        ' quoted. With powerShellQuotes, single quotes group the same way outside double quotes.
         Dim tokens As New List(Of String)
         Dim safeCommand = If(command, String.Empty)
         Dim current As New StringBuilder()
-        Dim inQuotes = False
+        Dim openQuote = ChrW(0)
 
         For Each ch In safeCommand
-            If ch = """"c Then
-                inQuotes = Not inQuotes
+            If ch = """"c OrElse (powerShellQuotes AndAlso ch = "'"c) Then
+                If openQuote = ChrW(0) Then
+                    openQuote = ch
+                ElseIf openQuote = ch Then
+                    openQuote = ChrW(0)
+                End If
                 current.Append(ch)
-            ElseIf Char.IsWhiteSpace(ch) AndAlso Not inQuotes Then
+            ElseIf Char.IsWhiteSpace(ch) AndAlso openQuote = ChrW(0) Then
                 If current.Length > 0 Then
                     tokens.Add(current.ToString().Trim())
                     current.Clear()
