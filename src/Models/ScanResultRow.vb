@@ -18,6 +18,7 @@ Namespace Models
         Private _macAddress As String = String.Empty
         Private _manufacturer As String = String.Empty
         Private _hostName As String = String.Empty
+        Private _hostNameSource As String = String.Empty
         ''' <summary>
         ''' Setting null on KnownStatus or MatchType stores an empty string, not these defaults.
         ''' </summary>
@@ -94,6 +95,18 @@ Namespace Models
             End Get
             Set(value As String)
                 SetProperty(_hostName, If(value, String.Empty), NameOf(HostName))
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' Where HostName came from, e.g. "Reverse DNS"; empty until a lookup found a name.
+        ''' </summary>
+        Public Property HostNameSource As String
+            Get
+                Return _hostNameSource
+            End Get
+            Set(value As String)
+                SetProperty(_hostNameSource, If(value, String.Empty), NameOf(HostNameSource))
             End Set
         End Property
 

@@ -24,6 +24,11 @@ Namespace Models
 
         Public Property DeviceId As Guid
 
+        ''' <summary>
+        ''' When the device was deleted on the Server; Nothing for every device the Server lists.
+        ''' </summary>
+        Public Property DeletedAt As DateTimeOffset?
+
         Public Property DeviceType As String = String.Empty
 
         Public Property DeviceName As String = String.Empty

@@ -46,7 +46,7 @@ Partial Public Class DeviceWindow
     ''' <summary>
     ''' PowerShell7 is not in the initial list of available shells.
     ''' </summary>
-    Private ReadOnly _remoteConsoleAvailableShells As New List(Of String)() From {"Cmd", "WindowsPowerShell"}
+    Private _remoteConsoleAvailableShells As New List(Of String)() From {"Cmd", "WindowsPowerShell"}
     Private ReadOnly _remoteConsoleHistory As New List(Of String)()
     Private _remoteConsoleHistoryIndex As Integer = -1
     Private _remoteConsoleReason As String = String.Empty
@@ -67,14 +67,14 @@ Partial Public Class DeviceWindow
     ''' <summary>
     ''' Both policies are loaded once per window, when it is constructed.
     ''' </summary>
-    Private _taskProcessKillPolicy As TaskProcessKillPolicy = TaskProcessKillPolicyService.Load()
+    Private _taskProcessKillPolicy As TaskProcessKillPolicyService = TaskProcessKillPolicyService.Load()
     Private ReadOnly _serviceRows As New ObservableCollection(Of DeviceServiceRow)()
     Private ReadOnly _allServiceRows As New List(Of DeviceServiceRow)()
-    Private _serviceStartupPolicy As ServiceStartupPolicy = ServiceStartupPolicyService.Load()
+    Private _serviceStartupPolicy As ServiceStartupPolicyService = ServiceStartupPolicyService.Load()
     Private _devicePackageRows As New List(Of DevicePackageRowDto)()
     Private _packageAssignments As New List(Of PackageAssignmentDto)()
     Private _packageReconciliationRows As New List(Of PackageReconciliationRowDto)()
-    Private ReadOnly _packagePolicyRows As New List(Of DevicePackagePolicyRow)()
+    Private _packagePolicyRows As New List(Of DevicePackagePolicyRow)()
 
     Public ReadOnly Property DeviceId As Guid
         Get

@@ -86,7 +86,7 @@ Partial Public Class DeviceWindow
     ''' Async Sub handler: everything after the confirmation runs inside Try, so errors go to the
     ''' status text.
     ''' </summary>
-    Private Async Sub PackagesApplyButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Async Sub PackagesApplyButton_Click(sender As Object, e As RoutedEventArgs)
         If Not HasAnyPermission("package.policy.enforce") Then
             PackagesStatusText.Text = "You do not have permission to enforce package policy."
             UpdatePackagePolicyActionButtons()
@@ -121,33 +121,33 @@ Partial Public Class DeviceWindow
         End Try
     End Sub
 
-    Private Async Sub PackagesRefreshButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Async Sub PackagesRefreshButton_Click(sender As Object, e As RoutedEventArgs)
         Await LoadPackagesAsync()
     End Sub
 
-    Private Async Sub RequireIdentitySecretButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Async Sub RequireIdentitySecretButton_Click(sender As Object, e As RoutedEventArgs)
         ' The shared helper gets a title, a permission key, the action and a warning, and applies
         ' the same permission and confirmation flow to all three identity actions.
         Await ExecuteClientIdentityActionAsync(
             "Require identity secret",
             "device.identity.require",
-            AddressOf RequireIdentitySecretAsync,
+            AddressOf RequireDeviceIdentitySecretAsync,
             "This device will be required to prove its bound Alverix identity secret before a normal approved connection is accepted.")
     End Sub
 
-    Private Async Sub MakeIdentityOptionalButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Async Sub MakeIdentityOptionalButton_Click(sender As Object, e As RoutedEventArgs)
         Await ExecuteClientIdentityActionAsync(
             "Make identity optional",
             "device.identity.optional",
-            AddressOf MakeIdentitySecretOptionalAsync,
+            AddressOf DisableDeviceIdentitySecretRequirementAsync,
             "This disables the per-device identity secret requirement for this device. Bound devices will still prove identity when a verifier exists.")
     End Sub
 
-    Private Async Sub ResetIdentitySecretButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Async Sub ResetIdentitySecretButton_Click(sender As Object, e As RoutedEventArgs)
         Await ExecuteClientIdentityActionAsync(
             "Reset identity secret",
             "device.identity.reset",
-            AddressOf ResetIdentitySecretAsync,
+            AddressOf ResetDeviceIdentitySecretAsync,
             "This invalidates the stored verifier but preserves the Alverix DeviceId. The next structured client connection must bind a new verifier according to policy.")
     End Sub
 

@@ -18,8 +18,7 @@ Partial Public Class DeviceWindow
         Await ExecuteClientIdentityActionAsync( _
             "Allow identity rebind on next connection", _
             "device.identity.rebind", _
-            Function(targetDeviceIds, cancellationToken, reason) _
-                EnsureAdminConnection.DeviceActionAsync(targetDeviceIds, DeviceActionCommand.DEVICE_IDENTITY_REBIND, reason, clearAdminVerifier:=True, cancellationToken:=cancellationToken), _
+            AddressOf AllowDeviceIdentityRebindAsync, _
             "This clears the stored verifier and allows the next structured client connection to perform a controlled rebind. Use this only for rebuild or recovery workflows.")
     End Sub
 

@@ -46,7 +46,7 @@ Partial Public Class DeviceWindow
             ' The ActiveX control is detached from the page host before it is given to the
             ' fullscreen host, so only one host holds it at a time.
             RemoteDesktopWindowsFormsHost.Child = Nothing
-            RemoteDesktopWindowsFormsHost.Visibility = Windows.Visibility.Hidden
+            RemoteDesktopWindowsFormsHost.Visibility = Visibility.Hidden
 
             Dim fullscreenPanel As New Grid()
             fullscreenPanel.Background = TryGetBrushResource("PanelBackgroundBrush")
@@ -184,8 +184,8 @@ Partial Public Class DeviceWindow
             RemoteDesktopWindowsFormsHost.Child = _remoteDesktopHost
             ' The page host is shown only while a session is connected or connecting. Otherwise
             ' the empty text takes its place.
-            RemoteDesktopWindowsFormsHost.Visibility = If(_remoteDesktopConnected OrElse _remoteDesktopConnecting, Windows.Visibility.Visible, Windows.Visibility.Hidden)
-            RemoteDesktopEmptyText.Visibility = If(_remoteDesktopConnected OrElse _remoteDesktopConnecting, Windows.Visibility.Collapsed, Windows.Visibility.Visible)
+            RemoteDesktopWindowsFormsHost.Visibility = If(_remoteDesktopConnected OrElse _remoteDesktopConnecting, Visibility.Visible, Visibility.Hidden)
+            RemoteDesktopEmptyText.Visibility = If(_remoteDesktopConnected OrElse _remoteDesktopConnecting, Visibility.Collapsed, Visibility.Visible)
         End If
     End Sub
 
@@ -281,16 +281,16 @@ Partial Public Class DeviceWindow
                     Case Controls.RemoteDesktop.RemoteDesktopConnectionStatus.Connected
                         _remoteDesktopConnected = True
                         _remoteDesktopLoaded = True
-                        RemoteDesktopWindowsFormsHost.Visibility = Windows.Visibility.Visible
-                        RemoteDesktopEmptyText.Visibility = Windows.Visibility.Collapsed
+                        RemoteDesktopWindowsFormsHost.Visibility = Visibility.Visible
+                        RemoteDesktopEmptyText.Visibility = Visibility.Collapsed
                         RemoteDesktopStatusText.Text = $"Connected to {_remoteDesktopTarget}:{_remoteDesktopPort}."
                         QueueRemoteDesktopResize()
 
                     Case Controls.RemoteDesktop.RemoteDesktopConnectionStatus.Failed
                         _remoteDesktopConnected = False
                         _remoteDesktopLoaded = True
-                        RemoteDesktopWindowsFormsHost.Visibility = Windows.Visibility.Collapsed
-                        RemoteDesktopEmptyText.Visibility = Windows.Visibility.Visible
+                        RemoteDesktopWindowsFormsHost.Visibility = Visibility.Collapsed
+                        RemoteDesktopEmptyText.Visibility = Visibility.Visible
                         RemoteDesktopStatusText.Text = If(String.IsNullOrWhiteSpace(e.Message), "Remote Desktop connection failed.", e.Message)
                         RemoteDesktopEmptyText.Text = RemoteDesktopStatusText.Text
                         ' The fullscreen button is also set by the SetRemoteDesktopButtonsEnabled
@@ -301,8 +301,8 @@ Partial Public Class DeviceWindow
                          Controls.RemoteDesktop.RemoteDesktopConnectionStatus.Ready
                         _remoteDesktopConnected = False
                         _remoteDesktopLoaded = True
-                        RemoteDesktopWindowsFormsHost.Visibility = Windows.Visibility.Collapsed
-                        RemoteDesktopEmptyText.Visibility = Windows.Visibility.Visible
+                        RemoteDesktopWindowsFormsHost.Visibility = Visibility.Collapsed
+                        RemoteDesktopEmptyText.Visibility = Visibility.Visible
                         RemoteDesktopStatusText.Text = $"Remote Desktop ready for {GetRemoteConsoleDeviceName()}."
                         RemoteDesktopEmptyText.Text = "Click Connect to start an embedded RDP session."
                         RemoteDesktopFullscreenButton.IsEnabled = False
@@ -335,10 +335,10 @@ Partial Public Class DeviceWindow
             _remoteDesktopConnecting = False
             _remoteDesktopConnected = False
             If Not RemoteDesktopWindowsFormsHost Is Nothing Then
-                RemoteDesktopWindowsFormsHost.Visibility = Windows.Visibility.Hidden
+                RemoteDesktopWindowsFormsHost.Visibility = Visibility.Hidden
             End If
             If Not RemoteDesktopEmptyText Is Nothing Then
-                RemoteDesktopEmptyText.Visibility = Windows.Visibility.Visible
+                RemoteDesktopEmptyText.Visibility = Visibility.Visible
                 RemoteDesktopEmptyText.Text = "Remote Desktop is disconnected."
             End If
             SetRemoteDesktopButtonsEnabled(Not String.IsNullOrWhiteSpace(_remoteDesktopTarget), False)
@@ -535,7 +535,7 @@ Partial Public Class DeviceWindow
         If response Is Nothing Then
             ServicesStatusText.Text = "No service snapshot was returned."
             ServicesEmptyText.Text = "No service snapshot was returned."
-            ServicesEmptyText.Visibility = Windows.Visibility.Visible
+            ServicesEmptyText.Visibility = Visibility.Visible
             ServicesDetailsText.Text = "No service selected."
             Return
         End If
@@ -544,7 +544,7 @@ Partial Public Class DeviceWindow
         If Not String.IsNullOrWhiteSpace(response.UnavailableReason) Then
             ServicesStatusText.Text = response.UnavailableReason
             ServicesEmptyText.Text = response.UnavailableReason
-            ServicesEmptyText.Visibility = Windows.Visibility.Visible
+            ServicesEmptyText.Visibility = Visibility.Visible
             ServicesDetailsText.Text = response.UnavailableReason
             Return
         End If
@@ -554,7 +554,7 @@ Partial Public Class DeviceWindow
             Dim failureMessage = If(String.IsNullOrWhiteSpace(response.ErrorMessage), response.StatusMessage, response.ErrorMessage)
             ServicesStatusText.Text = If(String.IsNullOrWhiteSpace(failureMessage), "Service snapshot failed.", failureMessage)
             ServicesEmptyText.Text = "Service snapshot failed."
-            ServicesEmptyText.Visibility = Windows.Visibility.Visible
+            ServicesEmptyText.Visibility = Visibility.Visible
             ServicesDetailsText.Text = ServicesStatusText.Text
             Return
         End If
@@ -598,7 +598,7 @@ Partial Public Class DeviceWindow
         Next
 
         If Not ServicesEmptyText Is Nothing Then
-            ServicesEmptyText.Visibility = If(_serviceRows.Count = 0, Windows.Visibility.Visible, Windows.Visibility.Collapsed)
+            ServicesEmptyText.Visibility = If(_serviceRows.Count = 0, Visibility.Visible, Visibility.Collapsed)
             ' The text separates an empty snapshot from rows that were all filtered out.
             ServicesEmptyText.Text = If(_allServiceRows.Count = 0,
                                         "No services were returned.",

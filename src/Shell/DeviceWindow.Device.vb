@@ -8,7 +8,7 @@ Imports Alverix.Studio.Services
 Imports Alverix.Studio.Shell
 Namespace Shell
 Partial Public Class DeviceWindow
-    Private Async Sub NavigationList_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs)
+    Private Async Sub NavigationList_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         ' Selection changes are ignored until these controls exist, and while scrolling syncs the
         ' list, so nothing reloads.
         If ContentHeadingText Is Nothing OrElse StatusText Is Nothing OrElse _isSelectingNavigationFromScroll Then

@@ -77,11 +77,11 @@ Partial Public Class DeviceWindow
         Return choices
     End Function
 
-    Private Async Sub PackagesPreviewButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Async Sub PackagesPreviewButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Await PreviewPackagesAsync()
     End Sub
 
-    Private Async Sub PackageInstallButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Async Sub PackageInstallButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Await RunDevicePackageInstallAsync()
     End Sub
 

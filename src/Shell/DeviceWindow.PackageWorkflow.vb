@@ -173,7 +173,7 @@ Partial Public Class DeviceWindow
         AddDecisionCount(parts, effectiveRows, "RetryDeferred", "retry deferred")
         AddDecisionCount(parts, effectiveRows, "NoAction", "no action needed")
         AddDecisionCount(parts, effectiveRows, "Excluded", "excluded")
-        Dim failedCount = effectiveRows.Count(Function(row) row IsNot Nothing AndAlso (String.Equals(row.Decision, "FailedBlocked", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(row.Decision, "InvalidDesiredState", StringComparison.OrdinalIgnoreCase)))
+        Dim failedCount = Enumerable.Count(effectiveRows, Function(row) row IsNot Nothing AndAlso (String.Equals(row.Decision, "FailedBlocked", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(row.Decision, "InvalidDesiredState", StringComparison.OrdinalIgnoreCase)))
         If failedCount > 0 Then parts.Add($"{failedCount} failed/needs attention")
         If parts.Count = 0 Then parts.Add($"{effectiveRows.Count} checked")
         Return "Compliance check complete. " & String.Join(", ", parts) & "."
@@ -212,7 +212,7 @@ Partial Public Class DeviceWindow
     ''' part.
     ''' </summary>
     Private Shared Sub AddDecisionCount(parts As List(Of String), rows As IReadOnlyList(Of PackageReconciliationRowDto), decision As String, label As String)
-        Dim count = rows.Count(Function(row) row IsNot Nothing AndAlso String.Equals(row.Decision, decision, StringComparison.OrdinalIgnoreCase))
+        Dim count = Enumerable.Count(rows, Function(row) row IsNot Nothing AndAlso String.Equals(row.Decision, decision, StringComparison.OrdinalIgnoreCase))
         If count > 0 Then
             parts.Add($"{count} {label}")
         End If

@@ -16,7 +16,7 @@ Public NotInheritable Class HardwareSupportLinkEditorDialog
     Inherits Window
 
     Private ReadOnly _adminConnection As StudioAdminConnection
-    Private ReadOnly _cancellationToken As Threading.CancellationToken
+    Private ReadOnly _cancellationToken As System.Threading.CancellationToken
 
     Private ReadOnly _nameBox As New TextBox()
     Private ReadOnly _enabledBox As New CheckBox() With {.Content = "Enabled"}
@@ -32,7 +32,7 @@ Public NotInheritable Class HardwareSupportLinkEditorDialog
 
     Private Const StandardInputHeight As Double = 36
 
-    Public Sub New(rule As HardwareSupportLinkRuleDto, adminConnection As StudioAdminConnection, cancellationToken As Threading.CancellationToken)
+    Public Sub New(rule As HardwareSupportLinkRuleDto, adminConnection As StudioAdminConnection, cancellationToken As System.Threading.CancellationToken)
         NativeWindowChromeThemeService.Attach(Me)
         _adminConnection = adminConnection
         _cancellationToken = cancellationToken

@@ -104,7 +104,7 @@ Friend Partial Class InventoryOverviewControl
             ' AbbreviatedMonthNames has 13 entries, the last empty for 12-month calendars. month -
             ' 1 maps 1..12 onto the first twelve.
             Dim monthNames = CultureInfo.CurrentCulture.DateTimeFormat.AbbreviatedMonthNames
-            For month = 1 To 12
+            For month As Integer = 1 To 12
                 Dim monthCell As New Border() With {
                     .Tag = month,
                     .Height = 38,
@@ -292,6 +292,18 @@ Friend Partial Class InventoryOverviewControl
         Public ReadOnly Property Required As Boolean
         Public ReadOnly Property LeftPadding As Double
         Public ReadOnly Property Converter As IValueConverter
+
+        ''' <summary>
+        ''' The row's raw value for this column, as the CSV export writes it: the bound property,
+        ''' or the converter's text for a whole-row ("." path) column.
+        ''' </summary>
+        Public Function Value(row As Object) As Object
+            If row Is Nothing Then Return Nothing
+            If String.Equals(BindingPath, ".", StringComparison.Ordinal) Then
+                Return If(Converter Is Nothing, row, Converter.Convert(row, GetType(String), Nothing, CultureInfo.CurrentCulture))
+            End If
+            Return row.GetType().GetProperty(BindingPath)?.GetValue(row)
+        End Function
     End Class
 
     ''' <summary>

@@ -133,17 +133,9 @@ Partial Friend Class InventoryOverviewControl
 
         ApplyDefaultAggregateSort()
 
-        ' The previous row is found again by its selection key, compared without case, not by
+        ' The previous row is found again by SoftwareRowsMatch, compared without case, not by
         ' reference.
-        Dim previousSelection = _softwareRows.FirstOrDefault(
-            Function(item)
-                Return previouslySelected IsNot Nothing AndAlso
-                       item IsNot Nothing AndAlso
-                       String.Equals(
-                           AggregateSelectionKey(SectionSoftware, item),
-                           AggregateSelectionKey(SectionSoftware, previouslySelected),
-                           StringComparison.OrdinalIgnoreCase)
-            End Function)
+        Dim previousSelection = _softwareRows.FirstOrDefault(Function(item) SoftwareRowsMatch(item, previouslySelected))
 
         If previousSelection IsNot Nothing Then
             _selectedSoftwareRow = previousSelection

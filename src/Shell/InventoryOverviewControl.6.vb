@@ -38,8 +38,8 @@ Namespace Shell
             ApplyDefaultAggregateSort()
 
             ' Rows are replaced with new objects, so the earlier selection is found again by
-            ' AggregateRowsMatch. If none matches, the details pane goes back to the placeholder.
-            Dim selection = _hardwareRows.FirstOrDefault(Function(candidate) AggregateRowsMatch(candidate, selectedRow))
+            ' HardwareRowsMatch. If none matches, the details pane goes back to the placeholder.
+            Dim selection = _hardwareRows.FirstOrDefault(Function(candidate) HardwareRowsMatch(candidate, selectedRow))
             If selection IsNot Nothing Then
                 _selectedHardwareRow = selection
                 _aggregateGrid.SelectedItem = selection
@@ -77,7 +77,7 @@ Namespace Shell
 
             ApplyDefaultAggregateSort()
 
-            Dim selection = _changeRows.FirstOrDefault(Function(candidate) AggregateRowsMatch(candidate, selectedRow))
+            Dim selection = _changeRows.FirstOrDefault(Function(candidate) ChangeRowsMatch(candidate, selectedRow))
             If selection IsNot Nothing Then
                 _selectedChangeRow = selection
                 _aggregateGrid.SelectedItem = selection

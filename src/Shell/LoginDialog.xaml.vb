@@ -453,6 +453,37 @@ Namespace Shell
             DialogResult = True
         End Sub
 
+#Region "Saved-credential sign-in progress"
+
+        ''' <summary>
+        ''' The saved-credential sign-in that the owner runs while this dialog is open succeeded.
+        ''' </summary>
+        Public Sub CompleteLoginSuccess()
+            CompleteAutoLogin()
+        End Sub
+
+        Public Sub ShowLoggingIn(message As String)
+            SetConnectionAttemptState(True, message)
+        End Sub
+
+        ''' <summary>
+        ''' The fields are usable again while the owner keeps retrying; an edit stops its retries.
+        ''' </summary>
+        Public Sub ShowStartupConnectionUnavailable()
+            SetConnectionAttemptState(False, "Alverix Server could not be reached. Retrying with the saved credentials every 5 seconds; edit the fields to sign in yourself.")
+        End Sub
+
+        Public Sub ShowLoginFailure(message As String)
+            SetConnectionAttemptState(False, String.Empty)
+            ShowError(message)
+        End Sub
+
+        Public Sub EndLoginProgress()
+            SetConnectionAttemptState(False, String.Empty)
+        End Sub
+
+#End Region
+
         ''' <summary>
         ''' Runs on every close path, including success, so the password and copied recovery codes
         ''' do not outlive the dialog.
@@ -544,6 +575,22 @@ Namespace Shell
             Left = area.Left + ((area.Width - dialogWidth) / 2)
             Top = area.Top + ((area.Height - dialogHeight) / 2)
         End Sub
+
+        ''' <summary>
+        ''' The working area of the screen that shows most of the owner (the primary screen before
+        ''' the owner has a handle), converted from device pixels to this window's units.
+        ''' </summary>
+        Private Function GetOwnerScreenWorkingArea() As Rect
+            Dim handle = New Interop.WindowInteropHelper(Owner).Handle
+            Dim screen = If(handle = IntPtr.Zero, Forms.Screen.PrimaryScreen, Forms.Screen.FromHandle(handle))
+            Dim workingArea = screen.WorkingArea
+            Dim area As New Rect(workingArea.Left, workingArea.Top, workingArea.Width, workingArea.Height)
+            Dim source = PresentationSource.FromVisual(Owner)
+            If source?.CompositionTarget IsNot Nothing Then
+                area.Transform(source.CompositionTarget.TransformFromDevice)
+            End If
+            Return area
+        End Function
 
         ''' <summary>
         ''' A password change counts as an edit too.

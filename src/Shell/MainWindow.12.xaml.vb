@@ -47,7 +47,7 @@ Namespace Shell
 
             ' An empty GroupId is always rejected. The scope list is checked only when it holds
             ' items. With no scopes loaded, any non-empty id is let through.
-            If e.GroupId = Guid.Empty OrElse (_scopes.Count > 0 AndAlso Not _scopes.Any(Function(scope) scope.Id = e.GroupId)) Then
+            If e.GroupId = Guid.Empty OrElse (_scopes.Count > 0 AndAlso Not _scopes.Any(Function(scope) scope.GroupId = e.GroupId)) Then
                 AlverixDialogService.ShowInfo(Me, If(openPolicy, "Open Group Policy", "Open Group Packages"), "Group could not be opened. It may have been removed.")
                 Return
             End If
@@ -122,7 +122,7 @@ Namespace Shell
 
             ' Whether the task exists is checked only once tasks have come from the server, and
             ' before the rail changes, so a missing task leaves the view as it was.
-            If _activeTasksLoadedFromServer AndAlso Not _activeTasks.Any(Function(task) String.Equals(task.Id, e.TaskId, StringComparison.OrdinalIgnoreCase)) Then
+            If _activeTasksLoadedFromServer AndAlso Not _activeTasks.Any(Function(task) String.Equals(task.TaskId, e.TaskId, StringComparison.OrdinalIgnoreCase)) Then
                 AlverixDialogService.ShowInfo(Me, "Open Task", "Task could not be opened. It may no longer be available.")
                 Return
             End If

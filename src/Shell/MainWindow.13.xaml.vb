@@ -13,8 +13,6 @@ Namespace Shell
 Partial Public Class MainWindow
     Inherits Window
 
-    Private Const DefaultConsoleHeight As Double = 260.0
-    Private Const SectionGapSize As Double = 18.0
 
 
 

@@ -26,8 +26,6 @@ Namespace Shell
 Partial Public Class MainWindow
     Inherits Window
 
-    Private Const DefaultScopeWidth As Double = 250.0
-    Private Const ScopeSplitterWidth As Double = 16.0
 
     ''' <summary>
     ''' Builds one diagnostic row per setting in the metadata group whose key matches groupKey. Keys

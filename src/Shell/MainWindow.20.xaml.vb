@@ -311,7 +311,7 @@ Namespace Shell
             End If
 
             If settings.MainWindowScreenWorkingAreaLeft.HasValue AndAlso settings.MainWindowScreenWorkingAreaTop.HasValue AndAlso settings.MainWindowScreenWorkingAreaWidth.HasValue AndAlso settings.MainWindowScreenWorkingAreaHeight.HasValue Then
-                Dim savedWorkingArea = New Drawing.Rectangle(settings.MainWindowScreenWorkingAreaLeft.Value, settings.MainWindowScreenWorkingAreaTop.Value, settings.MainWindowScreenWorkingAreaWidth.Value, settings.MainWindowScreenWorkingAreaHeight.Value)
+                Dim savedWorkingArea = New System.Drawing.Rectangle(settings.MainWindowScreenWorkingAreaLeft.Value, settings.MainWindowScreenWorkingAreaTop.Value, settings.MainWindowScreenWorkingAreaWidth.Value, settings.MainWindowScreenWorkingAreaHeight.Value)
                 ' Equality is exact, so any change in resolution or taskbar size on that screen
                 ' defeats this match.
                 Dim byWorkingArea = Screen.AllScreens.FirstOrDefault(Function(screen) screen.WorkingArea = savedWorkingArea)
@@ -341,10 +341,10 @@ Namespace Shell
             settings.MainWindowScreenWorkingAreaHeight = targetScreen.WorkingArea.Height
         End Sub
 
-        Private Shared Function ToDrawingRectangle(bounds As Rect) As Drawing.Rectangle
+        Private Shared Function ToDrawingRectangle(bounds As Rect) As System.Drawing.Rectangle
             ' CInt rounds to nearest, and width and height are at least 1 so a degenerate Rect
             ' still yields a non-empty rectangle for screen lookups.
-            Return New Drawing.Rectangle(CInt(bounds.Left), CInt(bounds.Top), Math.Max(1, CInt(bounds.Width)), Math.Max(1, CInt(bounds.Height)))
+            Return New System.Drawing.Rectangle(CInt(bounds.Left), CInt(bounds.Top), Math.Max(1, CInt(bounds.Width)), Math.Max(1, CInt(bounds.Height)))
         End Function
 
         Protected Overrides Sub OnClosing(e As CancelEventArgs)

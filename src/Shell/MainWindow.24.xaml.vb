@@ -156,7 +156,7 @@ Partial Public Class MainWindow
 
         Dim totalCount = _notifications.Count
         ' Entries that are Nothing count toward totalCount but never toward unreadCount.
-        Dim unreadCount = _notifications.Count(Function(item) item IsNot Nothing AndAlso Not item.IsRead)
+        Dim unreadCount = Enumerable.Count(_notifications, Function(item) item IsNot Nothing AndAlso Not item.IsRead)
 
         If NotificationsEmptyStateText IsNot Nothing Then
             NotificationsEmptyStateText.Visibility = If(totalCount = 0, Visibility.Visible, Visibility.Collapsed)

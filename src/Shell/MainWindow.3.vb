@@ -41,17 +41,17 @@ Namespace Shell
             End Try
         End Sub
 
-        Private Sub StudioTrustedServersGrid_SelectionChanged(sender As Object, e As Windows.Controls.SelectionChangedEventArgs)
+        Private Sub StudioTrustedServersGrid_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
             If RemoveTrustedServerButton Is Nothing Then Return
             ' A missing grid or no selection yields False.
             RemoveTrustedServerButton.IsEnabled = TypeOf StudioTrustedServersGrid?.SelectedItem Is TrustedServerRow
         End Sub
 
-        Private Sub StudioTrustedServersGrid_PreviewMouseWheel(sender As Object, e As Windows.Input.MouseWheelEventArgs)
+        Private Sub StudioTrustedServersGrid_PreviewMouseWheel(sender As Object, e As System.Windows.Input.MouseWheelEventArgs)
             ' The Studio page's viewer is used while that page is visible. In every other case the
             ' Server page's viewer is used.
             Dim outerScrollViewer As ScrollViewer =
-                If(SettingsStudioContentScrollViewer IsNot Nothing AndAlso SettingsStudioPage IsNot Nothing AndAlso SettingsStudioPage.Visibility = Windows.Visibility.Visible, SettingsStudioContentScrollViewer, SettingsServerContentScrollViewer)
+                If(SettingsStudioContentScrollViewer IsNot Nothing AndAlso SettingsStudioPage IsNot Nothing AndAlso SettingsStudioPage.Visibility = System.Windows.Visibility.Visible, SettingsStudioContentScrollViewer, SettingsServerContentScrollViewer)
             If outerScrollViewer Is Nothing Then Return
 
             Dim senderGrid = TryCast(sender, DataGrid)
@@ -68,18 +68,18 @@ Namespace Shell
             ' Marking the preview handled stops the grid from consuming the wheel at its edge. A
             ' fresh MouseWheel event is raised on the outer viewer so the page scrolls instead.
             e.Handled = True
-            Dim wheelArgs As New Windows.Input.MouseWheelEventArgs(e.MouseDevice, e.Timestamp, e.Delta) With {
+            Dim wheelArgs As New System.Windows.Input.MouseWheelEventArgs(e.MouseDevice, e.Timestamp, e.Delta) With {
                 .RoutedEvent = UIElement.MouseWheelEvent,
                 .Source = sender
             }
             outerScrollViewer.RaiseEvent(wheelArgs)
         End Sub
 
-        Private Sub RefreshTrustedServersButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+        Private Sub RefreshTrustedServersButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
             LoadTrustedServers()
         End Sub
 
-        Private Sub RemoveTrustedServerButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+        Private Sub RemoveTrustedServerButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
             Dim row = TryCast(StudioTrustedServersGrid?.SelectedItem, TrustedServerRow)
             If row Is Nothing Then
                 TrustedServersStatusText.Text = "Select a trusted Server endpoint first."
@@ -123,7 +123,7 @@ Namespace Shell
             ' Guid.Empty means there is no row to select. An id not in the current rows also
             ' leaves the selection unchanged.
             If ExternalToolsGrid Is Nothing OrElse toolId = Guid.Empty Then Return
-            Dim row = _externalToolRows.FirstOrDefault(Function(candidate) candidate.Id = toolId)
+            Dim row = _externalToolRows.FirstOrDefault(Function(candidate) candidate.Tool.ToolId = toolId)
             If row Is Nothing Then Return
             ExternalToolsGrid.SelectedItem = row
             ExternalToolsGrid.ScrollIntoView(row)
@@ -160,11 +160,11 @@ Namespace Shell
             End If
         End Sub
 
-        Private Sub ExternalToolsGrid_SelectionChanged(sender As Object, e As Windows.Controls.SelectionChangedEventArgs)
+        Private Sub ExternalToolsGrid_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
             UpdateExternalToolsButtons()
         End Sub
 
-        Private Sub ExternalToolsGrid_MouseDoubleClick(sender As Object, e As Windows.Input.MouseButtonEventArgs)
+        Private Sub ExternalToolsGrid_MouseDoubleClick(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
             ' Double-clicks on headers or empty grid space are ignored. Only a click inside a
             ' DataGridRow opens the editor.
             If FindVisualParent(Of DataGridRow)(TryCast(e.OriginalSource, DependencyObject)) Is Nothing Then Return
@@ -174,7 +174,7 @@ Namespace Shell
             ExternalToolsEditButton_Click(sender, New RoutedEventArgs())
         End Sub
 
-        Private Sub ExternalToolsGrid_PreviewMouseWheel(sender As Object, e As Windows.Input.MouseWheelEventArgs)
+        Private Sub ExternalToolsGrid_PreviewMouseWheel(sender As Object, e As System.Windows.Input.MouseWheelEventArgs)
             Dim outerScrollViewer As ScrollViewer = GetVisibleSettingsScrollViewer()
             If outerScrollViewer Is Nothing Then Return
 
@@ -187,14 +187,14 @@ Namespace Shell
             End If
 
             e.Handled = True
-            Dim wheelArgs As New Windows.Input.MouseWheelEventArgs(e.MouseDevice, e.Timestamp, e.Delta) With {
+            Dim wheelArgs As New System.Windows.Input.MouseWheelEventArgs(e.MouseDevice, e.Timestamp, e.Delta) With {
                 .RoutedEvent = UIElement.MouseWheelEvent,
                 .Source = sender
             }
             outerScrollViewer.RaiseEvent(wheelArgs)
         End Sub
 
-        Private Sub ExternalToolsRefreshButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+        Private Sub ExternalToolsRefreshButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
             LoadExternalToolsAsync(Guid.Empty)
         End Sub
 
@@ -207,7 +207,7 @@ Namespace Shell
 
         Private Sub SelectHardwareSupportLinkRow(ruleId As Guid)
             If HardwareSupportLinksGrid Is Nothing OrElse ruleId = Guid.Empty Then Return
-            Dim row = _hardwareSupportLinkRows.FirstOrDefault(Function(candidate) candidate.Id = ruleId)
+            Dim row = _hardwareSupportLinkRows.FirstOrDefault(Function(candidate) candidate.Rule.Id = ruleId)
             If row Is Nothing Then Return
             HardwareSupportLinksGrid.SelectedItem = row
             HardwareSupportLinksGrid.ScrollIntoView(row)
@@ -227,24 +227,24 @@ Namespace Shell
             End If
         End Sub
 
-        Private Sub HardwareSupportLinksGrid_SelectionChanged(sender As Object, e As Windows.Controls.SelectionChangedEventArgs)
+        Private Sub HardwareSupportLinksGrid_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
             UpdateHardwareSupportLinksButtons()
         End Sub
 
-        Private Sub HardwareSupportLinksGrid_MouseDoubleClick(sender As Object, e As Windows.Input.MouseButtonEventArgs)
+        Private Sub HardwareSupportLinksGrid_MouseDoubleClick(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
             If FindVisualParent(Of DataGridRow)(TryCast(e.OriginalSource, DependencyObject)) Is Nothing Then Return
             If TypeOf HardwareSupportLinksGrid?.SelectedItem Is HardwareSupportLinkRow Then
                 HardwareSupportLinksEditButton_Click(sender, New RoutedEventArgs())
             End If
         End Sub
 
-        Private Sub HardwareSupportLinksGrid_PreviewMouseWheel(sender As Object, e As Windows.Input.MouseWheelEventArgs)
+        Private Sub HardwareSupportLinksGrid_PreviewMouseWheel(sender As Object, e As System.Windows.Input.MouseWheelEventArgs)
             ' Shares the External Tools handler, which picks the scroll viewer of whichever
             ' settings page is visible.
             ExternalToolsGrid_PreviewMouseWheel(sender, e)
         End Sub
 
-        Private Sub HardwareSupportLinksRefreshButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+        Private Sub HardwareSupportLinksRefreshButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
             LoadHardwareSupportLinksAsync(Guid.Empty)
         End Sub
 
@@ -335,7 +335,7 @@ Namespace Shell
             Return StudioThemeManager.NormalizeThemeMode(TryCast(selectedItem?.Tag, String))
         End Function
 
-        Private Sub StudioThemeModeComboBox_SelectionChanged(sender As Object, e As Windows.Controls.SelectionChangedEventArgs)
+        Private Sub StudioThemeModeComboBox_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
             If _isLoadingStudioSettingsControls Then Return
             ' Theme changes are refused while a network scan runs. The combo box is put back to
             ' the current _themeMode under the loading flag, so this handler does not run again
@@ -355,7 +355,7 @@ Namespace Shell
             StudioSettingsStatusText.Text = "Theme applied. Save Studio settings to keep this choice."
         End Sub
 
-        Private Sub StudioSettingsSaveButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+        Private Sub StudioSettingsSaveButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
             ' The permission check comes before validation, so view-only users get no field
             ' errors.
             If Not CanManageSettingsArea("Studio") Then
@@ -439,7 +439,7 @@ Namespace Shell
             End Try
         End Sub
 
-        Private Sub StudioClearLastUsernameButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+        Private Sub StudioClearLastUsernameButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
             Dim updated = _settingsStore.Load()
             ' Captured before clearing so the password stored under the old username can still be
             ' deleted.
@@ -453,24 +453,24 @@ Namespace Shell
             StudioSettingsStatusText.Text = "Last username cleared."
         End Sub
 
-        Private Sub SettingsResetDashboardCardsButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+        Private Sub SettingsResetDashboardCardsButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
             DashboardCardsResetButton_Click(sender, e)
             StudioSettingsStatusText.Text = "Dashboard cards reset to defaults."
         End Sub
 
-        Private Sub SettingsResetDeviceColumnsButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+        Private Sub SettingsResetDeviceColumnsButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
             ResetDeviceGridColumns()
             StudioSettingsStatusText.Text = "Device list columns reset to defaults."
         End Sub
 
-        Private Sub SettingsResetDeviceSortButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+        Private Sub SettingsResetDeviceSortButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
             ResetDeviceGridSortToDefault(True)
             ' Sort reset also clears the search text.
             If SearchBox IsNot Nothing Then SearchBox.Text = String.Empty
             StudioSettingsStatusText.Text = "Device list sort and search reset to defaults."
         End Sub
 
-        Private Sub SettingsClearScanHistoryButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+        Private Sub SettingsClearScanHistoryButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
             ' Clears the in-memory list as well as the persisted targets, so the scan UI reloaded
             ' below shows no history.
             _scanRecentTargets.Clear()
@@ -483,15 +483,15 @@ Namespace Shell
             StudioSettingsStatusText.Text = "Scan target history cleared."
         End Sub
 
-        Private Sub SettingsResetLayoutButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+        Private Sub SettingsResetLayoutButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
             ResetLayoutButton_Click(sender, e)
             StudioSettingsStatusText.Text = "Layout reset to defaults."
         End Sub
 
-        Private Sub StudioCopySettingsPathButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+        Private Sub StudioCopySettingsPathButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
             Try
                 ' Clipboard.SetText can throw when another process holds the clipboard.
-                Windows.Clipboard.SetText(_settingsStore.SettingsPath)
+                System.Windows.Clipboard.SetText(_settingsStore.SettingsPath)
                 StudioSettingsStatusText.Text = "Studio settings path copied."
             Catch ex As Exception
                 StudioSettingsStatusText.Text = $"Unable to copy settings path. {ex.Message}"

@@ -570,7 +570,7 @@ Partial Public Class MainWindow
         ' A non-empty device id is matched first. Otherwise the task's target text is matched
         ' against device names, ignoring case, and the first device with that name wins.
         If task.TargetDeviceId <> Guid.Empty Then
-            Dim device = _devices.FirstOrDefault(Function(item) item.Id = task.TargetDeviceId)
+            Dim device = _devices.FirstOrDefault(Function(item) item.DeviceId = task.TargetDeviceId)
             If device IsNot Nothing Then Return device
         End If
 

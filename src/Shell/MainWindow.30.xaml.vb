@@ -17,7 +17,6 @@ Namespace Shell
 Partial Public Class MainWindow
     Inherits Window
 
-    Private _contentLoaded As Boolean
 
 End Class
 End Namespace

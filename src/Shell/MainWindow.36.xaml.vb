@@ -182,7 +182,7 @@ Partial Public Class MainWindow
             ' count as a parent.
             Dim matches = _scopes.
                 Where(Function(scope) scope IsNot Nothing AndAlso
-                                      scope.ItemKind = ScopeItemKind.Group AndAlso
+                                      scope.ItemKind = GroupsPaneItemKind.Group AndAlso
                                       Not String.Equals(scope.Name, "Default", StringComparison.OrdinalIgnoreCase) AndAlso
                                       (String.Equals(scope.FullPath, destinationPath, StringComparison.OrdinalIgnoreCase) OrElse
                                        String.Equals(scope.Name, destinationPath, StringComparison.OrdinalIgnoreCase))).

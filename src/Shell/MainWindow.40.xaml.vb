@@ -22,7 +22,6 @@ Imports Alverix.Protocol.Remote
 Namespace Shell
     Partial Public Class MainWindow
         Inherits Window
-        Implements System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector
 
 
         ' Wake Up omits already online selected devices, then asks only when offline devices remain.

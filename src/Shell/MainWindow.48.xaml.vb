@@ -5,7 +5,6 @@ Imports Alverix.Studio.Services
 Namespace Shell
     Partial Public Class MainWindow
         Inherits Window
-        Implements IComponentConnector, IStyleConnector
 
         Private Async Function AcknowledgeMonitorAlertsAsync(alertIds As IReadOnlyCollection(Of Guid)) As Task
             If Not HasAnyPermission("monitor.acknowledge", "monitor.manage") Then

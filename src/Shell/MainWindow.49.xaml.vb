@@ -119,7 +119,7 @@ Namespace Shell
             maxConcurrency,
             icmpTimeoutMilliseconds,
             AddressOf Me.AddScanProbeResultFromWorker,
-            Sub(processed, total) Me.QueueScanProgressUpdate(requestedTargetText, processed, total),
+            Sub(processed, total) Me.UpdateScanProgressFromWorker(requestedTargetText, processed, total),
             Me._scanCancellation.Token)
 
                 ' Queued rows are flushed before any hostname wait or final status, so counts

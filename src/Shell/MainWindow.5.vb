@@ -116,7 +116,7 @@ Namespace Shell
                 Return
             End If
 
-            Dim options = GetMembershipTargets().Select(Function(target) New ManageGroupsOption(target)).ToList()
+            Dim options = GetMembershipTargets().Select(Function(target) New ManageGroupsOption(target, GetSelectedDevicesMembershipState(selectedDevices, target))).ToList()
             Dim dialog As New ManageGroupsDialog(FormatDeviceTargetsDisplay(selectedDevices), options) With {
                 .Owner = Me
             }

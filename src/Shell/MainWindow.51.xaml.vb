@@ -35,7 +35,7 @@ Partial Public Class MainWindow
             Return
         End If
 
-        Await RunSecurityMutationAsync("Reset Password", Function() _adminConnection.Admin.ResetSecurityUserPasswordAsync(user.UserId, dialog.NewPassword, SecurityConfirmation(reason.Reason), _connectionCancellation.Token))
+        Await RunSecurityMutationAsync("Reset Password", Function() _adminConnection.ResetSecurityUserPasswordAsync(user.Username, dialog.Password, _connectionCancellation.Token, reason.Reason))
     End Sub
 
     Private Async Sub SecurityResetTwoFactorButton_Click(sender As Object, e As RoutedEventArgs)
@@ -48,7 +48,7 @@ Partial Public Class MainWindow
         If reason.Cancelled Then
             Return
         End If
-        Await RunSecurityMutationAsync("Reset 2FA", Function() _adminConnection.Admin.RequestSecurityUserTwoFactorResetAsync(user.UserId, SecurityConfirmation(reason.Reason), _connectionCancellation.Token))
+        Await RunSecurityMutationAsync("Reset 2FA", Function() _adminConnection.ResetSecurityUserTwoFactorAsync(user.Username, _connectionCancellation.Token, reason.Reason))
     End Sub
 
     Private Async Sub SecurityAddUserRoleButton_Click(sender As Object, e As RoutedEventArgs)
@@ -72,14 +72,8 @@ Partial Public Class MainWindow
         If String.IsNullOrWhiteSpace(roleName) Then
             Return
         End If
-        ' The role name is trimmed before sending, and each request carries a fixed reason text
-        ' rather than one entered through the reason prompt.
-        Await RunSecurityMutationAsync(If(addRole, "Add Role", "Remove Role"), Function()
-                                                                                    If addRole Then
-                                                                                        Return _adminConnection.Admin.AddSecurityUserRoleAsync(user.UserId, roleName.Trim(), New SecurityConfirmationRequestDto With {.Reason = "GUI security role assignment"}, _connectionCancellation.Token)
-                                                                                    End If
-                                                                                    Return _adminConnection.Admin.RemoveSecurityUserRoleAsync(user.UserId, roleName.Trim(), New SecurityConfirmationRequestDto With {.Reason = "GUI security role removal"}, _connectionCancellation.Token)
-                                                                                End Function)
+        ' The role name is trimmed before sending.
+        Await RunSecurityMutationAsync(If(addRole, "Add Role", "Remove Role"), Function() _adminConnection.SetSecurityUserRoleAsync(user.Username, roleName.Trim(), addRole, _connectionCancellation.Token))
     End Function
 
     Private Async Sub SecurityCreateRoleButton_Click(sender As Object, e As RoutedEventArgs)
@@ -87,8 +81,8 @@ Partial Public Class MainWindow
         If Not dialog.ShowDialog().GetValueOrDefault(False) Then
             Return
         End If
-        ' Creation skips the reason prompt and sends a fixed confirmation text instead.
-        Await RunSecurityMutationAsync("Create Role", Function() _adminConnection.Admin.CreateSecurityRoleAsync(dialog.RoleName, dialog.RoleDescription, SecurityConfirmation("Create a security role."), _connectionCancellation.Token))
+        ' Creation skips the reason prompt.
+        Await RunSecurityMutationAsync("Create Role", Function() _adminConnection.CreateSecurityRoleAsync(dialog.RoleName, dialog.Description, _connectionCancellation.Token))
     End Sub
 
     Private Async Sub SecurityDeleteRoleButton_Click(sender As Object, e As RoutedEventArgs)
@@ -108,7 +102,7 @@ Partial Public Class MainWindow
         If reason.Cancelled Then
             Return
         End If
-        Await RunSecurityMutationAsync("Delete Role", Function() _adminConnection.Admin.DeleteSecurityRoleAsync(role.RoleId, SecurityConfirmation(reason.Reason), _connectionCancellation.Token))
+        Await RunSecurityMutationAsync("Delete Role", Function() _adminConnection.DeleteSecurityRoleAsync(role.Name, _connectionCancellation.Token, reason.Reason))
     End Sub
 
     Private Async Sub SecurityRenameRoleButton_Click(sender As Object, e As RoutedEventArgs)
@@ -127,7 +121,7 @@ Partial Public Class MainWindow
         If String.IsNullOrWhiteSpace(newName) OrElse String.Equals(newName, role.Name, StringComparison.Ordinal) Then
             Return
         End If
-        Await RunSecurityMutationAsync("Rename Role", Function() _adminConnection.Admin.UpdateSecurityRoleAsync(role.RoleId, newName.Trim(), role.Description, SecurityConfirmation("Rename a security role."), _connectionCancellation.Token))
+        Await RunSecurityMutationAsync("Rename Role", Function() _adminConnection.RenameSecurityRoleAsync(role.Name, newName.Trim(), _connectionCancellation.Token))
     End Sub
 
 End Class

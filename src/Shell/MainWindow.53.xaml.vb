@@ -145,14 +145,9 @@ Partial Public Class MainWindow
                     ShowPackageProgress("Downloading Package", $"Downloading {row.Product} {row.Version}... {boundedPercentage}%", boundedPercentage)
                 End Sub)
 
-            ' The export call is synchronous, so it runs off the UI thread. The Progress object
-            ' was created on the UI thread, so its callback updates the dialog there. The token
-            ' can only stop the task from starting, because the export call itself is not given
-            ' it.
-            Await Task.Run(
-                Async Function()
-                    Composition.ClientPackageLibrary.String_ExportPackageWithProgress(row.Product, row.Version, dialog.FileName, downloadProgress)
-                End Function, _connectionCancellation.Token)
+            ' The Progress object was created on the UI thread, so its callback updates the dialog
+            ' there while the package downloads.
+            Await DownloadPackageZipAsync(row.Product, row.Version, dialog.FileName, downloadProgress, _connectionCancellation.Token)
 
             PackageStatusText.Text = $"Exported {row.Product} {row.Version} to {dialog.FileName}."
             AlverixDialogService.ShowInfo(Me, "Export Package", $"Package exported:{Environment.NewLine}{dialog.FileName}")

@@ -13,7 +13,7 @@ Partial Public Class MainWindow
                                                   version As String,
                                                   destinationPath As String,
                                                   progress As IProgress(Of Integer),
-                                                  cancellationToken As Threading.CancellationToken) As Task
+                                                  cancellationToken As System.Threading.CancellationToken) As Task
         Dim transferredBytes As Long = 0
         Dim sizeBytes As Long = -1
         Dim expectedSha256 As String = String.Empty
@@ -97,7 +97,7 @@ Partial Public Class MainWindow
         End If
     End Function
 
-    Private Shared Async Function CalculateFileSha256Async(path As String, cancellationToken As Threading.CancellationToken) As Task(Of String)
+    Private Shared Async Function CalculateFileSha256Async(path As String, cancellationToken As System.Threading.CancellationToken) As Task(Of String)
         Dim buffer(1024 * 1024 - 1) As Byte
         Using stream = File.OpenRead(path)
             Using hashAlgorithm = SHA256.Create()
@@ -127,7 +127,7 @@ Partial Public Class MainWindow
 
         Return response.Packages.Any(Function(package) _
             String.Equals(package.Product, product, StringComparison.OrdinalIgnoreCase) AndAlso
-            String.Equals(package.Version, version, StringComparison.OrdinalIgnoreCase))
+            If(package.Versions, New List(Of PackageVersionSummaryDto)()).Any(Function(item) String.Equals(item?.Version, version, StringComparison.OrdinalIgnoreCase)))
     End Function
 
     Private Async Sub PackageList_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs)
@@ -151,7 +151,7 @@ Partial Public Class MainWindow
         Await OpenSelectedPackageEditorAsync()
     End Sub
 
-    Private Async Function OpenSelectedPackageEditorAsync() As Threading.Tasks.Task
+    Private Async Function OpenSelectedPackageEditorAsync() As System.Threading.Tasks.Task
         Dim row = TryCast(PackageList.SelectedItem, PackageBrowserRow)
         If row IsNot Nothing AndAlso row.IsDraftRow Then
             OpenPackageDraftEditor(row.DraftPath)

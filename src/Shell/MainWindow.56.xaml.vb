@@ -16,6 +16,10 @@ Partial Public Class MainWindow
     Private _manualLoginSettings As StudioSettings
     Private _manualLoginPassword As String
 
+#If False Then
+    ' Out of the build: a sign-in path for a navigation design that this window does not have
+    ' (_navigation, ViewKeys, a window-configured login dialog). ShowAuthenticationGateAsync is
+    ' the sign-in this window uses.
     Private Async Function ShowSignInAsync() As Task
         If _navigation.Current <> ViewKeys.Login OrElse
            (_adminConnection.IsConnected AndAlso _adminConnection.IsAuthenticated) Then
@@ -47,10 +51,13 @@ Partial Public Class MainWindow
         End If
     End Function
 
+#End If
+
     Private Function IsWindowConfiguredLoginDialog(dlg As LoginDialog) As Boolean
         Return dlg IsNot Nothing AndAlso dlg.Tag IsNot Nothing AndAlso CType(dlg.Tag, String) = "WindowConfigured"
     End Function
 
+#If False Then
     Private Function MaybeCompleteWindowConfiguredLogin() As Boolean
         Dim activeDialog As LoginDialog = TryCast(_activeLoginDialog, LoginDialog)
         If activeDialog Is Nothing OrElse Not IsWindowConfiguredLoginDialog(activeDialog) Then Return False
@@ -66,6 +73,7 @@ Partial Public Class MainWindow
         Dispatcher.BeginInvoke(Sub() activeDialog.CompleteAutoLogin(), DispatcherPriority.Loaded)
         Return True
     End Function
+#End If
 
     Friend Async Function LoginAsync(loginDialog As LoginDialog) As Task(Of AdminConnectionResult)
         Dim settings As StudioSettings = loginDialog.CreateSettings()

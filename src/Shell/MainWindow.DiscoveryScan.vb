@@ -94,7 +94,7 @@ Partial Public Class MainWindow
         If Not ConfirmPowerAction("Reboot", devices, forceReboot) Then Exit Sub
 
         ' The lambda reads forceReboot when it runs, so it sees the value left after confirmation.
-        Await ExecuteSelectedDeviceActionWithReasonAsync("Reboot", "device.reboot", Function(ids, cancel, reason) _adminConnection.RebootDevicesAsync(ids, forceReboot, cancel, reason), devices)
+        Await ExecuteSelectedDeviceActionWithReasonAsync("Reboot", "device.reboot", Function(ids, cancel, reason) _adminConnection.RebootDevicesAsync(ids, cancel, reason, forceReboot), devices)
     End Sub
 
     Private Async Sub ShutdownSelectedDevicesMenuItem_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
@@ -105,7 +105,7 @@ Partial Public Class MainWindow
         ' The flag starts False and the lambda reads it later, as with Reboot.
         If Not ConfirmPowerAction("Shutdown", devices, forceShutdown) Then Exit Sub
 
-        Await ExecuteSelectedDeviceActionWithReasonAsync("Shutdown", "device.shutdown", Function(ids, cancel, reason) _adminConnection.ShutdownDevicesAsync(ids, forceShutdown, cancel, reason), devices)
+        Await ExecuteSelectedDeviceActionWithReasonAsync("Shutdown", "device.shutdown", Function(ids, cancel, reason) _adminConnection.ShutdownDevicesAsync(ids, cancel, reason, forceShutdown), devices)
     End Sub
 
 End Class

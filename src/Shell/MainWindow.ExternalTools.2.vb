@@ -19,7 +19,7 @@ Partial Public Class MainWindow
                                                            favourite As Boolean,
                                                            sortOrder As Integer?,
                                                            Optional selectedToolId As Guid = Nothing,
-                                                           Optional reloadAfterSave As Boolean = True) As Threading.Tasks.Task
+                                                           Optional reloadAfterSave As Boolean = True) As System.Threading.Tasks.Task
         ' A missing tool or an empty ToolId has no server record to update, so nothing is sent.
         If tool Is Nothing OrElse tool.ToolId = Guid.Empty Then
             Return

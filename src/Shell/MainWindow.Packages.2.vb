@@ -212,13 +212,16 @@ Partial Public Class MainWindow
         Try
             ' Progress(Of T) is constructed here on the UI thread, so its callbacks are posted
             ' back to the UI thread even though the download runs on the thread pool.
-            Dim progress As New Progress(Of Integer)(Sub(value) UpdatePackageProgress("Creating Draft", $"Downloading {product} {version}... {value}%", value))
+            Dim progress As New Progress(Of Integer)(Sub(value) ShowPackageProgress("Creating Draft", $"Downloading {product} {version}... {value}%", value))
             Await Task.Run(Function() _adminConnection.DownloadPackageFileAsync(product, version, packagePath, progress, cancellationToken), cancellationToken)
 
             ' The preceding Await resumes on the UI thread, so the status text can be set
             ' directly.
             PackageStatusText.Text = $"Extracting {product} {version} into a draft..."
-            Await Task.Run(Sub() PackageDraftStore.ExtractPackageToDraft(packagePath, draftRoot), cancellationToken)
+            Await Task.Run(Sub()
+                               ExtractPackageZipToDraft(packagePath, draftRoot)
+                               ValidateExtractedDraft(draftRoot)
+                           End Sub, cancellationToken)
             completed = True
             Return draftRoot
         Finally

@@ -24,17 +24,10 @@ Partial Public Class MainWindow
             "Description",
             selectedRole.Description)
 
-        ' Name and permissions are resent from the selected role, so only the description changes.
-        ' Permissions is null when the role has none.
+        ' The role is named by its current name, and only its description changes.
         Await RunSecurityMutationAsync(
             "Edit Description",
-            Function() _studioAdminService.UpdateSecurityRoleAsync(
-                selectedRole.Id,
-                New SecurityRoleUpdateRequestDto With {
-                    .Name = selectedRole.Name,
-                    .Description = description,
-                    .Permissions = selectedRole.Permissions?.ToList
-                }))
+            Function() _adminConnection.SetSecurityRoleDescriptionAsync(selectedRole.Name, description, _connectionCancellation.Token))
     End Sub
 
     Private Async Sub SecurityCopyRoleButton_Click(sender As Object, e As RoutedEventArgs)
@@ -55,12 +48,7 @@ Partial Public Class MainWindow
 
         Await RunSecurityMutationAsync(
             "Copy Role",
-            Function() _studioAdminService.CreateSecurityRoleAsync(
-                New SecurityRoleCreateRequestDto With {
-                    .Name = newName,
-                    .Description = selectedRole.Description,
-                    .Permissions = selectedRole.Permissions?.ToList
-                }))
+            Function() _adminConnection.CopySecurityRoleAsync(selectedRole.Name, newName, _connectionCancellation.Token))
     End Sub
 
     Private Async Sub SecurityAddRolePermissionButton_Click(sender As Object, e As RoutedEventArgs)
@@ -87,12 +75,7 @@ Partial Public Class MainWindow
         ' IsAssigned is read as the new checkbox state and sent as the assignment.
         Await RunSecurityAssignmentMutationAsync(
             "Update User Role",
-            Function() _studioAdminService.UpdateSecurityUserRoleAsync(
-                selectedUser.Username,
-                New SecurityUserRoleAssignmentRequestDto With {
-                    .RoleId = row.Id,
-                    .Assigned = row.IsAssigned
-                }))
+            Function() _adminConnection.SetSecurityUserRoleAsync(selectedUser.Username, row.Key, row.IsAssigned, _connectionCancellation.Token))
     End Sub
 
     Private Async Sub SecurityRolePermissionCheckBox_Click(sender As Object, e As RoutedEventArgs)
@@ -133,12 +116,7 @@ Partial Public Class MainWindow
 
         Await RunSecurityAssignmentMutationAsync(
             "Update Role Permission",
-            Function() _studioAdminService.UpdateSecurityRolePermissionAsync(
-                selectedRole.Id,
-                New SecurityRolePermissionAssignmentRequestDto With {
-                    .Key = row.Key,
-                    .Assigned = row.IsAssigned
-                }))
+            Function() _adminConnection.SetSecurityRolePermissionAsync(selectedRole.Name, row.Key, row.IsAssigned, _connectionCancellation.Token))
     End Sub
 
     Private Async Function SetSelectedRolePermissionAsync(addPermission As Boolean) As Task
@@ -166,12 +144,7 @@ Partial Public Class MainWindow
 
         Await RunSecurityMutationAsync(
             If(addPermission, "Add Permission", "Remove Permission"),
-            Function() _studioAdminService.UpdateSecurityRolePermissionAsync(
-                role.Id,
-                New SecurityRolePermissionAssignmentRequestDto With {
-                    .Key = key,
-                    .Assigned = addPermission
-                }))
+            Function() _adminConnection.SetSecurityRolePermissionAsync(role.Name, key, addPermission, _connectionCancellation.Token))
     End Function
 
     ''' <summary>

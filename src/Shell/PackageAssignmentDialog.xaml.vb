@@ -65,7 +65,7 @@ Namespace Shell
                          "Alverix Client will temporarily disconnect while the MSI upgrade runs. Final success is confirmed when the Client reconnects and reports the target version."
             End If
             If Not ConfirmGroupPackageAction("Install Package To Group", row, message) Then Return
-            Await ExecuteGroupPackageActionAsync(row, Function() _adminConnection.InstallApplicationToGroupAsync(groupId, row.Product, row.LatestApprovedVersion, _cancellationToken), "Package install task created", "Install task created")
+            Await ExecuteGroupPackageActionAsync(row, Function() _adminConnection.InstallGroupPackageAsync(New GroupPackageActionRequestDto With {.GroupId = groupId, .Product = row.Product, .Version = row.LatestApprovedVersion}, _cancellationToken), "Package install task created", "Install task created")
         End Sub
 
         Private Async Sub GroupUninstall_Click(sender As Object, e As RoutedEventArgs)
@@ -78,10 +78,10 @@ Namespace Shell
             If row Is Nothing OrElse String.IsNullOrWhiteSpace(row.LatestApprovedVersion) Then Return
             Dim groupId As Guid
             If Not Guid.TryParse(_targetId, groupId) Then Return
-            ' A row flagged RequiredByPolicy, or a matching Uninstall-mode assignment compared by
-            ' "Category/Product" ignoring case, gets the three-way policy prompt before the usual
+            ' A row flagged RequiredByPolicy, or a matching Uninstall-intent assignment compared by
+            ' product ignoring case, gets the three-way policy prompt before the usual
             ' confirmation.
-            If row.RequiredByPolicy OrElse _assignments.Any(Function(item) item.Mode = "Uninstall" AndAlso String.Equals(GetPackageIdentity(item), $"{row.Category}/{row.Product}", StringComparison.OrdinalIgnoreCase)) Then
+            If row.RequiredByPolicy OrElse _assignments.Any(Function(item) item.Intent = "Uninstall" AndAlso String.Equals(item.PackageId, row.Product, StringComparison.OrdinalIgnoreCase)) Then
                 Dim policyMessage = $"Uninstall {row.Product} from devices in group {_targetName}?" & Environment.NewLine & Environment.NewLine &
                                     "This package is required by package policy for one or more devices in this group. If you uninstall it, Alverix may reinstall it when policy is enforced again."
                 ' Yes continues to the usual confirmation, No switches to the policy tab without
@@ -98,7 +98,7 @@ Namespace Shell
             ' This confirmation also runs after Yes in the policy prompt, so a policy-backed
             ' package is confirmed twice.
             If Not ConfirmGroupPackageAction("Uninstall Package From Group", row, $"Package: {row.Product}") Then Return
-            Await ExecuteGroupPackageActionAsync(row, Function() _adminConnection.UninstallApplicationFromGroupAsync(groupId, row.Product, _cancellationToken), "Package uninstall task created", "Uninstall task created")
+            Await ExecuteGroupPackageActionAsync(row, Function() _adminConnection.UninstallGroupPackageAsync(New GroupPackageActionRequestDto With {.GroupId = groupId, .Product = row.Product}, _cancellationToken), "Package uninstall task created", "Uninstall task created")
         End Sub
 
         ''' <summary>

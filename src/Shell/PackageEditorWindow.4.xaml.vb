@@ -8,8 +8,6 @@ Namespace Shell
 Partial Public Class PackageEditorWindow
     Inherits Window
 
-    Private _contentLoaded As Boolean
-
     ''' <summary>
     ''' Blank input is valid and yields no codes. Example: "0,1 2" gives [0, 1, 2]; any non-number
     ''' or value outside Int32 range fails the whole parse.

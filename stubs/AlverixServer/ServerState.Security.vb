@@ -47,6 +47,17 @@ Public Class RoleRecord
     Public Property Name As String
     Public Property Description As String
     Public Property Permissions As New List(Of String)()
+    Public Property CreatedUtc As DateTimeOffset = DateTimeOffset.UtcNow
+
+    ''' <summary>
+    ''' A role granting full control is the system's own: it can't be deleted or have its
+    ''' permissions changed, so the server always keeps an administrator role.
+    ''' </summary>
+    Public ReadOnly Property IsProtectedSystemRole As Boolean
+        Get
+            Return Permissions.Contains(ServerState.FullControlPermission, StringComparer.OrdinalIgnoreCase)
+        End Get
+    End Property
 End Class
 
 ''' <summary>
@@ -102,6 +113,14 @@ Partial Public NotInheritable Class ServerState
     Public ReadOnly Property Roles As New List(Of RoleRecord)()
     Public ReadOnly Property Users As New List(Of UserAccount)()
 
+    ''' <summary>
+    ''' Loads the administration areas beside security: settings and inventory history.
+    ''' </summary>
+    Private Sub LoadAdministration(seed As SeedData)
+        LoadSettings()
+        LoadInventory(seed)
+    End Sub
+
     Private Sub LoadSecurity(seed As SeedData)
         Settings = If(seed.Settings, New ServerSettings())
         For Each role In If(seed.Roles, New List(Of RoleRecord)())
@@ -140,6 +159,15 @@ Partial Public NotInheritable Class ServerState
     Public Function FindUser(username As String) As UserAccount
         If String.IsNullOrWhiteSpace(username) Then Return Nothing
         Return Users.FirstOrDefault(Function(u) String.Equals(u.Username, username.Trim(), StringComparison.OrdinalIgnoreCase))
+    End Function
+
+    Public Function FindRole(name As String) As RoleRecord
+        If String.IsNullOrWhiteSpace(name) Then Return Nothing
+        Return Roles.FirstOrDefault(Function(r) String.Equals(r.Name, name.Trim(), StringComparison.OrdinalIgnoreCase))
+    End Function
+
+    Public Shared Function VerifyPassword(user As UserAccount, password As String) As Boolean
+        Return CryptographicOperations.FixedTimeEquals(DerivePasswordKey(password, user.PasswordSalt, user.PasswordIterations), user.PasswordKey)
     End Function
 
     ''' <summary>

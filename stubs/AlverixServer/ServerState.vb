@@ -24,6 +24,7 @@ Partial Public NotInheritable Class ServerState
         state.LoadSecurity(seed)
         state.LoadDeviceAreas(seed)
         state.LoadPackages(seed)
+        state.LoadAdministration(seed)
         Return state
     End Function
 

@@ -6,8 +6,12 @@ Partial Public NotInheritable Class StandInServer
 
     Private Shared ReadOnly TaskPermissions As String() = {"tasks.view", "studio.module.tasks"}
 
+    ''' <summary>
+    ''' The list is read by every Studio that shows devices, as their task pane follows it; the
+    ''' changes need the task permissions.
+    ''' </summary>
     Private Sub RegisterTaskKinds()
-        Register(Of Object)("ActiveTask.List", Function(s, r) Ok(New ActiveTasksListResponseDto With {.Tasks = State.ActiveTasks.ToList()}), TaskPermissions)
+        Register(Of Object)("ActiveTask.List", Function(s, r) Ok(New ActiveTasksListResponseDto With {.Tasks = State.ActiveTasks.ToList()}), TaskPermissions.Concat(DeviceViewPermissions).ToArray())
         Register(Of ActiveTaskActionRequestDto)("ActiveTask.Retry", AddressOf RetryTasks, TaskPermissions)
         Register(Of ActiveTaskActionRequestDto)("ActiveTask.Remove", Function(s, r) TasksCleared(State.RemoveTasks(Function(t) TaskReferencesOf(r).Contains($"{t.Source}|{t.TaskId}")), "removed"), TaskPermissions)
         Register(Of ActiveTaskActionRequestDto)("ActiveTask.ClearCompleted", Function(s, r) TasksCleared(State.RemoveTasks(Function(t) t.IsCompleted AndAlso Not t.IsFailed), "cleared"), TaskPermissions)

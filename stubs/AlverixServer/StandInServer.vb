@@ -35,6 +35,7 @@ Partial Public NotInheritable Class StandInServer
         RegisterSecurityKinds()
         RegisterDevicesKinds()
         RegisterPackageKinds()
+        RegisterAdministrationKinds()
     End Sub
 
     ''' <summary>

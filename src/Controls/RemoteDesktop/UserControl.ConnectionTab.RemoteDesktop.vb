@@ -38,10 +38,15 @@ Public NotInheritable Class RemoteDesktopActiveXHost
     Private _target As String = String.Empty
     Private _port As Integer = 3389
     ''' <summary>
-    ''' -1 never matches a real state, so the first poll after Connect or Disconnect always raises a
-    ''' status event.
+    ''' -1 never matches a real state, so the first poll after Connect or Disconnect always reports
+    ''' the state it reads, unless the session is still connecting.
     ''' </summary>
     Private _lastConnectedState As Integer = -1
+    ''' <summary>
+    ''' Set by Connect and cleared once the session connects or ends, so a poll that finds the
+    ''' session disconnected before it ever connected is reported as a failed attempt.
+    ''' </summary>
+    Private _connectPending As Boolean
     Private _isControlCreated As Boolean
     Private _isDisposed As Boolean
     Private _desktopWidth As Integer = 1024
@@ -117,7 +122,9 @@ Public NotInheritable Class RemoteDesktopActiveXHost
         ' attempt.
         SetProperty(_rdpControl.OcxObject, "Server", normalizedTarget)
         ConfigureRdpDefaults()
-        RaiseStatus($"Connecting to {normalizedTarget}:{normalizedPort}...", False)
+        ' The window shows its own connecting state, so no status is raised until the session
+        ' connects, fails or ends.
+        _connectPending = True
         InvokeMethod(_rdpControl.OcxObject, "Connect")
         ' The connection completes asynchronously, so the state is polled every second.
         _statusTimer.Start()
@@ -149,7 +156,8 @@ Public NotInheritable Class RemoteDesktopActiveXHost
         Finally
             _statusTimer.Stop()
             _lastConnectedState = -1
-            RaiseStatus("Disconnected.", False)
+            _connectPending = False
+            RaiseStatus("Disconnected.", RemoteDesktopConnectionStatus.Disconnected)
         End Try
     End Sub
 
@@ -308,11 +316,18 @@ Public NotInheritable Class RemoteDesktopActiveXHost
         _lastConnectedState = connectedState
         Select Case connectedState
             Case 1
-                RaiseStatus($"Connected to {_target}:{_port}.", True)
+                _connectPending = False
+                RaiseStatus($"Connected to {_target}:{_port}.", RemoteDesktopConnectionStatus.Connected)
             Case 2
-                RaiseStatus($"Connecting to {_target}:{_port}...", False)
+                ' Still connecting: nothing to report yet.
             Case Else
-                RaiseStatus("Disconnected.", False)
+                ' Falling to disconnected before the session ever connected is a failed attempt.
+                If _connectPending Then
+                    _connectPending = False
+                    RaiseStatus($"Remote Desktop could not connect to {_target}:{_port}.", RemoteDesktopConnectionStatus.Failed)
+                Else
+                    RaiseStatus("Disconnected.", RemoteDesktopConnectionStatus.Disconnected)
+                End If
         End Select
     End Sub
 
@@ -337,8 +352,8 @@ Public NotInheritable Class RemoteDesktopActiveXHost
         End Try
     End Function
 
-    Private Sub RaiseStatus(statusText As String, isConnected As Boolean)
-        RaiseEvent StatusChanged(Me, New RemoteDesktopStatusChangedEventArgs(statusText, isConnected))
+    Private Sub RaiseStatus(statusText As String, status As RemoteDesktopConnectionStatus)
+        RaiseEvent StatusChanged(Me, New RemoteDesktopStatusChangedEventArgs(statusText, status = RemoteDesktopConnectionStatus.Connected, status))
     End Sub
 
     ''' <summary>
@@ -485,6 +500,16 @@ Public NotInheritable Class RemoteDesktopActiveXHost
 End Class
 
 ''' <summary>
+''' The session states the host reports. Ready is the state before any connection attempt.
+''' </summary>
+Public Enum RemoteDesktopConnectionStatus
+    Ready
+    Connected
+    Disconnected
+    Failed
+End Enum
+
+''' <summary>
 ''' Provides data for Remote Desktop ActiveX status changes.
 ''' </summary>
 Public NotInheritable Class RemoteDesktopStatusChangedEventArgs
@@ -495,10 +520,12 @@ Public NotInheritable Class RemoteDesktopStatusChangedEventArgs
     ''' </summary>
     ''' <param name="statusText">Current status message.</param>
     ''' <param name="isConnected">Indicates whether the remote desktop session is connected.</param>
-    Public Sub New(statusText As String, isConnected As Boolean)
+    ''' <param name="status">The session state the status text describes.</param>
+    Public Sub New(statusText As String, isConnected As Boolean, Optional status As RemoteDesktopConnectionStatus = RemoteDesktopConnectionStatus.Ready)
         ' A null status text is stored as an empty string, so StatusText is never Nothing.
         _StatusText = If(statusText, String.Empty)
         _IsConnected = isConnected
+        _Status = status
     End Sub
 
     ''' <summary>
@@ -510,5 +537,19 @@ Public NotInheritable Class RemoteDesktopStatusChangedEventArgs
     ''' Gets a value indicating whether the remote desktop session is connected.
     ''' </summary>
     Public ReadOnly Property IsConnected As Boolean
+
+    ''' <summary>
+    ''' Gets the session state the status text describes.
+    ''' </summary>
+    Public ReadOnly Property Status As RemoteDesktopConnectionStatus
+
+    ''' <summary>
+    ''' Gets the status text, under the name the Device Window reads for a failure message.
+    ''' </summary>
+    Public ReadOnly Property Message As String
+        Get
+            Return StatusText
+        End Get
+    End Property
 End Class
 End Namespace

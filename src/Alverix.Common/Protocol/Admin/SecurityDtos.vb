@@ -163,6 +163,11 @@ Namespace Protocol.Admin
         Public Property Message As String
     End Class
 
+    ''' <summary>The tools the signed-in user sees, each with that user's own hidden, favourite and order.</summary>
+    Public Class ExternalToolListResponseDto
+        Public Property Tools As List(Of ExternalToolDto) = New List(Of ExternalToolDto)()
+    End Class
+
 #End Region
 
 #Region "Hardware support links"
@@ -245,6 +250,10 @@ Namespace Protocol.Admin
 
     Public Class LicenceAddRequestDto
         Public Property RawToken As String
+    End Class
+
+    Public Class LicenceRemoveRequestDto
+        Public Property LicenceId As String
     End Class
 
     Public Class LicenceMutationResponseDto

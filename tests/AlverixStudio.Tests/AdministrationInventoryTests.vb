@@ -1,0 +1,190 @@
+Imports System.Threading
+Imports Alverix.Protocol.Admin
+Imports Alverix.Studio.Services
+Imports F = Alverix.Studio.Tests.StandInServerFixture
+
+''' <summary>
+''' Estate-wide inventory and security posture through StudioAdminConnection against the
+''' stand-in server, computed from the seeded devices: LAB-PC-01 (Dell, Chrome 130 replaced by
+''' 131 on 10 January 2025, Acrobat removed on 5 January, one High and one Info finding) and
+''' FIN-PC-02 (LENOVO, 7-Zip 19.00 removed in November 2024, no posture data).
+''' </summary>
+<Collection("LocalAppData")>
+Public Class AdministrationInventoryTests
+    Implements IDisposable
+
+    Private Shared ReadOnly LabPc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d1")
+    Private Shared ReadOnly FinancePc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d2")
+
+    Private ReadOnly _fixture As New StandInServerFixture()
+    Private ReadOnly _connection As New StudioAdminConnection()
+    Private ReadOnly _none As CancellationToken = CancellationToken.None
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _connection.Dispose()
+        _fixture.Dispose()
+    End Sub
+
+    Private Async Function SignInAsync() As Task
+        Dim result = Await _fixture.SignInAsync(_connection, F.AdminUser, F.AdminPassword)
+        Assert.True(result.IsAuthenticated, result.Message)
+    End Function
+
+    Private Function SoftwareAsync(status As String, viewMode As String, Optional search As String = "") As Task(Of InventorySoftwareAggregateResponseDto)
+        Return _connection.GetInventorySoftwareAggregateAsync(New InventorySoftwareAggregateRequestDto With {.StatusFilter = status, .ViewMode = viewMode, .SearchText = search}, _none)
+    End Function
+
+    Private Shared Function At(text As String) As DateTimeOffset
+        Return DateTimeOffset.Parse(text, Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+#Region "Inventory"
+
+    <Fact>
+    Public Async Function SoftwareAggregateListsCurrentProductsWithTheirDevices() As Task
+        Await SignInAsync()
+        _fixture.Server.State.FindDevice(FinancePc).SoftwareInventory.Add(New DeviceSoftwareInventoryItemDto With {.Name = "Google Chrome", .Publisher = "Google LLC", .Version = "120.0.6099.110"})
+
+        Dim chrome = Assert.Single((Await SoftwareAsync("Current", "Products", "chrome")).Items)
+        Assert.Equal(2, chrome.Devices)
+        Assert.Equal(2, chrome.VersionCount)
+        Assert.Equal("Current", chrome.Status)
+
+        Dim devices = Await _connection.GetInventorySoftwareDevicesAsync(New InventorySoftwareDevicesRequestDto With {.Software = "Google Chrome", .Publisher = "Google LLC", .Version = "131.0.6778.265", .StatusFilter = "Current"}, _none)
+        Dim lab = Assert.Single(devices.Items)
+        Assert.Equal("LAB-PC-01", lab.Device)
+        Assert.Equal("Lab\Bench", lab.Group)
+    End Function
+
+    <Fact>
+    Public Async Function RemovedSoftwareAndReplacedVersionsKeepTheirHistory() As Task
+        Await SignInAsync()
+
+        Dim removed = (Await SoftwareAsync("Removed", "Products")).Items.Select(Function(i) i.Software).ToList()
+        Assert.Equal({"7-Zip 19.00 (x64)", "Adobe Acrobat Reader DC"}, removed)
+
+        Dim chromeVersions = (Await SoftwareAsync("All", "Product versions", "Google Chrome")).Items.OrderBy(Function(i) i.Version).ToList()
+        Assert.Equal({"130.0.6723.117", "131.0.6778.265"}, chromeVersions.Select(Function(i) i.Version))
+        Assert.Equal({"Removed", "Current"}, chromeVersions.Select(Function(i) i.Status))
+        Assert.Equal(At("2025-01-10T08:06:00Z"), chromeVersions(0).LastSeenUtc)
+    End Function
+
+    <Fact>
+    Public Async Function HardwareAggregateGroupsComponentsAndListsTheirDevices() As Task
+        Await SignInAsync()
+
+        Dim models = (Await _connection.GetInventoryHardwareAggregateAsync(New InventoryHardwareAggregateRequestDto With {.ComponentType = "Manufacturer/Model"}, _none)).Items
+        Assert.Equal({"Dell Inc.", "LENOVO"}, models.Select(Function(m) m.Component).OrderBy(Function(c) c))
+        Dim dell = models.Single(Function(m) m.Component = "Dell Inc.")
+        Assert.Equal("OptiPlex 7010", dell.Value1)
+
+        Dim devices = Await _connection.GetInventoryHardwareDevicesAsync(New InventoryHardwareDevicesRequestDto With {
+            .ComponentType = dell.ComponentType, .Component = dell.Component, .Manufacturer = dell.Manufacturer, .Model = dell.Model, .Value1 = dell.Value1, .Value2 = dell.Value2}, _none)
+        Assert.Equal(LabPc, Assert.Single(devices.Items).DeviceId)
+        Dim tpm = Assert.Single((Await _connection.GetInventoryHardwareAggregateAsync(New InventoryHardwareAggregateRequestDto With {.ComponentType = "TPM"}, _none)).Items)
+        Assert.Equal("Present, ready", tpm.Component)
+    End Function
+
+    <Fact>
+    Public Async Function InventoryChangesAreFilteredByRangeAreaAndType() As Task
+        Await SignInAsync()
+        Dim january As New InventoryChangesRequestDto With {.FromUtc = At("2025-01-01T00:00:00Z"), .ToUtc = At("2025-01-31T00:00:00Z"), .Area = "All", .ChangeType = "All"}
+
+        Dim all = (Await _connection.GetInventoryChangesAsync(january, _none)).Items
+        Assert.Equal({"Memory", "Google Chrome", "Adobe Acrobat Reader DC"}, all.Select(Function(c) c.Item))
+
+        january.Area = "Software"
+        january.ChangeType = "Changed"
+        Dim changed = Assert.Single((Await _connection.GetInventoryChangesAsync(january, _none)).Items)
+        Assert.Equal("130.0.6723.117", changed.Previous)
+        Assert.Equal("131.0.6778.265", changed.Current)
+    End Function
+
+    <Fact>
+    Public Async Function ExposureLookupFindsWhoHadAVersionDuringTheRange() As Task
+        Await SignInAsync()
+        Dim request As New InventoryExposureLookupRequestDto With {
+            .SoftwareContains = "chrome", .VersionText = "130.", .VersionMatchMode = "Starts with",
+            .FromUtc = At("2024-12-20T00:00:00Z"), .ToUtc = At("2024-12-31T00:00:00Z"), .IncludeCurrent = True, .IncludeRemoved = True}
+
+        Dim exposed = Assert.Single((Await _connection.LookupInventoryExposureAsync(request, _none)).Items)
+        Assert.Equal("LAB-PC-01", exposed.Device)
+        Assert.Equal("Removed", exposed.ExposureStatus)
+        Assert.Equal(At("2025-01-10T08:06:00Z"), exposed.ExposureEndUtc)
+
+        request.IncludeRemoved = False
+        Assert.Empty((Await _connection.LookupInventoryExposureAsync(request, _none)).Items)
+        request.IncludeRemoved = True
+        request.FromUtc = At("2025-01-11T00:00:00Z")
+        request.ToUtc = At("2025-01-20T00:00:00Z")
+        Assert.Empty((Await _connection.LookupInventoryExposureAsync(request, _none)).Items)
+    End Function
+
+    <Fact>
+    Public Async Function InventoryCsvExportHoldsTheRowsDeviceList() As Task
+        Await SignInAsync()
+
+        Dim export = Await _connection.ExportInventoryCsvAsync(New InventoryCsvExportRequestDto With {
+            .ExportKind = "software-devices",
+            .SoftwareDevicesRequest = New InventorySoftwareDevicesRequestDto With {.Software = "7-Zip 23.01 (x64)", .Publisher = "Igor Pavlov", .StatusFilter = "Current"}}, _none)
+
+        Assert.Equal(1, export.TotalRows)
+        Assert.EndsWith(".csv", export.FileName)
+        Dim lines = export.CsvText.Split(Environment.NewLine, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal("Device,Group,Version,InstallDate,Status,LastSeenUtc", lines(0))
+        Assert.StartsWith("LAB-PC-01,Lab\Bench,23.01,20240603,Current,", lines(1))
+    End Function
+
+#End Region
+
+#Region "Security posture"
+
+    <Fact>
+    Public Async Function PostureSummaryCountsDevicesAndFindings() As Task
+        Await SignInAsync()
+
+        Dim summary = Await _connection.GetSecurityPostureSummaryAsync(_none)
+
+        Assert.Equal(2, summary.TotalDevices)
+        Assert.Equal(1, summary.AtRiskDevices)
+        Assert.Equal(1, summary.UnknownDevices)
+        Assert.Equal(2, summary.ActiveFindingsTotal)
+        Assert.Equal(1, summary.HighFindings)
+    End Function
+
+    <Fact>
+    Public Async Function PostureSearchesFilterFindingsAndDevices() As Task
+        Await SignInAsync()
+
+        Dim high = Assert.Single((Await _connection.SearchSecurityPostureFindingsAsync(New SecurityPostureFindingsSearchRequestDto With {.Severity = "High", .Limit = 50}, _none)).Findings)
+        Assert.Equal("Public firewall profile is off", high.Title)
+        Assert.Equal(1, high.AffectedDeviceCount)
+
+        Dim known = (Await _connection.SearchSecurityPostureDevicesAsync(New SecurityPostureDevicesSearchRequestDto With {.Limit = 100}, _none)).Devices
+        Assert.Equal(LabPc, Assert.Single(known).DeviceId)
+        Assert.Equal("AtRisk", known(0).PostureStatus)
+        Dim unknown = (Await _connection.SearchSecurityPostureDevicesAsync(New SecurityPostureDevicesSearchRequestDto With {.Status = "Unknown", .IncludeUnknownDevices = True}, _none)).Devices
+        Assert.Equal(FinancePc, Assert.Single(unknown).DeviceId)
+        Assert.Empty((Await _connection.SearchSecurityPostureDevicesAsync(New SecurityPostureDevicesSearchRequestDto With {.Category = "Protection"}, _none)).Devices)
+    End Function
+
+    <Fact>
+    Public Async Function PostureDrilldownCoversCategoryFindingAndDevice() As Task
+        Await SignInAsync()
+
+        Dim category = Await _connection.GetSecurityPostureDrilldownAsync(New SecurityPostureDrilldownGetRequestDto With {.ContextKind = "Category", .Category = "Firewall"}, _none)
+        Assert.Equal("High", category.Severity)
+        Assert.Equal(LabPc, Assert.Single(category.Devices).DeviceId)
+
+        Dim finding = Await _connection.GetSecurityPostureDrilldownAsync(New SecurityPostureDrilldownGetRequestDto With {.ContextKind = "Finding", .FindingKey = Assert.Single(category.Findings).FindingKey}, _none)
+        Assert.Equal("Turn on the public firewall profile.", finding.Recommendation)
+        Assert.Equal("FirewallPublicEnabled = False", finding.SampleEvidence)
+
+        Dim device = Await _connection.GetSecurityPostureDrilldownAsync(New SecurityPostureDrilldownGetRequestDto With {.ContextKind = "Device", .DeviceId = LabPc}, _none)
+        Assert.Equal({"High", "Info"}, device.DeviceFindings.Select(Function(f) f.Severity))
+        Assert.Equal("LAB-PC-01", device.Title)
+    End Function
+
+#End Region
+
+End Class
