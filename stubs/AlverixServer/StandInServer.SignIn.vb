@@ -35,6 +35,7 @@ Partial Public NotInheritable Class StandInServer
         Register(Of AdminTwoFactorCurrentSetupBeginRequestDto)("Admin.Auth.TwoFactor.Current.Setup.Begin", AddressOf BeginCurrentSetup)
         Register(Of AdminTwoFactorCurrentSetupCompleteRequestDto)("Admin.Auth.TwoFactor.Current.Setup.Complete", AddressOf CompleteCurrentSetup)
         Register(Of AdminTwoFactorRecoveryCodesRegenerateRequestDto)("Admin.Auth.TwoFactor.Current.RecoveryCodes.Regenerate", AddressOf RegenerateRecoveryCodes)
+        Register(Of Object)("Admin.Auth.TwoFactor.Current.TrustedDevices.Revoke", AddressOf RevokeTrustedDevices)
     End Sub
 
 #Region "Password"
@@ -273,16 +274,27 @@ Partial Public NotInheritable Class StandInServer
     Private Function GetCurrentTwoFactorStatus(session As AdminSession, request As AdminTwoFactorStatusGetRequestDto) As AdminResponseEnvelope
         Dim user = session.User
         Dim now = DateTimeOffset.UtcNow
+        Dim trustedDevices = user.TrustedDevices.Where(Function(d) d.ExpiresUtc > now).Select(Function(d) New AdminTwoFactorTrustedDeviceDto()).ToList()
         Return Ok(New AdminTwoFactorStatusResponseDto With {
             .Success = True,
             .TwoFactorEnabled = user.TwoFactorEnabled,
             .EnrolledUtc = user.TwoFactorEnrolledUtc,
             .LastVerifiedUtc = user.TwoFactorLastVerifiedUtc,
             .RecoveryCodesRemaining = user.RecoveryCodeHashes.Count,
-            .TrustedDevices = user.TrustedDevices.Where(Function(d) d.ExpiresUtc > now).Select(Function(d) New AdminTwoFactorTrustedDeviceDto()).ToList(),
+            .TrustedDevices = trustedDevices,
             .CanEnable = Not user.TwoFactorEnabled,
-            .CanRegenerateRecoveryCodes = user.TwoFactorEnabled AndAlso State.Settings.TwoFactor.RecoveryCodesAllowed
+            .CanRegenerateRecoveryCodes = user.TwoFactorEnabled AndAlso State.Settings.TwoFactor.RecoveryCodesAllowed,
+            .CanRevokeTrustedDevices = trustedDevices.Count > 0
         })
+    End Function
+
+    ''' <summary>
+    ''' Forgets every device trusted for the signed-in user, so each asks for a second factor at
+    ''' its next sign-in; answers the two-factor status that follows.
+    ''' </summary>
+    Private Function RevokeTrustedDevices(session As AdminSession, request As Object) As AdminResponseEnvelope
+        session.User.TrustedDevices.Clear()
+        Return GetCurrentTwoFactorStatus(session, Nothing)
     End Function
 
     Private Function BeginCurrentSetup(session As AdminSession, request As AdminTwoFactorCurrentSetupBeginRequestDto) As AdminResponseEnvelope

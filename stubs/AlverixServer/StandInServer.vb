@@ -36,6 +36,7 @@ Partial Public NotInheritable Class StandInServer
         RegisterDevicesKinds()
         RegisterPackageKinds()
         RegisterAdministrationKinds()
+        RegisterDashboardKinds()
     End Sub
 
     ''' <summary>

@@ -7,7 +7,8 @@ Imports F = Alverix.Studio.Tests.StandInServerFixture
 ''' Estate-wide inventory and security posture through StudioAdminConnection against the
 ''' stand-in server, computed from the seeded devices: LAB-PC-01 (Dell, Chrome 130 replaced by
 ''' 131 on 10 January 2025, Acrobat removed on 5 January, one High and one Info finding) and
-''' FIN-PC-02 (LENOVO, 7-Zip 19.00 removed in November 2024, no posture data).
+''' FIN-PC-02 (LENOVO, 7-Zip 19.00 removed in November 2024, no posture data); localhost (HP,
+''' healthy posture) is there for Remote View.
 ''' </summary>
 <Collection("LocalAppData")>
 Public Class AdministrationInventoryTests
@@ -15,6 +16,7 @@ Public Class AdministrationInventoryTests
 
     Private Shared ReadOnly LabPc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d1")
     Private Shared ReadOnly FinancePc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d2")
+    Private Shared ReadOnly LocalhostPc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d5")
 
     Private ReadOnly _fixture As New StandInServerFixture()
     Private ReadOnly _connection As New StudioAdminConnection()
@@ -74,7 +76,7 @@ Public Class AdministrationInventoryTests
         Await SignInAsync()
 
         Dim models = (Await _connection.GetInventoryHardwareAggregateAsync(New InventoryHardwareAggregateRequestDto With {.ComponentType = "Manufacturer/Model"}, _none)).Items
-        Assert.Equal({"Dell Inc.", "LENOVO"}, models.Select(Function(m) m.Component).OrderBy(Function(c) c))
+        Assert.Equal({"Dell Inc.", "HP", "LENOVO"}, models.Select(Function(m) m.Component).OrderBy(Function(c) c))
         Dim dell = models.Single(Function(m) m.Component = "Dell Inc.")
         Assert.Equal("OptiPlex 7010", dell.Value1)
 
@@ -145,7 +147,7 @@ Public Class AdministrationInventoryTests
 
         Dim summary = Await _connection.GetSecurityPostureSummaryAsync(_none)
 
-        Assert.Equal(2, summary.TotalDevices)
+        Assert.Equal(3, summary.TotalDevices)
         Assert.Equal(1, summary.AtRiskDevices)
         Assert.Equal(1, summary.UnknownDevices)
         Assert.Equal(2, summary.ActiveFindingsTotal)
@@ -161,7 +163,7 @@ Public Class AdministrationInventoryTests
         Assert.Equal(1, high.AffectedDeviceCount)
 
         Dim known = (Await _connection.SearchSecurityPostureDevicesAsync(New SecurityPostureDevicesSearchRequestDto With {.Limit = 100}, _none)).Devices
-        Assert.Equal(LabPc, Assert.Single(known).DeviceId)
+        Assert.Equal({LabPc, LocalhostPc}, known.Select(Function(d) d.DeviceId))
         Assert.Equal("AtRisk", known(0).PostureStatus)
         Dim unknown = (Await _connection.SearchSecurityPostureDevicesAsync(New SecurityPostureDevicesSearchRequestDto With {.Status = "Unknown", .IncludeUnknownDevices = True}, _none)).Devices
         Assert.Equal(FinancePc, Assert.Single(unknown).DeviceId)

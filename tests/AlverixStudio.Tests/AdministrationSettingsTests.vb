@@ -165,9 +165,9 @@ Public Class AdministrationSettingsTests
 
         Dim summary = Await _connection.GetLicenceSummaryAsync(_none)
         Assert.Equal(0, summary.TotalAllowance)
-        Assert.Equal(2, summary.ApprovedActiveDeviceCount)
+        Assert.Equal(3, summary.ApprovedActiveDeviceCount)
         Assert.Equal("RestrictedOverLimit", summary.ComplianceState)
-        Assert.Equal(2, summary.OverLimitBy)
+        Assert.Equal(3, summary.OverLimitBy)
 
         Dim added = Await _connection.AddLicenceAsync("ALVX-ANY-TOKEN", _none)
         Assert.False(added.Success)
@@ -181,12 +181,12 @@ Public Class AdministrationSettingsTests
     Public Async Function ComplianceFollowsApprovedDevicesAgainstCapacity() As Task
         Await SignInAsync()
 
-        _fixture.Server.State.SetLicensedCapacityForTest(2)
+        _fixture.Server.State.SetLicensedCapacityForTest(3)
         Dim atCapacity = Await _connection.GetLicenceSummaryAsync(_none)
         Assert.Equal("Compliant", atCapacity.ComplianceState)
         Assert.Equal(0, atCapacity.RemainingCapacity)
 
-        _fixture.Server.State.SetLicensedCapacityForTest(1)
+        _fixture.Server.State.SetLicensedCapacityForTest(2)
         Dim over = Await _connection.GetLicenceSummaryAsync(_none)
         Assert.Equal("RestrictedOverLimit", over.ComplianceState)
         Assert.Equal(1, over.OverLimitBy)

@@ -63,7 +63,7 @@ Public Class DeviceJobTests
 
         Dim list = Await _connection.GetDeviceListAsync(_none)
 
-        Assert.Equal(4, list.ReturnedCount)
+        Assert.Equal(5, list.ReturnedCount)
         Dim lab = list.Devices.Single(Function(d) d.DeviceId = LabPc)
         Assert.Equal({"Bench"}, lab.DirectGroups)
         Assert.Equal(2, lab.EffectiveGroupIds.Count)
