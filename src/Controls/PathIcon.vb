@@ -1,8 +1,3 @@
-Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Input
-Imports System.Windows.Media
-
 Namespace Controls
 ''' <summary>
 ''' Draws a path geometry scaled into its box, filled with Background, or with Hover while the

@@ -1,5 +1,3 @@
-Imports System.Windows.Media
-
 Namespace Models
     ''' <summary>
     ''' Shared icon geometries for PathIcon; the folder picker's tree expander shows the chevrons.

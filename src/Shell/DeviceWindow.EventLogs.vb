@@ -1,5 +1,3 @@
-Imports System.Windows
-Imports System.Windows.Controls
 Imports Alverix.Protocol.Admin
 
 Namespace Shell

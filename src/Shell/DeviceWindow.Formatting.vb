@@ -1,8 +1,6 @@
 Imports System.Globalization
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Windows
-Imports System.Windows.Media
 Imports Alverix.Protocol.Admin
 
 Namespace Shell

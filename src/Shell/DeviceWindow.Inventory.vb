@@ -1,4 +1,3 @@
-Imports System.Windows
 Imports Alverix.Protocol.Admin
 Imports Alverix.Studio.Services
 

@@ -1,6 +1,3 @@
-Imports System.Windows
-Imports System.Windows.Input
-
 Namespace Shell
 Partial Public Class DeviceWindow
     Inherits Window

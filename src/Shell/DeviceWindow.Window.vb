@@ -1,4 +1,3 @@
-Imports System.Windows
 Imports Alverix.Studio.Services
 
 Namespace Shell

@@ -1,8 +1,6 @@
 Imports System.Collections.ObjectModel
 Imports System.ComponentModel
 Imports System.Globalization
-Imports System.Windows
-Imports System.Windows.Controls
 Imports System.Windows.Interop
 Imports System.Windows.Threading
 Imports Alverix.Protocol.Admin

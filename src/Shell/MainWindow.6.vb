@@ -113,7 +113,7 @@ Partial Public Class MainWindow
         ' The reason is requested only after confirmation. Cancelling it sends nothing.
         Dim reasonResult = Await StudioReasonPromptService.EnsureReasonAsync(Me, _adminConnection, "security.user.delete", "Delete User", user.Username, _connectionCancellation.Token)
         If reasonResult.Cancelled Then Return
-        Await RunSecurityMutationAsync("Delete User", Function() _adminConnection.DeleteSecurityUserAsync(user.Username, _connectionCancellation.Token))
+        Await RunSecurityMutationAsync("Delete User", Function() _adminConnection.DeleteSecurityUserAsync(user.Username, _connectionCancellation.Token, reasonResult.Reason))
     End Sub
 
 #End Region

@@ -1,6 +1,5 @@
 Imports System.Collections.Concurrent
 Imports System.Threading
-Imports System.Windows
 Imports Alverix.Protocol.Admin
 Imports Alverix.Studio.Models
 Imports Alverix.Studio.Services

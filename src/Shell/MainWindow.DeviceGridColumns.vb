@@ -1,7 +1,3 @@
-Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Data
-Imports System.Windows.Media
 Imports Alverix.Studio.Services
 
 Namespace Shell

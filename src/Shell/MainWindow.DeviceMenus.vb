@@ -1,4 +1,3 @@
-Imports System.Windows
 Imports Alverix.Protocol.Admin
 Imports Alverix.Studio.Models
 Imports Alverix.Studio.Services

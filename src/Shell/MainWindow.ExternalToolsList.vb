@@ -1,4 +1,3 @@
-Imports System.Windows
 Imports Alverix.Protocol.Admin
 
 Namespace Shell

@@ -2,7 +2,6 @@ Imports System.Net
 Imports System.Net.NetworkInformation
 Imports System.Net.Sockets
 Imports System.Threading
-Imports System.Windows
 Imports Alverix.Studio.Models
 
 Namespace Shell

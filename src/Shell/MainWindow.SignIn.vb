@@ -1,5 +1,4 @@
 Imports System.Threading
-Imports System.Windows
 Imports Alverix.Protocol.Admin
 Imports Alverix.Studio.Dialogs
 Imports Alverix.Studio.Services

@@ -1,5 +1,3 @@
-Imports System.Windows
-Imports System.Windows.Controls
 Imports System.Windows.Interop
 Imports Screen = System.Windows.Forms.Screen
 

@@ -1,6 +1,4 @@
 Imports System.Threading
-Imports System.Windows
-Imports System.Windows.Controls
 Imports System.Windows.Interop
 Imports Alverix.Protocol.Admin
 Imports Alverix.Studio.Services

@@ -1,6 +1,3 @@
-Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Media
 Imports Alverix.Studio.Services
 Imports Microsoft.Win32
 

@@ -18,6 +18,8 @@ Partial Public NotInheritable Class StandInServer
 
     Private ReadOnly _consoleCommands As New List(Of ConsoleCommand)()
 
+    Private Const CachedFileSendSyntax As String = "file.send /cache <payloadId|fileName> to <deviceId|machineName> [""<destination path>""] [/overwrite] [/reason ""text""]"
+
     Private Sub RegisterConsoleKinds()
         AddConsoleCommand("help", "Lists the Server console commands.", "help", {}, AddressOf ConsoleHelp)
         AddConsoleCommand("device.rename", "Renames a device's computer, optionally rebooting it.", "device.rename <deviceId> <newName> [/reboot] [/force] [/reason ""text""]", {"devices.rename"}, AddressOf ConsoleRenameDevice)
@@ -31,6 +33,7 @@ Partial Public NotInheritable Class StandInServer
                                   Function(session, args, switches, output) ConsoleWindowsUpdate(scopeName, actionName, args, output))
             Next
         Next
+        AddConsoleCommand("file.send", "Sends a file of the Server's file cache to a device.", CachedFileSendSyntax, {"packages.publish"}, AddressOf ConsoleSendCachedFile)
         Dim consolePermissions = {"server.console", "studio.module.console"}
         Register(Of ConsoleExecuteRequestDto)("Console.Execute", AddressOf ExecuteConsoleCommand, consolePermissions)
         Register(Of ConsoleIntellisenseGetRequestDto)("Console.Intellisense.Get", AddressOf GetConsoleIntellisense, consolePermissions)
@@ -46,7 +49,9 @@ Partial Public NotInheritable Class StandInServer
 
     ''' <summary>
     ''' Runs one command line. Exit code 0 means it succeeded; an unknown command, a missing
-    ''' permission or a failure writes an error line and exits with 1.
+    ''' permission, a reason the audit-reason policy refuses or a failure writes an error line and
+    ''' exits with 1. A command that succeeded, help aside, is audited against the devices its
+    ''' arguments name.
     ''' </summary>
     Private Function ExecuteConsoleCommand(session As AdminSession, request As ConsoleExecuteRequestDto) As AdminResponseEnvelope
         Dim arguments As New List(Of String)()
@@ -64,13 +69,21 @@ Partial Public NotInheritable Class StandInServer
             End If
         Next
         Dim command = _consoleCommands.FirstOrDefault(Function(c) String.Equals(c.Name, tokens(0), StringComparison.OrdinalIgnoreCase))
+        Dim reason = switches.GetValueOrDefault("reason")
+        Dim refusal = If(command Is Nothing, Nothing, State.GetReasonRefusal(command.Name, reason))
         Dim succeeded As Boolean
         If command Is Nothing Then
             WriteConsoleLine(output, $"Unknown command '{tokens(0)}'. Type help for the list of commands.", "Red")
         ElseIf command.Permissions.Length > 0 AndAlso Not State.HasAnyPermission(session.User, command.Permissions) Then
             WriteConsoleLine(output, $"{command.Name} needs the permission {String.Join(" or ", command.Permissions)}.", "Red")
+        ElseIf refusal IsNot Nothing Then
+            WriteConsoleLine(output, refusal, "Red")
         Else
             succeeded = command.Run(session, arguments, switches, output)
+        End If
+        If succeeded AndAlso command.Name <> "help" Then
+            AuditMutation(session, command.Name, "Console", DevicesNamedIn(arguments), String.Join(" ", arguments), String.Empty,
+                          String.Join(Environment.NewLine, output.Lines.SelectMany(Function(l) l.Segments).Select(Function(segment) segment.Text)), reason)
         End If
         Return Ok(New ConsoleExecuteResponseDto With {.Output = output, .ExitCode = If(succeeded, 0, 1), .StatusMessage = If(succeeded, "Command completed.", "Command failed.")})
     End Function
@@ -152,6 +165,33 @@ Partial Public NotInheritable Class StandInServer
             WriteConsoleLine(output, $"{device.MachineName}: {task.ResultSummary}", If(task.IsFailed, "Red", Nothing))
         Next
         Return True
+    End Function
+
+    ''' <summary>
+    ''' Sends a file of the file cache, named by payload id or by original file name (the latest
+    ''' upload of that name), as FileTransfer.SendFromPayload does.
+    ''' </summary>
+    Private Function ConsoleSendCachedFile(session As AdminSession, arguments As List(Of String), switches As Dictionary(Of String, String), output As ConsoleOutputDto) As Boolean
+        If Not switches.ContainsKey("cache") OrElse arguments.Count < 3 OrElse arguments.Count > 4 OrElse Not String.Equals(arguments(1), "to", StringComparison.OrdinalIgnoreCase) Then
+            WriteConsoleLine(output, $"File send failed: usage is {CachedFileSendSyntax}.", "Red")
+            Return False
+        End If
+        Dim payloadId As Guid
+        Dim payload = If(Guid.TryParse(arguments(0), payloadId), State.FindPayload(payloadId), State.Payloads.LastOrDefault(Function(p) ServerState.SameText(p.OriginalFileName, arguments(0))))
+        If payload Is Nothing Then
+            WriteConsoleLine(output, $"File send failed: the file cache holds no file with the id or name {arguments(0)}.", "Red")
+            Return False
+        End If
+        Dim sent = SendCachedFile(New FileSendFromPayloadRequestDto With {
+            .PayloadId = payload.PayloadId,
+            .Target = arguments(2),
+            .DestinationPath = If(arguments.Count = 4, arguments(3), String.Empty),
+            .Overwrite = switches.ContainsKey("overwrite"),
+            .ServerUploadCacheReused = True,
+            .Reason = switches.GetValueOrDefault("reason")
+        })
+        WriteConsoleLine(output, sent.Message, If(sent.Success, Nothing, "Red"))
+        Return sent.Success
     End Function
 
     ''' <summary>

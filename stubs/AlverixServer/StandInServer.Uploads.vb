@@ -120,21 +120,26 @@ Partial Public NotInheritable Class StandInServer
         Return Ok(New FileCacheDeleteResponseDto With {.DeletedCount = deleted, .StatusMessage = $"Deleted {deleted} of {ids.Count} cached file(s)."})
     End Function
 
+    Private Function SendFileFromPayload(session As AdminSession, request As FileSendFromPayloadRequestDto) As AdminResponseEnvelope
+        Return Ok(SendCachedFile(request))
+    End Function
+
     ''' <summary>
     ''' Sends a cached file to one approved device, named by id or machine name, as a "Send File"
-    ''' task. Destinations that are never valid are refused here too; whether full paths are
-    ''' allowed is the Studio's check, made from the server settings before it uploads.
+    ''' task; the Server console's file.send /cache comes this way as well. Destinations that are
+    ''' never valid are refused here too; whether full paths are allowed is the Studio's check,
+    ''' made from the server settings before it uploads.
     ''' </summary>
-    Private Function SendFileFromPayload(session As AdminSession, request As FileSendFromPayloadRequestDto) As AdminResponseEnvelope
+    Private Function SendCachedFile(request As FileSendFromPayloadRequestDto) As FileSendFromPayloadResponseDto
         Dim payload = State.FindPayload(If(request?.PayloadId, Guid.Empty))
-        If payload Is Nothing Then Return Ok(New FileSendFromPayloadResponseDto With {.Message = "The uploaded file was not found on the Server. Upload it again."})
+        If payload Is Nothing Then Return New FileSendFromPayloadResponseDto With {.Message = "The uploaded file was not found on the Server. Upload it again."}
         Dim targetId As Guid
         Dim isId = Guid.TryParse(request.Target, targetId)
         Dim device = State.ApprovedDevices().FirstOrDefault(Function(d) If(isId, d.DeviceId = targetId, ServerState.SameText(d.MachineName, request.Target)))
-        If device Is Nothing Then Return Ok(New FileSendFromPayloadResponseDto With {.Message = $"No approved device is named {request.Target}."})
+        If device Is Nothing Then Return New FileSendFromPayloadResponseDto With {.Message = $"No approved device is named {request.Target}."}
         Dim destinationError As String = Nothing
         If Not FileTransferDestinationValidator.ValidateDestination(request.DestinationPath, destinationError, allowFullPath:=True) Then
-            Return Ok(New FileSendFromPayloadResponseDto With {.Message = destinationError})
+            Return New FileSendFromPayloadResponseDto With {.Message = destinationError}
         End If
 
         Dim size = payload.Bytes.LongLength
@@ -144,7 +149,7 @@ Partial Public NotInheritable Class StandInServer
         task.BytesTotal = size
         task.BytesDone = If(task.IsFailed, 0, sendBytes)
         ServerState.TouchPayload(payload, $"Sent to {device.MachineName}")
-        Return Ok(New FileSendFromPayloadResponseDto With {
+        Return New FileSendFromPayloadResponseDto With {
             .Success = Not task.IsFailed,
             .Message = $"Transfer {task.TaskId} of {payload.OriginalFileName} to {device.MachineName}: {task.ResultSummary}",
             .PayloadId = payload.PayloadId,
@@ -154,7 +159,7 @@ Partial Public NotInheritable Class StandInServer
             .SourceFileName = payload.OriginalFileName,
             .DestinationPath = If(request.DestinationPath, String.Empty),
             .Overwrite = request.Overwrite
-        })
+        }
     End Function
 
     Private Shared Function UploadNotFound() As AdminResponseEnvelope

@@ -130,12 +130,13 @@ Partial Public NotInheritable Class StandInServer
 
     ''' <summary>
     ''' A kind for signed-in users holding one of the permissions (none listed: any signed-in
-    ''' user). The payload is read into TRequest before the handler runs.
+    ''' user). The payload is read into TRequest before the handler runs, through
+    ''' <see cref="RunAudited"/>, which audits the kinds that change something.
     ''' </summary>
     Private Sub Register(Of TRequest)(kind As String, handler As Func(Of AdminSession, TRequest, AdminResponseEnvelope), ParamArray permissions As String())
         _kinds(kind) = New KindRegistration With {
             .Permissions = permissions,
-            .Handler = Function(session, json) handler(session, JsonProtocolSerializer.DeserializeObject(Of TRequest)(json))
+            .Handler = Function(session, json) RunAudited(kind, session, JsonProtocolSerializer.DeserializeObject(Of TRequest)(json), handler)
         }
     End Sub
 

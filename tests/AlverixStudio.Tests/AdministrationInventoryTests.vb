@@ -1,7 +1,4 @@
-Imports System.Threading
 Imports Alverix.Protocol.Admin
-Imports Alverix.Studio.Services
-Imports F = Alverix.Studio.Tests.StandInServerFixture
 
 ''' <summary>
 ''' Estate-wide inventory and security posture through StudioAdminConnection against the
@@ -12,25 +9,7 @@ Imports F = Alverix.Studio.Tests.StandInServerFixture
 ''' </summary>
 <Collection("LocalAppData")>
 Public Class AdministrationInventoryTests
-    Implements IDisposable
-
-    Private Shared ReadOnly LabPc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d1")
-    Private Shared ReadOnly FinancePc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d2")
-    Private Shared ReadOnly LocalhostPc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d5")
-
-    Private ReadOnly _fixture As New StandInServerFixture()
-    Private ReadOnly _connection As New StudioAdminConnection()
-    Private ReadOnly _none As CancellationToken = CancellationToken.None
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _connection.Dispose()
-        _fixture.Dispose()
-    End Sub
-
-    Private Async Function SignInAsync() As Task
-        Dim result = Await _fixture.SignInAsync(_connection, F.AdminUser, F.AdminPassword)
-        Assert.True(result.IsAuthenticated, result.Message)
-    End Function
+    Inherits StandInServerTestBase
 
     Private Function SoftwareAsync(status As String, viewMode As String, Optional search As String = "") As Task(Of InventorySoftwareAggregateResponseDto)
         Return _connection.GetInventorySoftwareAggregateAsync(New InventorySoftwareAggregateRequestDto With {.StatusFilter = status, .ViewMode = viewMode, .SearchText = search}, _none)

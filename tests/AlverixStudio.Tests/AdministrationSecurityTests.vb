@@ -1,4 +1,3 @@
-Imports System.Threading
 Imports Alverix.Protocol.Admin
 Imports Alverix.Studio.Services
 Imports F = Alverix.Studio.Tests.StandInServerFixture
@@ -9,25 +8,20 @@ Imports F = Alverix.Studio.Tests.StandInServerFixture
 ''' </summary>
 <Collection("LocalAppData")>
 Public Class AdministrationSecurityTests
-    Implements IDisposable
+    Inherits StandInServerTestBase
 
     Private Const NewUser As String = "auditor"
     Private Const NewPassword As String = "Quarterly-Review-7"
 
-    Private ReadOnly _fixture As New StandInServerFixture()
-    Private ReadOnly _connection As New StudioAdminConnection()
     Private ReadOnly _other As New StudioAdminConnection()
-    Private ReadOnly _none As CancellationToken = CancellationToken.None
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         _other.Dispose()
-        _connection.Dispose()
-        _fixture.Dispose()
+        MyBase.Dispose()
     End Sub
 
-    Private Async Function SignInAsAdminAsync() As Task
-        Dim result = Await _fixture.SignInAsync(_connection, F.AdminUser, F.AdminPassword)
-        Assert.True(result.IsAuthenticated, result.Message)
+    Private Function SignInAsAdminAsync() As Task
+        Return SignInAsync()
     End Function
 
     Private Async Function FindUserAsync(username As String) As Task(Of SecurityUserDto)

@@ -1,4 +1,3 @@
-Imports System.Threading
 Imports Alverix.Protocol.Admin
 Imports Alverix.Studio.Services
 Imports F = Alverix.Studio.Tests.StandInServerFixture
@@ -9,24 +8,7 @@ Imports F = Alverix.Studio.Tests.StandInServerFixture
 ''' </summary>
 <Collection("LocalAppData")>
 Public Class AdministrationSettingsTests
-    Implements IDisposable
-
-    Private Shared ReadOnly LabPc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d1")      ' Dell, serial 7XK2P93
-    Private Shared ReadOnly FinancePc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d2")  ' LENOVO
-
-    Private ReadOnly _fixture As New StandInServerFixture()
-    Private ReadOnly _connection As New StudioAdminConnection()
-    Private ReadOnly _none As CancellationToken = CancellationToken.None
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _connection.Dispose()
-        _fixture.Dispose()
-    End Sub
-
-    Private Async Function SignInAsync(Optional username As String = F.AdminUser, Optional password As String = F.AdminPassword) As Task
-        Dim result = Await _fixture.SignInAsync(_connection, username, password)
-        Assert.True(result.IsAuthenticated, result.Message)
-    End Function
+    Inherits StandInServerTestBase
 
     Private Function SetSettingAsync(key As String, value As String, Optional reason As String = "") As Task(Of ServerSettingsUpdateResponseDto)
         Return _connection.UpdateServerSettingsAsync({New ServerSettingsUpdateItemDto With {.Key = key, .Value = value}}, _none, reason)

@@ -1,5 +1,3 @@
-Imports System.Threading
-Imports Alverix.Studio.Services
 Imports F = Alverix.Studio.Tests.StandInServerFixture
 
 ''' <summary>
@@ -8,16 +6,7 @@ Imports F = Alverix.Studio.Tests.StandInServerFixture
 ''' </summary>
 <Collection("LocalAppData")>
 Public Class DashboardAndTwoFactorDeviceTests
-    Implements IDisposable
-
-    Private ReadOnly _fixture As New StandInServerFixture()
-    Private ReadOnly _connection As New StudioAdminConnection()
-    Private ReadOnly _none As CancellationToken = CancellationToken.None
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _connection.Dispose()
-        _fixture.Dispose()
-    End Sub
+    Inherits StandInServerTestBase
 
     ''' <summary>
     ''' The seed holds three approved devices (LAB-PC-01 and localhost online, FIN-PC-02 offline),
@@ -26,9 +15,8 @@ Public Class DashboardAndTwoFactorDeviceTests
     ''' </summary>
     <Fact>
     Public Async Function DashboardCountsTheServerState() As Task
-        Dim signedIn = Await _fixture.SignInAsync(_connection, F.AdminUser, F.AdminPassword)
-        Assert.True(signedIn.IsAuthenticated, signedIn.Message)
-        Await _connection.LockDevicesAsync({DeviceJobTests.LabPc, DeviceJobTests.FinancePc}, _none)
+        Await SignInAsync()
+        Await _connection.LockDevicesAsync({LabPc, FinancePc}, _none)
 
         Dim summary = Await _connection.GetDashboardSummaryAsync(_none)
 

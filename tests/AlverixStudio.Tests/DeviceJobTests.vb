@@ -1,7 +1,6 @@
 Imports System.Net.Security
 Imports System.Net.Sockets
 Imports System.Security.Cryptography.X509Certificates
-Imports System.Threading
 Imports Alverix.Common
 Imports Alverix.Protocol
 Imports Alverix.Protocol.Admin
@@ -15,27 +14,7 @@ Imports F = Alverix.Studio.Tests.StandInServerFixture
 ''' </summary>
 <Collection("LocalAppData")>
 Public Class DeviceJobTests
-    Implements IDisposable
-
-    ' Devices of stubs/AlverixServer/seed.json.
-    Friend Shared ReadOnly LabPc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d1")      ' approved, online
-    Friend Shared ReadOnly FinancePc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d2")  ' approved, offline
-    Friend Shared ReadOnly RebuiltPc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d3")  ' pending, rebuild of FinancePc
-    Friend Shared ReadOnly KioskPc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d4")    ' pending
-
-    Private ReadOnly _fixture As New StandInServerFixture()
-    Private ReadOnly _connection As New StudioAdminConnection()
-    Private ReadOnly _none As CancellationToken = CancellationToken.None
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _connection.Dispose()
-        _fixture.Dispose()
-    End Sub
-
-    Private Async Function SignInAsync(Optional username As String = F.AdminUser, Optional password As String = F.AdminPassword) As Task
-        Dim result = Await _fixture.SignInAsync(_connection, username, password)
-        Assert.True(result.IsAuthenticated, result.Message)
-    End Function
+    Inherits StandInServerTestBase
 
     Private Async Function FindListedAsync(deviceId As Guid) As Task(Of DeviceSummaryDto)
         Return (Await _connection.GetDeviceListAsync(_none)).Devices.FirstOrDefault(Function(d) d.DeviceId = deviceId)

@@ -1,9 +1,5 @@
-Imports System.Threading
 Imports Alverix.Protocol
 Imports Alverix.Protocol.Admin
-Imports Alverix.Studio.Services
-Imports D = Alverix.Studio.Tests.DeviceJobTests
-Imports F = Alverix.Studio.Tests.StandInServerFixture
 
 ''' <summary>
 ''' Groups, watched devices and users, notifications and monitors through StudioAdminConnection
@@ -11,27 +7,13 @@ Imports F = Alverix.Studio.Tests.StandInServerFixture
 ''' </summary>
 <Collection("LocalAppData")>
 Public Class GroupMonitorJobTests
-    Implements IDisposable
+    Inherits StandInServerTestBase
 
     ' Seeded in stubs/AlverixServer/seed.json.
     Private Shared ReadOnly LabGroup As New Guid("1a0c6b2e-4f5d-4a8b-9c01-000000000a01")
     Private Shared ReadOnly BenchGroup As New Guid("1a0c6b2e-4f5d-4a8b-9c01-000000000a02")
     Private Shared ReadOnly GatewayMonitor As New Guid("5b2d7c40-1e99-4f3a-a000-0000000000b1")
     Private Shared ReadOnly FileServerMonitor As New Guid("5b2d7c40-1e99-4f3a-a000-0000000000b2")
-
-    Private ReadOnly _fixture As New StandInServerFixture()
-    Private ReadOnly _connection As New StudioAdminConnection()
-    Private ReadOnly _none As CancellationToken = CancellationToken.None
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _connection.Dispose()
-        _fixture.Dispose()
-    End Sub
-
-    Private Async Function SignInAsync() As Task
-        Dim result = Await _fixture.SignInAsync(_connection, F.AdminUser, F.AdminPassword)
-        Assert.True(result.IsAuthenticated, result.Message)
-    End Function
 
     Private Async Function FindGroupAsync(groupId As Guid) As Task(Of GroupSummaryDto)
         Return (Await _connection.GetGroupListAsync(_none)).Groups.FirstOrDefault(Function(g) g.GroupId = groupId)
@@ -42,7 +24,7 @@ Public Class GroupMonitorJobTests
         Await SignInAsync()
 
         Dim created = (Await _connection.CreateGroupAsync("Kiosks", _none, LabGroup)).Group
-        Await _connection.AddDevicesToGroupAsync(created.GroupId, {D.LabPc}, _none)
+        Await _connection.AddDevicesToGroupAsync(created.GroupId, {LabPc}, _none)
         Assert.Equal(("Lab\Kiosks", 1), (created.FullPath, (Await FindGroupAsync(created.GroupId)).MemberCount))
         Assert.Equal(1, (Await _connection.GetGroupDetailsAsync(LabGroup, _none)).EffectiveDeviceCount)
         Await Assert.ThrowsAsync(Of InvalidOperationException)(Function() _connection.CreateGroupAsync("kiosks", _none, LabGroup))
@@ -52,10 +34,10 @@ Public Class GroupMonitorJobTests
         Assert.Equal("Lobby", (Await FindGroupAsync(created.GroupId)).FullPath)
         Await Assert.ThrowsAsync(Of InvalidOperationException)(Function() _connection.MoveGroupAsync(LabGroup, BenchGroup, _none))
 
-        Await _connection.RemoveDevicesFromGroupAsync(BenchGroup, {D.LabPc}, _none)
+        Await _connection.RemoveDevicesFromGroupAsync(BenchGroup, {LabPc}, _none)
         Await _connection.DeleteGroupAsync(created.GroupId, _none)
         Assert.Null(Await FindGroupAsync(created.GroupId))
-        Assert.Empty((Await _connection.GetDeviceAsync(D.LabPc, _none)).Device.DirectGroups)
+        Assert.Empty((Await _connection.GetDeviceAsync(LabPc, _none)).Device.DirectGroups)
     End Function
 
     <Fact>
@@ -65,7 +47,7 @@ Public Class GroupMonitorJobTests
         Await _connection.UpdateGroupRdpPortOverrideAsync(LabGroup, 3391, _none)
         Await _connection.UpdateGroupAgentPolicyOverrideAsync(BenchGroup, New Alverix.Common.AgentPolicyOverride With {.AllowRemoteView = False}, _none)
 
-        Dim device = (Await _connection.GetDeviceAsync(D.LabPc, _none)).Device
+        Dim device = (Await _connection.GetDeviceAsync(LabPc, _none)).Device
         Assert.Equal((3391, "Lab"), (device.EffectiveRdpPort, device.EffectiveRdpPortSourceDisplayName))
         Assert.Equal((False, "Bench"), (device.EffectiveAgentPolicy.AllowRemoteView, device.EffectiveAgentPolicySourceDisplayName))
         Dim posture = Await _connection.GetGroupSecurityPostureSummaryAsync(LabGroup, _none)
@@ -81,17 +63,17 @@ Public Class GroupMonitorJobTests
                 If e.EventName = "NotificationCreated" Then notified.TrySetResult(JsonProtocolSerializer.DeserializeObject(Of NotificationCreatedAdminEventDto)(e.PayloadJson))
             End Sub
 
-        Await _connection.AddDevicesToWatchedAsync({D.FinancePc}, _none)
+        Await _connection.AddDevicesToWatchedAsync({FinancePc}, _none)
         Assert.Equal(1, (Await _connection.GetGroupListAsync(_none)).Groups.Single(Function(g) g.SystemViewKey = "Watched").MemberCount)
-        Await _connection.WakeDevicesAsync({D.FinancePc}, _none)
+        Await _connection.WakeDevicesAsync({FinancePc}, _none)
         Assert.Contains("FIN-PC-02", (Await notified.Task.WaitAsync(TimeSpan.FromSeconds(5))).Notification.Message)
 
         Await _connection.AddWatchedUserAsync("CONTOSO\bob", "Bob", _none)
         Await _connection.RemoveWatchedUserAsync("contoso\ALICE", _none)
         Dim users = (Await _connection.GetWatchedUsersAsync(_none)).Users
         Assert.Equal({"CONTOSO\bob"}, users.Select(Function(u) u.UserKey))
-        Await _connection.RemoveDevicesFromWatchedAsync({D.FinancePc}, _none)
-        Assert.False((Await _connection.GetDeviceListAsync(_none)).Devices.Single(Function(device) device.DeviceId = D.FinancePc).IsWatched)
+        Await _connection.RemoveDevicesFromWatchedAsync({FinancePc}, _none)
+        Assert.False((Await _connection.GetDeviceListAsync(_none)).Devices.Single(Function(device) device.DeviceId = FinancePc).IsWatched)
     End Function
 
     <Fact>

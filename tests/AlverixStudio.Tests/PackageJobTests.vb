@@ -13,27 +13,19 @@ Imports F = Alverix.Studio.Tests.StandInServerFixture
 ''' </summary>
 <Collection("LocalAppData")>
 Public Class PackageJobTests
-    Implements IDisposable
+    Inherits StandInServerTestBase
 
     ' The approved product of stubs/AlverixServer/seed.json.
     Private Const SeededProduct As String = "Contoso Agent Tools"
     Private Const SeededApprovedVersion As String = "2.1.0"
 
-    Private ReadOnly _fixture As New StandInServerFixture()
-    Private ReadOnly _connection As New StudioAdminConnection()
     Private ReadOnly _uploads As New StudioUploadService(_connection)
     Private ReadOnly _folder As String = Directory.CreateTempSubdirectory("alverix-packages-").FullName
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _connection.Dispose()
-        _fixture.Dispose()
+    Public Overrides Sub Dispose()
+        MyBase.Dispose()
         Directory.Delete(_folder, recursive:=True)
     End Sub
-
-    Private Async Function SignInAsync(Optional username As String = F.AdminUser, Optional password As String = F.AdminPassword) As Task
-        Dim result = Await _fixture.SignInAsync(_connection, username, password)
-        Assert.True(result.IsAuthenticated, result.Message)
-    End Function
 
     Private Function WriteFile(name As String, text As String) As String
         Dim path = IO.Path.Combine(_folder, name)

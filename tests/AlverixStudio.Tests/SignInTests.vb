@@ -12,15 +12,7 @@ Imports F = Alverix.Studio.Tests.StandInServerFixture
 ''' </summary>
 <Collection("LocalAppData")>
 Public Class SignInTests
-    Implements IDisposable
-
-    Private ReadOnly _fixture As New StandInServerFixture()
-    Private ReadOnly _connection As New StudioAdminConnection()
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _connection.Dispose()
-        _fixture.Dispose()
-    End Sub
+    Inherits StandInServerTestBase
 
     <Fact>
     Public Async Function SignInWithTheRightPasswordBringsStatusAndPermissions() As Task
