@@ -36,8 +36,10 @@ Partial Public Class DeviceWindow
                 e.Handled = True
                 ShowRemoteConsoleHistoryNext()
             Case Key.Back, Key.Left
-                ' The caret may not step back into the prompt.
-                If RemoteConsoleOutputBox.SelectionLength = 0 AndAlso RemoteConsoleOutputBox.CaretIndex <= _remoteConsoleInputStartIndex Then
+                ' The caret may not step back into the prompt, and Backspace may not delete a
+                ' selection that reaches into the output.
+                If (RemoteConsoleOutputBox.SelectionLength = 0 AndAlso RemoteConsoleOutputBox.CaretIndex <= _remoteConsoleInputStartIndex) OrElse
+                   (e.Key = Key.Back AndAlso RemoteConsoleOutputBox.SelectionStart < _remoteConsoleInputStartIndex) Then
                     e.Handled = True
                 End If
             Case Key.Home

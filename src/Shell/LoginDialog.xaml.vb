@@ -456,17 +456,6 @@ Namespace Shell
 #Region "Saved-credential sign-in progress"
 
         ''' <summary>
-        ''' The saved-credential sign-in that the owner runs while this dialog is open succeeded.
-        ''' </summary>
-        Public Sub CompleteLoginSuccess()
-            CompleteAutoLogin()
-        End Sub
-
-        Public Sub ShowLoggingIn(message As String)
-            SetConnectionAttemptState(True, message)
-        End Sub
-
-        ''' <summary>
         ''' The fields are usable again while the owner keeps retrying; an edit stops its retries.
         ''' </summary>
         Public Sub ShowStartupConnectionUnavailable()
@@ -476,10 +465,6 @@ Namespace Shell
         Public Sub ShowLoginFailure(message As String)
             SetConnectionAttemptState(False, String.Empty)
             ShowError(message)
-        End Sub
-
-        Public Sub EndLoginProgress()
-            SetConnectionAttemptState(False, String.Empty)
         End Sub
 
 #End Region

@@ -31,7 +31,7 @@ Partial Public Class MainWindow
         Try
             Dim loginSucceeded = Await LoginAsync(settings, savedPassword, True, cancellationToken)
             If loginSucceeded Then
-                dialog.Dispatcher.Invoke(Sub() dialog.CompleteLoginSuccess())
+                dialog.Dispatcher.Invoke(Sub() dialog.CompleteAutoLogin())
                 Return
             End If
 
@@ -40,7 +40,7 @@ Partial Public Class MainWindow
             If _pendingTwoFactorLoginResult IsNot Nothing Then
                 Dim trustedDeviceLogin = Await TryCompleteWithTrustedDeviceAsync(_pendingTwoFactorLoginResult, settings, savedPassword, cancellationToken)
                 If trustedDeviceLogin IsNot Nothing AndAlso trustedDeviceLogin.IsAuthenticated Then
-                    dialog.Dispatcher.Invoke(Sub() dialog.CompleteLoginSuccess())
+                    dialog.Dispatcher.Invoke(Sub() dialog.CompleteAutoLogin())
                     Return
                 End If
 
@@ -73,7 +73,7 @@ Partial Public Class MainWindow
             Logger.Error(ex, "Dialog saved credential login task failed.")
             ' Ends the progress display so the dialog is not left busy after an unexpected error.
             If dialog IsNot Nothing AndAlso dialog.IsVisible Then
-                dialog.Dispatcher.Invoke(Sub() dialog.EndLoginProgress())
+                dialog.Dispatcher.Invoke(Sub() dialog.SetConnectionAttemptState(False, String.Empty))
             End If
         End Try
     End Function
@@ -95,19 +95,19 @@ Partial Public Class MainWindow
                     Exit While
                 End If
 
-                dialog.Dispatcher.Invoke(Sub() dialog.ShowLoggingIn("Saved credentials found"))
+                dialog.Dispatcher.Invoke(Sub() dialog.SetConnectionAttemptState(True, "Saved credentials found"))
                 Logger.Info("Saved credential auto-login retry scheduled. Target={0}:{1}; Username={2}", settings.ServerHost, settings.AdminPort, LogPrivacy.MaskUsername(settings.LastUsername))
 
                 Dim retrySucceeded = Await LoginAsync(settings, savedPassword, True, cancellationToken)
                 If retrySucceeded Then
-                    dialog.Dispatcher.Invoke(Sub() dialog.CompleteLoginSuccess())
+                    dialog.Dispatcher.Invoke(Sub() dialog.CompleteAutoLogin())
                     Exit While
                 End If
 
                 If _pendingTwoFactorLoginResult IsNot Nothing Then
                     Dim retryTrustedDeviceLogin = Await TryCompleteWithTrustedDeviceAsync(_pendingTwoFactorLoginResult, settings, savedPassword, cancellationToken)
                     If retryTrustedDeviceLogin IsNot Nothing AndAlso retryTrustedDeviceLogin.IsAuthenticated Then
-                        dialog.Dispatcher.Invoke(Sub() dialog.CompleteLoginSuccess())
+                        dialog.Dispatcher.Invoke(Sub() dialog.CompleteAutoLogin())
                         Exit While
                     End If
 

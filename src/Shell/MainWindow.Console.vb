@@ -58,9 +58,7 @@ Namespace Shell
             _isConsoleCommandRunning = True
             Try
                 Dim response = Await _adminConnection.ExecuteConsoleCommandAsync(command, _connectionCancellation.Token)
-                If response?.Output IsNot Nothing Then
-                    _consolePane.AppendConsoleOutput(response.Output)
-                End If
+                AppendConsoleOutputSafe(response?.Output)
                 If Not String.IsNullOrWhiteSpace(response?.StatusMessage) Then
                     _consolePane.AppendStatus(response.StatusMessage)
                 End If
@@ -99,7 +97,9 @@ Namespace Shell
             _consolePane.AppendStatus($"Studio {workName} started. Use Active Tasks or file.transfers to monitor progress.")
             ' Created on the UI thread, so progress lines are posted back to it.
             Dim progress As New Progress(Of String)(AddressOf _consolePane.AppendStatus)
-            running(workId) = RunConsoleBackgroundCommandAsync(workId, running, workName, work, progress)
+            ' A command that fails before its first wait (a local file that is not there) has
+            ' already removed its entry when the call returns, so only a waiting entry is updated.
+            running.TryUpdate(workId, RunConsoleBackgroundCommandAsync(workId, running, workName, work, progress), Task.CompletedTask)
         End Sub
 
         Private Async Function RunConsoleBackgroundCommandAsync(workId As Guid,
@@ -229,7 +229,7 @@ Namespace Shell
         Private Async Function RunWindowsUpdateConsoleCommandAsync(commandText As String) As Task(Of String)
             Try
                 Dim response = Await _adminConnection.ExecuteConsoleCommandAsync(commandText, _connectionCancellation.Token)
-                If response?.Output IsNot Nothing Then _consolePane.AppendConsoleOutput(response.Output)
+                AppendConsoleOutputSafe(response?.Output)
                 If response IsNot Nothing AndAlso response.ExitCode.GetValueOrDefault(1) = 0 Then Return String.Empty
                 Dim text = If(response?.Output?.PlainText, String.Empty).Trim()
                 If text.Length = 0 Then text = If(response?.StatusMessage, String.Empty)

@@ -78,11 +78,11 @@ Partial Public NotInheritable Class PackageAssignmentsDialog
         ' Policy actions, the policy grid, the selected policy's details and, for a device, the
         ' reconciliation preview.
         Dim policyActions As New WrapPanel()
-        _addPolicyButton = AddPolicyButton(policyActions, "Add Policy", AddressOf AddAssignment_Click)
-        _editPolicyButton = AddPolicyButton(policyActions, "Edit Policy", AddressOf EditAssignment_Click)
-        _removePolicyButton = AddPolicyButton(policyActions, "Remove Policy", AddressOf RemoveAssignment_Click)
-        _checkPolicyButton = AddPolicyButton(policyActions, "Check Compliance", AddressOf Preview_Click)
-        _enforcePolicyButton = AddPolicyButton(policyActions, "Enforce Policy", AddressOf Apply_Click)
+        _addPolicyButton = AddActionButton(policyActions, "Add Policy", AddressOf AddAssignment_Click)
+        _editPolicyButton = AddActionButton(policyActions, "Edit Policy", AddressOf EditAssignment_Click)
+        _removePolicyButton = AddActionButton(policyActions, "Remove Policy", AddressOf RemoveAssignment_Click)
+        _checkPolicyButton = AddActionButton(policyActions, "Check Compliance", AddressOf Preview_Click)
+        _enforcePolicyButton = AddActionButton(policyActions, "Enforce Policy", AddressOf Apply_Click)
         AddActionButton(policyActions, "Refresh", AddressOf Refresh_Click)
         ' Compliance checks and enforcement run per device, so a group shows neither button.
         _checkPolicyButton.Visibility = If(_isDeviceTarget, Visibility.Visible, Visibility.Collapsed)
@@ -228,13 +228,6 @@ Partial Public NotInheritable Class PackageAssignmentsDialog
             grid.Columns.Add(MakeColumn(headerAndPathPairs(index), headerAndPathPairs(index + 1), 120))
         Next
     End Sub
-
-    Private Shared Function AddPolicyButton(panel As Panel, text As String, handler As RoutedEventHandler) As Button
-        Dim button As New Button()
-        ConfigureButton(button, text, handler)
-        panel.Children.Add(button)
-        Return button
-    End Function
 
     ''' <summary>
     ''' Actions on top, then the main grid; the optional details box and second grid follow below.

@@ -235,14 +235,7 @@ Partial Public NotInheritable Class ServerState
                 .AffectedDeviceCount = g.Select(Function(f) f.Device).Distinct().Count(),
                 .WorstSeverity = g.Select(Function(f) f.Finding.Severity).OrderBy(AddressOf SeverityRank).First()
             }).ToList(),
-            .TopFindings = findings.GroupBy(Function(f) $"{f.Finding.Category}|{f.Finding.Title}", StringComparer.OrdinalIgnoreCase).Select(Function(g) New SecurityPostureFindingSummaryDto With {
-                .FindingKey = g.Key,
-                .Severity = g.First().Finding.Severity,
-                .Category = g.First().Finding.Category,
-                .Title = g.First().Finding.Title,
-                .Recommendation = g.First().Finding.Recommendation,
-                .AffectedDeviceCount = g.Select(Function(f) f.Device).Distinct().Count()
-            }).OrderBy(Function(f) SeverityRank(f.Severity)).ThenByDescending(Function(f) f.AffectedDeviceCount).Take(10).ToList()
+            .TopFindings = SearchPostureFindings(Nothing, Nothing, Nothing, 10, list)
         }
     End Function
 

@@ -8,15 +8,7 @@ Partial Public NotInheritable Class ServerState
     Public Const ComplianceCompliant As String = "Compliant"
     Public Const ComplianceRestrictedOverLimit As String = "RestrictedOverLimit"
 
-    Private _testLicensedCapacity As Integer
-
-    ''' <summary>
-    ''' Gives the server licensed capacity for the test that calls it. No request kind, seed key or
-    ''' start option reaches it; a running stand-in always has zero capacity.
-    ''' </summary>
-    Public Sub SetLicensedCapacityForTest(deviceCount As Integer)
-        _testLicensedCapacity = Math.Max(0, deviceCount)
-    End Sub
+    Private Const LicensedCapacity As Integer = 0
 
     ''' <summary>
     ''' The summary for this user: the licensed capacity against the approved devices, over the
@@ -25,13 +17,13 @@ Partial Public NotInheritable Class ServerState
     Public Function BuildLicenceSummary(user As UserAccount) As LicenceSummaryDto
         Dim approved = ApprovedDevices().Count()
         Return New LicenceSummaryDto With {
-            .ComplianceState = If(approved > _testLicensedCapacity, ComplianceRestrictedOverLimit, ComplianceCompliant),
+            .ComplianceState = If(approved > LicensedCapacity, ComplianceRestrictedOverLimit, ComplianceCompliant),
             .FreeAllowance = 0,
-            .PaidAllowance = _testLicensedCapacity,
-            .TotalAllowance = _testLicensedCapacity,
+            .PaidAllowance = LicensedCapacity,
+            .TotalAllowance = LicensedCapacity,
             .ApprovedActiveDeviceCount = approved,
-            .OverLimitBy = Math.Max(0, approved - _testLicensedCapacity),
-            .RemainingCapacity = _testLicensedCapacity - approved,
+            .OverLimitBy = Math.Max(0, approved - LicensedCapacity),
+            .RemainingCapacity = LicensedCapacity - approved,
             .CanManageLicensing = HasAnyPermission(user, {"system.manage_licensing"})
         }
     End Function

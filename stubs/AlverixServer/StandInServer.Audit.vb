@@ -87,9 +87,11 @@ Partial Public NotInheritable Class StandInServer
     }).Split(" "c).ToDictionary(Function(entry) entry.Split("="c)(0), Function(entry) If(entry.Contains("="c), entry.Split("="c)(1), entry.ToLowerInvariant()), StringComparer.Ordinal)
 
     ''' <summary>
-    ''' The message fields of a reply, which the audit event keeps as what was done.
+    ''' The message fields of a reply, which the audit event keeps as what was done, and its
+    ''' Success where the reply has one: a reply that answers False changed nothing.
     ''' </summary>
     Private NotInheritable Class MutationReply
+        Public Property Success As Boolean = True
         Public Property StatusMessage As String
         Public Property Message As String
     End Class
@@ -108,12 +110,12 @@ Partial Public NotInheritable Class StandInServer
         Dim deviceIds = If(TryCast(RequestValue(request, "DeviceIds"), List(Of Guid)), New List(Of Guid)()).Concat({RequestValue(request, "DeviceId", "ExistingDeviceId")}.OfType(Of Guid)())
         Dim devices = deviceIds.Select(AddressOf State.FindDevice).Where(Function(d) d IsNot Nothing).Union(DevicesNamedIn({CStr(RequestValue(request, "Target"))})).ToList()
         Dim response = handler(session, request)
-        If response.Success Then
-            Dim reply = JsonProtocolSerializer.DeserializeObject(Of MutationReply)(response.PayloadJson)
+        Dim reply = If(response.Success, JsonProtocolSerializer.DeserializeObject(Of MutationReply)(response.PayloadJson), Nothing)
+        If reply IsNot Nothing AndAlso reply.Success Then
             AuditMutation(session, command, kind.Split("."c)(0), devices,
                           RequestValue(request, "GroupId", "MonitorId", "ScriptId", "FolderId", "TemplateId", "AssignmentId", "AlertId", "SessionId", "UploadId")?.ToString(),
                           RequestValue(request, "NewName", "Name", "NewProduct", "Product", "OriginalProduct", "UserKey")?.ToString(),
-                          {reply?.StatusMessage, reply?.Message, kind}.First(Function(text) Not String.IsNullOrWhiteSpace(text)), reason)
+                          {reply.StatusMessage, reply.Message, kind}.First(Function(text) Not String.IsNullOrWhiteSpace(text)), reason)
         End If
         Return response
     End Function

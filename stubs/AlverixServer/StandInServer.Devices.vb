@@ -103,6 +103,7 @@ Partial Public NotInheritable Class StandInServer
         If Not IsPending(pending) Then Return Fail("InvalidRequest", $"{pending.MachineName} is not pending approval.")
         If Not existing.IsApproved Then Return Fail("InvalidRequest", $"{existing.MachineName} is not an approved device.")
         ServerState.SetApproval(pending, ServerState.DeviceRejected)
+        PushDeviceUpdated(pending, "ApprovalStatus")
         existing.MachineName = pending.MachineName
         existing.IpAddress = pending.IpAddress
         existing.MacAddresses = pending.MacAddresses.ToList()
@@ -124,7 +125,10 @@ Partial Public NotInheritable Class StandInServer
         For Each deviceId In DeviceIdsOf(request)
             Dim device = State.FindDevice(deviceId)
             Dim failure = If(device Is Nothing, "Device not found.", If(IsPending(device), Nothing, $"{device.MachineName} is not pending approval."))
-            If failure Is Nothing Then ServerState.SetApproval(device, ServerState.DeviceRejected)
+            If failure Is Nothing Then
+                ServerState.SetApproval(device, ServerState.DeviceRejected)
+                PushDeviceUpdated(device, "ApprovalStatus")
+            End If
             response.Results.Add(New DeviceRejectResultDto With {.DeviceId = deviceId, .MachineName = If(device?.MachineName, String.Empty), .Rejected = failure Is Nothing, .Message = If(failure, "Rejected.")})
         Next
         response.FailedCount = response.Results.Where(Function(r) Not r.Rejected).Count()

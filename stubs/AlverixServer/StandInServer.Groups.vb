@@ -101,15 +101,7 @@ Partial Public NotInheritable Class StandInServer
                                               Dim devices = State.GetGroupDevices(group.GroupId, True)
                                               Return Ok(New GroupSecurityPostureSummaryResponseDto With {
                                                   .Summary = State.BuildPostureSummary(devices),
-                                                  .DevicesNeedingAttention = devices.Where(Function(d) ServerState.GetPostureStatus(d) <> "Healthy").Select(Function(d) New SecurityPostureDeviceSearchResultDto With {
-                                                      .DeviceId = d.DeviceId,
-                                                      .DeviceName = d.MachineName,
-                                                      .PostureStatus = ServerState.GetPostureStatus(d),
-                                                      .WorstFindingTitle = ServerState.GetActiveFindings(d).OrderBy(Function(f) ServerState.SeverityRank(f.Severity)).Select(Function(f) f.Title).FirstOrDefault(),
-                                                      .ActiveFindingCount = ServerState.GetActiveFindings(d).Count,
-                                                      .LastPostureCollectedUtc = d.SecurityPosture?.CollectedUtc,
-                                                      .LastSeenUtc = d.LastSeenUtc
-                                                  }).ToList()
+                                                  .DevicesNeedingAttention = devices.Where(Function(d) ServerState.GetPostureStatus(d) <> "Healthy").Select(AddressOf State.ToPostureDeviceResult).ToList()
                                               })
                                           End Function)
     End Function

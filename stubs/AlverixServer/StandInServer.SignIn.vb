@@ -259,17 +259,11 @@ Partial Public NotInheritable Class StandInServer
             .MachineName = Environment.MachineName,
             .Version = GetType(StandInServer).Assembly.GetName().Version.ToString(),
             .ConnectedClientCount = SessionCount,
+            .KnownDeviceCount = State.Devices.Count,
             .UptimeSeconds = CLng((DateTimeOffset.UtcNow - State.StartedUtc).TotalSeconds)
         }
-        AddAreaStatus(status)
         Return Ok(status)
     End Function
-
-    ''' <summary>
-    ''' The device area fills its counts here.
-    ''' </summary>
-    Partial Private Sub AddAreaStatus(status As ServerStatusResponseDto)
-    End Sub
 
     Private Function GetCurrentTwoFactorStatus(session As AdminSession, request As AdminTwoFactorStatusGetRequestDto) As AdminResponseEnvelope
         Dim user = session.User

@@ -19,12 +19,16 @@ Partial Public NotInheritable Class StandInServer
     End Sub
 
     ''' <summary>
-    ''' Runs each named failed task again on its device.
+    ''' Runs each named failed task again on its device; a package task run again is announced
+    ''' as PackageTaskChanged.
     ''' </summary>
     Private Function RetryTasks(session As AdminSession, request As ActiveTaskActionRequestDto) As AdminResponseEnvelope
         Dim tasks = TaskReferencesOf(request).Select(AddressOf State.FindTask).Where(Function(t) t IsNot Nothing).ToList()
         If tasks.Count = 0 Then Return Fail("NotFound", "None of the tasks was found.")
         Dim retried = tasks.Where(Function(t) State.RetryTask(t)).ToList()
+        For Each task In retried.Where(Function(t) t.Source = ServerState.PackageTaskSource)
+            NotifyPackageTaskChanged(task.TargetDeviceId)
+        Next
         Dim succeeded = retried.Where(Function(t) t.IsCompleted).Count()
         Return Ok(New ActiveTaskActionResponseDto With {
             .AffectedCount = retried.Count,

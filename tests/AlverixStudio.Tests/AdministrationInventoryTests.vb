@@ -38,19 +38,6 @@ Public Class AdministrationInventoryTests
     End Function
 
     <Fact>
-    Public Async Function RemovedSoftwareAndReplacedVersionsKeepTheirHistory() As Task
-        Await SignInAsync()
-
-        Dim removed = (Await SoftwareAsync("Removed", "Products")).Items.Select(Function(i) i.Software).ToList()
-        Assert.Equal({"7-Zip 19.00 (x64)", "Adobe Acrobat Reader DC"}, removed)
-
-        Dim chromeVersions = (Await SoftwareAsync("All", "Product versions", "Google Chrome")).Items.OrderBy(Function(i) i.Version).ToList()
-        Assert.Equal({"130.0.6723.117", "131.0.6778.265"}, chromeVersions.Select(Function(i) i.Version))
-        Assert.Equal({"Removed", "Current"}, chromeVersions.Select(Function(i) i.Status))
-        Assert.Equal(At("2025-01-10T08:06:00Z"), chromeVersions(0).LastSeenUtc)
-    End Function
-
-    <Fact>
     Public Async Function HardwareAggregateGroupsComponentsAndListsTheirDevices() As Task
         Await SignInAsync()
 

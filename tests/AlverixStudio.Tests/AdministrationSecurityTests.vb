@@ -20,10 +20,6 @@ Public Class AdministrationSecurityTests
         MyBase.Dispose()
     End Sub
 
-    Private Function SignInAsAdminAsync() As Task
-        Return SignInAsync()
-    End Function
-
     Private Async Function FindUserAsync(username As String) As Task(Of SecurityUserDto)
         Return (Await _connection.GetSecurityUsersAsync(_none)).Users.FirstOrDefault(Function(u) u.Username = username)
     End Function
@@ -36,7 +32,7 @@ Public Class AdministrationSecurityTests
 
     <Fact>
     Public Async Function CreatedUserSignsInWithTheirPassword() As Task
-        Await SignInAsAdminAsync()
+        Await SignInAsync()
 
         Await _connection.CreateSecurityUserAsync(NewUser, "Audit Team", NewPassword, _none)
 
@@ -47,7 +43,7 @@ Public Class AdministrationSecurityTests
 
     <Fact>
     Public Async Function CreateRefusesATakenNameAndAWeakPassword() As Task
-        Await SignInAsAdminAsync()
+        Await SignInAsync()
 
         Dim taken = Await Assert.ThrowsAsync(Of StudioAdminRequestException)(Function() _connection.CreateSecurityUserAsync("HELPDESK", "", NewPassword, _none))
         Assert.Equal("AlreadyExists", taken.ErrorCode)
@@ -58,7 +54,7 @@ Public Class AdministrationSecurityTests
 
     <Fact>
     Public Async Function UpdateRenamesTheUserWhoThenSignsInUnderTheNewName() As Task
-        Await SignInAsAdminAsync()
+        Await SignInAsync()
 
         Await _connection.UpdateSecurityUserAsync(F.HelpdeskUser, "servicedesk", "Service Desk", True, _none)
 
@@ -69,7 +65,7 @@ Public Class AdministrationSecurityTests
 
     <Fact>
     Public Async Function DisabledUserIsSignedOutAndRefusedAtSignIn() As Task
-        Await SignInAsAdminAsync()
+        Await SignInAsync()
         Assert.True((Await _fixture.SignInAsync(_other, F.HelpdeskUser, F.HelpdeskPassword)).IsAuthenticated)
         Dim closed As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
         AddHandler _other.ConnectionClosed, Sub(sender, e) closed.TrySetResult(True)
@@ -84,7 +80,7 @@ Public Class AdministrationSecurityTests
 
     <Fact>
     Public Async Function DeleteRemovesTheUserButNeitherAProtectedAccountNorYourOwn() As Task
-        Await SignInAsAdminAsync()
+        Await SignInAsync()
 
         Await _connection.DeleteSecurityUserAsync(F.HelpdeskUser, _none, "Left the team")
 
@@ -101,7 +97,7 @@ Public Class AdministrationSecurityTests
 
     <Fact>
     Public Async Function ResetPasswordReplacesTheOldOne() As Task
-        Await SignInAsAdminAsync()
+        Await SignInAsync()
 
         Await _connection.ResetSecurityUserPasswordAsync(F.HelpdeskUser, NewPassword, _none)
 
@@ -111,7 +107,7 @@ Public Class AdministrationSecurityTests
 
     <Fact>
     Public Async Function TwoFactorResetSendsTheUserBackToEnrolment() As Task
-        Await SignInAsAdminAsync()
+        Await SignInAsync()
 
         Await _connection.ResetSecurityUserTwoFactorAsync(F.TotpUser, _none)
 
@@ -123,7 +119,7 @@ Public Class AdministrationSecurityTests
 
     <Fact>
     Public Async Function SignedInUserChangesTheirPasswordOnlyWithTheCurrentOne() As Task
-        Assert.True((Await _fixture.SignInAsync(_connection, F.HelpdeskUser, F.HelpdeskPassword)).IsAuthenticated)
+        Await SignInAsync(F.HelpdeskUser, F.HelpdeskPassword)
 
         Dim wrong = Await Assert.ThrowsAsync(Of StudioAdminRequestException)(Function() _connection.ChangeCurrentUserPasswordAsync("not-it", NewPassword, _none))
         Assert.Equal("InvalidPassword", wrong.ErrorCode)
@@ -138,7 +134,7 @@ Public Class AdministrationSecurityTests
 
     <Fact>
     Public Async Function RoleIsCreatedCopiedRenamedDescribedAndDeleted() As Task
-        Await SignInAsAdminAsync()
+        Await SignInAsync()
 
         Await _connection.CreateSecurityRoleAsync("Auditors", "Reads the audit trail.", _none)
         Await _connection.SetSecurityRolePermissionAsync("Auditors", "device.audit_log.view", True, _none)
@@ -158,7 +154,7 @@ Public Class AdministrationSecurityTests
 
     <Fact>
     Public Async Function GrantedPermissionTakesEffectAndWithoutItTheUserIsDenied() As Task
-        Await SignInAsAdminAsync()
+        Await SignInAsync()
         Await _connection.CreateSecurityUserAsync(NewUser, "", NewPassword, _none)
         Await _connection.CreateSecurityRoleAsync("Auditors", "", _none)
         Await _connection.SetSecurityUserRoleAsync(NewUser, "Auditors", True, _none)
@@ -176,7 +172,7 @@ Public Class AdministrationSecurityTests
 
     <Fact>
     Public Async Function RenamedRoleKeepsItsMembersAndTheSystemRoleStaysIntact() As Task
-        Await SignInAsAdminAsync()
+        Await SignInAsync()
 
         Await _connection.RenameSecurityRoleAsync("Helpdesk", "Service Desk", _none)
         Assert.Equal({"Service Desk"}, (Await FindUserAsync(F.HelpdeskUser)).Roles)
@@ -192,7 +188,7 @@ Public Class AdministrationSecurityTests
 
     <Fact>
     Public Async Function PermissionListOffersWhatKindsAndStudioCheck() As Task
-        Await SignInAsAdminAsync()
+        Await SignInAsync()
 
         Dim keys = (Await _connection.GetSecurityPermissionsAsync(_none)).Permissions.Select(Function(p) p.PermissionKey).ToList()
 

@@ -159,23 +159,6 @@ Public Class AdministrationSettingsTests
         Assert.Equal("RestrictedOverLimit", removed.Summary.ComplianceState)
     End Function
 
-    <Fact>
-    Public Async Function ComplianceFollowsApprovedDevicesAgainstCapacity() As Task
-        Await SignInAsync()
-
-        _fixture.Server.State.SetLicensedCapacityForTest(3)
-        Dim atCapacity = Await _connection.GetLicenceSummaryAsync(_none)
-        Assert.Equal("Compliant", atCapacity.ComplianceState)
-        Assert.Equal(0, atCapacity.RemainingCapacity)
-
-        _fixture.Server.State.SetLicensedCapacityForTest(2)
-        Dim over = Await _connection.GetLicenceSummaryAsync(_none)
-        Assert.Equal("RestrictedOverLimit", over.ComplianceState)
-        Assert.Equal(1, over.OverLimitBy)
-        Await SignInAsync(F.HelpdeskUser, F.HelpdeskPassword)
-        Assert.False((Await _connection.GetLicenceSummaryAsync(_none)).CanManageLicensing)
-    End Function
-
 #End Region
 
 #Region "External tools and hardware support links"

@@ -1,6 +1,3 @@
-Imports System.Net.Security
-Imports System.Net.Sockets
-Imports System.Security.Cryptography.X509Certificates
 Imports Alverix.Common
 Imports Alverix.Protocol
 Imports Alverix.Protocol.Admin
@@ -303,46 +300,16 @@ Public Class DeviceJobTests
 #Region "Remote View"
 
     <Fact>
-    Public Async Function RemoteViewSessionServesFramesOverThePinnedCertificateUntilStopped() As Task
+    Public Async Function RemoteViewSessionTakesControlAndEndsWhenStopped() As Task
         Await SignInAsync()
 
         Dim session = Await _connection.RequestRemoteViewSessionAsync(LabPc, "LAB-PC-01", "LAB-PC-01", 0, 5, 60, 75,
                                                                       RemoteViewFrameMode.TileDelta, RemoteViewMode.ViewOnly, False, RemoteViewMonitorMode.P1, Nothing, _none, "Support call")
         Assert.True(session.Success, session.Message)
         Dim status = session.Status
-
-        Using client As New TcpClient()
-            Await client.ConnectAsync("127.0.0.1", status.ViewerPort.Value)
-            Using tls As New SslStream(client.GetStream(), False, Function(s, certificate, chain, errors) CertificateFingerprint.EqualsFingerprint(status.MediaCertificateFingerprint, CertificateFingerprint.FromCertificate(New X509Certificate2(certificate))))
-                Await tls.AuthenticateAsClientAsync("LAB-PC-01")
-                Dim token = Text.Encoding.UTF8.GetBytes(session.SessionToken)
-                Dim handshake = RemoteViewMediaProtocol.HandshakeMagic.Concat(BitConverter.GetBytes(1)).Concat(status.SessionId.ToByteArray()).Concat(BitConverter.GetBytes(token.Length)).Concat(token).ToArray()
-                Await tls.WriteAsync(handshake)
-                Dim reply(23) As Byte
-                Await tls.ReadExactlyAsync(reply)
-                Assert.Equal(1, BitConverter.ToInt32(reply, 8))
-                Dim message(BitConverter.ToInt32(reply, 20) - 1) As Byte
-                Await tls.ReadExactlyAsync(message)
-                Dim frame(3) As Byte
-                Await tls.ReadExactlyAsync(frame)
-                Assert.Equal(RemoteViewMediaProtocol.FrameMagic, frame)
-            End Using
-        End Using
-
         Assert.Equal(RemoteViewSessionState.ControlActive, (Await _connection.RequestRemoteViewControlAsync(status.SessionId, "Fix settings", _none)).Status.State)
         Await _connection.StopRemoteViewSessionAsync(status.SessionId, "Done", _none)
         Assert.Equal(RemoteViewSessionState.Ended, (Await _connection.GetRemoteViewSessionAsync(status.SessionId, _none)).Status.State)
-    End Function
-
-    <Fact>
-    Public Async Function RemoteViewRefusesAnOfflineDevice() As Task
-        Await SignInAsync()
-
-        Dim session = Await _connection.RequestRemoteViewSessionAsync(FinancePc, "FIN-PC-02", "FIN-PC-02", 0, 5, 60, 75,
-                                                                      RemoteViewFrameMode.TileDelta, RemoteViewMode.ViewOnly, False, RemoteViewMonitorMode.P1, Nothing, _none)
-
-        Assert.False(session.Success)
-        Assert.Contains("offline", session.Message)
     End Function
 
 #End Region

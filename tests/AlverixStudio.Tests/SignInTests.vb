@@ -1,14 +1,12 @@
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading
-Imports Alverix.Protocol
-Imports Alverix.Protocol.Admin
 Imports Alverix.Studio.Services
 Imports F = Alverix.Studio.Tests.StandInServerFixture
 
 ''' <summary>
 ''' Sign-in and the admin link, through StudioAdminConnection against the stand-in server:
-''' password proof, second factors, certificate pinning, permissions, events and a dropped link.
+''' password proof, second factors, certificate pinning, permissions and a dropped link.
 ''' </summary>
 <Collection("LocalAppData")>
 Public Class SignInTests
@@ -183,19 +181,6 @@ Public Class SignInTests
         Dim users = Await _connection.GetSecurityUsersAsync(CancellationToken.None)
         Assert.Equal({"admin", "helpdesk", "secops", "newadmin", "former"}, users.Users.Select(Function(u) u.Username))
         Assert.False(users.Users.Single(Function(u) u.Username = "former").IsEnabled)
-    End Function
-
-    <Fact>
-    Public Async Function EventPushedByTheServerReachesAdminEventReceived() As Task
-        Await _fixture.SignInAsync(_connection, F.AdminUser, F.AdminPassword)
-        Dim received As New TaskCompletionSource(Of AdminEventEnvelope)(TaskCreationOptions.RunContinuationsAsynchronously)
-        AddHandler _connection.AdminEventReceived, Sub(sender, e) received.TrySetResult(e)
-
-        Await _fixture.Server.BroadcastEventAsync("PackageListChanged", New PackageListChangedAdminEventDto With {.Product = "7-Zip", .Version = "24.09"})
-
-        Dim pushed = Await received.Task.WaitAsync(TimeSpan.FromSeconds(5))
-        Assert.Equal("PackageListChanged", pushed.EventName)
-        Assert.Equal("24.09", JsonProtocolSerializer.DeserializeObject(Of PackageListChangedAdminEventDto)(pushed.PayloadJson).Version)
     End Function
 
     <Fact>

@@ -30,13 +30,9 @@ Public NotInheritable Class StandInServerFixture
     Public Const DisabledUser As String = "former"
     Public Const DisabledPassword As String = "Former-Pass-1"
 
-    Private ReadOnly _previousDataHome As String
-    Private ReadOnly _dataHome As String
+    Private ReadOnly _appData As New TempLocalAppData()
 
     Public Sub New()
-        _previousDataHome = Environment.GetEnvironmentVariable("XDG_DATA_HOME")
-        _dataHome = Directory.CreateTempSubdirectory("alverix-tests-").FullName
-        Environment.SetEnvironmentVariable("XDG_DATA_HOME", _dataHome)
         TrustStore = New StudioServerTrustStore()
         Server = StandInServer.Start(0, Path.Combine(AppContext.BaseDirectory, "seed.json"))
         TrustStore.Save(Host, Server.Port, Server.CertificateFingerprint, "CN=Alverix Stand-in Server", "CN=Alverix Stand-in Server")
@@ -63,11 +59,7 @@ Public NotInheritable Class StandInServerFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Server.Stop()
-        Environment.SetEnvironmentVariable("XDG_DATA_HOME", _previousDataHome)
-        Try
-            Directory.Delete(_dataHome, recursive:=True)
-        Catch ex As IOException
-        End Try
+        _appData.Dispose()
     End Sub
 
 End Class

@@ -29,7 +29,12 @@ Namespace Common
             Dim keyFolder = New DirectoryInfo(Path.Combine(
                 Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData),
                 "Dorretix", "Alverix", "DataProtection-Keys"))
-            Return DataProtectionProvider.Create(keyFolder).CreateProtector(purpose)
+            ' A key folder of its own turns off the default encryption of the keys at rest, so on
+            ' Windows DPAPI is asked for by name.
+            Return DataProtectionProvider.Create(keyFolder,
+                                                 Sub(builder)
+                                                     If OperatingSystem.IsWindows() Then builder.ProtectKeysWithDpapi()
+                                                 End Sub).CreateProtector(purpose)
         End Function
 
     End Class
