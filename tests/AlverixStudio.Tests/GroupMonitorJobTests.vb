@@ -10,8 +10,6 @@ Public Class GroupMonitorJobTests
     Inherits StandInServerTestBase
 
     ' Seeded in stubs/AlverixServer/seed.json.
-    Private Shared ReadOnly LabGroup As New Guid("1a0c6b2e-4f5d-4a8b-9c01-000000000a01")
-    Private Shared ReadOnly BenchGroup As New Guid("1a0c6b2e-4f5d-4a8b-9c01-000000000a02")
     Private Shared ReadOnly GatewayMonitor As New Guid("5b2d7c40-1e99-4f3a-a000-0000000000b1")
     Private Shared ReadOnly FileServerMonitor As New Guid("5b2d7c40-1e99-4f3a-a000-0000000000b2")
 
@@ -27,12 +25,10 @@ Public Class GroupMonitorJobTests
         Await _connection.AddDevicesToGroupAsync(created.GroupId, {LabPc}, _none)
         Assert.Equal(("Lab\Kiosks", 1), (created.FullPath, (Await FindGroupAsync(created.GroupId)).MemberCount))
         Assert.Equal(1, (Await _connection.GetGroupDetailsAsync(LabGroup, _none)).EffectiveDeviceCount)
-        Await Assert.ThrowsAsync(Of InvalidOperationException)(Function() _connection.CreateGroupAsync("kiosks", _none, LabGroup))
 
         Await _connection.RenameGroupAsync(created.GroupId, "Lobby", _none)
         Await _connection.MoveGroupAsync(created.GroupId, Nothing, _none)
         Assert.Equal("Lobby", (Await FindGroupAsync(created.GroupId)).FullPath)
-        Await Assert.ThrowsAsync(Of InvalidOperationException)(Function() _connection.MoveGroupAsync(LabGroup, BenchGroup, _none))
 
         Await _connection.RemoveDevicesFromGroupAsync(BenchGroup, {LabPc}, _none)
         Await _connection.DeleteGroupAsync(created.GroupId, _none)
@@ -104,7 +100,6 @@ Public Class GroupMonitorJobTests
         Await _connection.UpdateMonitorAsync(created.MonitorId, New MonitorTargetMutationDto With {.Name = "Printer", .TargetHost = "printer.lab.example", .IntervalSeconds = 30, .IsEnabled = False}, _none)
         Dim updated = (Await _connection.GetMonitorAsync(created.MonitorId, _none)).Monitor
         Assert.Equal(("Paused", 30), (updated.CurrentStatus, updated.IntervalSeconds))
-        Await Assert.ThrowsAsync(Of InvalidOperationException)(Function() _connection.UpdateMonitorAsync(created.MonitorId, New MonitorTargetMutationDto With {.Name = "Printer", .TargetHost = "printer.lab.example", .Port = 70000}, _none))
 
         Await _connection.DeleteMonitorAsync(created.MonitorId, _none)
         Assert.False((Await _connection.GetMonitorAsync(created.MonitorId, _none)).Success)

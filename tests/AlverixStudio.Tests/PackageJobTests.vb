@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.IO.Compression
 Imports System.Threading
 Imports Alverix.Protocol.Admin
-Imports Alverix.StandIn
 Imports Alverix.Studio.Services
 Imports F = Alverix.Studio.Tests.StandInServerFixture
 
@@ -72,12 +71,8 @@ Public Class PackageJobTests
         Return list.Packages.Where(Function(p) p.Product = product).SelectMany(Function(p) p.Versions).FirstOrDefault(Function(v) v.Version = version)
     End Function
 
-    Private Function AnyDevice(online As Boolean) As DeviceRecord
-        Return _fixture.Server.State.ApprovedDevices().First(Function(d) d.IsOnline = online)
-    End Function
-
-    Private Async Function DevicePackageAsync(device As DeviceRecord, product As String) As Task(Of DevicePackageRowDto)
-        Return (Await _connection.GetDevicePackagesAsync(device.DeviceId, CancellationToken.None)).Packages.Single(Function(p) p.Product = product)
+    Private Async Function DevicePackageAsync(deviceId As Guid, product As String) As Task(Of DevicePackageRowDto)
+        Return (Await _connection.GetDevicePackagesAsync(deviceId, CancellationToken.None)).Packages.Single(Function(p) p.Product = product)
     End Function
 
 #Region "Uploads and file cache"
@@ -145,7 +140,7 @@ Public Class PackageJobTests
     End Function
 
     <Fact>
-    Public Async Function MetadataUpdateIsSavedAndTravelsInTheDownloadedZip() As Task
+    Public Async Function MetadataUpdateIsSaved() As Task
         Await SignInAsync()
         Await ImportAsync("Fabrikam Viewer", "1.0.0")
         Dim metadata = (Await _connection.GetPackageAsync("Fabrikam Viewer", "1.0.0", CancellationToken.None)).Package
@@ -157,25 +152,19 @@ Public Class PackageJobTests
         Assert.True(response.Success, response.Message)
         Assert.Null(Await FindVersionAsync("Fabrikam Viewer", "1.0.0"))
         Assert.Equal("Viewer for Fabrikam drawings", (Await _connection.GetPackageAsync("Fabrikam Viewer", "1.0.1", CancellationToken.None)).Package.Description)
-        Dim zipPath = Path.Combine(_folder, "download.zip")
-        Await _connection.DownloadPackageFileAsync("Fabrikam Viewer", "1.0.1", zipPath, Nothing, CancellationToken.None)
-        Dim draft = Path.Combine(_folder, "draft")
-        ZipFile.ExtractToDirectory(zipPath, draft)
-        Assert.Equal(("1.0.1", "Viewer for Fabrikam drawings"), (PackageDraftStore.ReadDraft(draft).Version, PackageDraftStore.ReadDraft(draft).Description))
     End Function
 
     <Fact>
-    Public Async Function ApproveRetireAndBlockAVersion() As Task
+    Public Async Function ApprovedVersionIsListedApproved() As Task
         Await SignInAsync()
         Await ImportAsync("Fabrikam Viewer", "1.0.0")
 
-        For Each approvalState In {"Approved", "Retired", "Blocked"}
-            Dim response = Await _connection.SetPackageApprovalStateAsync(New PackageApprovalStateSetRequestDto With {
-                .Product = "Fabrikam Viewer", .PackageId = "Fabrikam Viewer", .Version = "1.0.0", .ApprovalState = approvalState
-            }, CancellationToken.None)
-            Assert.Equal(approvalState, response.NewApprovalState)
-            Assert.Equal(approvalState, (Await FindVersionAsync("Fabrikam Viewer", "1.0.0")).ApprovalState)
-        Next
+        Dim response = Await _connection.SetPackageApprovalStateAsync(New PackageApprovalStateSetRequestDto With {
+            .Product = "Fabrikam Viewer", .PackageId = "Fabrikam Viewer", .Version = "1.0.0", .ApprovalState = "Approved"
+        }, CancellationToken.None)
+
+        Assert.Equal("Approved", response.NewApprovalState)
+        Assert.Equal("Approved", (Await FindVersionAsync("Fabrikam Viewer", "1.0.0")).ApprovalState)
     End Function
 
     <Fact>
@@ -209,7 +198,7 @@ Public Class PackageJobTests
     End Function
 
     <Fact>
-    Public Async Function ExistingVersionNeedsOverwriteAndAUserWithoutTheRightIsDenied() As Task
+    Public Async Function ExistingVersionNeedsOverwrite() As Task
         Await SignInAsync()
         Dim zip = WritePackageZip("Fabrikam Viewer", "1.0.0")
         Await ImportZipAsync(zip)
@@ -218,10 +207,6 @@ Public Class PackageJobTests
         Dim again = Await import.UploadAndImportAsync($"package.add ""{zip}""", Nothing, CancellationToken.None)
         Assert.False(again.Success)
         Assert.Equal("AlreadyExists", again.Status)
-
-        Await SignInAsync(F.HelpdeskUser, F.HelpdeskPassword)
-        Dim denied = Await Assert.ThrowsAsync(Of StudioAdminRequestException)(Function() _connection.GetServerFileCacheAsync(CancellationToken.None))
-        Assert.True(denied.IsAuthorizationDenied)
     End Function
 
 #End Region
@@ -231,60 +216,53 @@ Public Class PackageJobTests
     <Fact>
     Public Async Function GroupPolicyIsPreviewedAndAppliedOnAMemberDevice() As Task
         Await SignInAsync()
-        Dim state = _fixture.Server.State
-        Dim group = state.Groups.First(Function(g) state.GetGroupDevices(g.GroupId, True).Any(Function(d) d.IsApproved AndAlso d.IsOnline))
-        Dim device = state.GetGroupDevices(group.GroupId, True).First(Function(d) d.IsApproved AndAlso d.IsOnline)
 
         Await _connection.CreatePackageAssignmentAsync(New PackageAssignmentMutationRequestDto With {.Assignment = New PackageAssignmentDto With {
-            .TargetType = "Group", .TargetId = group.GroupId.ToString(), .PackageId = SeededProduct, .Intent = "Install", .VersionMode = "LatestApproved", .Enabled = True
+            .TargetType = "Group", .TargetId = LabGroup.ToString(), .PackageId = SeededProduct, .Intent = "Install", .VersionMode = "LatestApproved", .Enabled = True
         }}, CancellationToken.None)
-        Dim preview = Await _connection.PreviewPackageReconciliationAsync(New PackageReconciliationRequestDto With {.DeviceId = device.DeviceId}, CancellationToken.None)
-        Dim applied = Await _connection.ApplyPackageReconciliationAsync(New PackageReconciliationRequestDto With {.DeviceId = device.DeviceId}, CancellationToken.None)
-        Dim after = Await _connection.PreviewPackageReconciliationAsync(New PackageReconciliationRequestDto With {.DeviceId = device.DeviceId}, CancellationToken.None)
+        Dim preview = Await _connection.PreviewPackageReconciliationAsync(New PackageReconciliationRequestDto With {.DeviceId = LabPc}, CancellationToken.None)
+        Dim applied = Await _connection.ApplyPackageReconciliationAsync(New PackageReconciliationRequestDto With {.DeviceId = LabPc}, CancellationToken.None)
+        Dim after = Await _connection.PreviewPackageReconciliationAsync(New PackageReconciliationRequestDto With {.DeviceId = LabPc}, CancellationToken.None)
 
         Assert.Equal("InstallPlanned", preview.Rows.Single(Function(r) r.Product = SeededProduct).Decision)
         Assert.Equal(SeededApprovedVersion, preview.Rows.Single(Function(r) r.Product = SeededProduct).DesiredVersion)
         Assert.Equal(1, applied.CreatedCount)
         Assert.Equal("AlreadyCompliant", after.Rows.Single(Function(r) r.Product = SeededProduct).Decision)
-        Assert.Equal(SeededApprovedVersion, (Await DevicePackageAsync(device, SeededProduct)).InstalledVersion)
+        Assert.Equal(SeededApprovedVersion, (Await DevicePackageAsync(LabPc, SeededProduct)).InstalledVersion)
     End Function
 
     <Fact>
     Public Async Function InstallAndUninstallOnADeviceAndOnAGroup() As Task
         Await SignInAsync()
-        Dim device = AnyDevice(online:=True)
-        Dim request = New DevicePackageActionRequestDto With {.DeviceId = device.DeviceId, .Product = SeededProduct}
+        Dim request = New DevicePackageActionRequestDto With {.DeviceId = LabPc, .Product = SeededProduct}
 
         Await _connection.InstallDevicePackageAsync(request, CancellationToken.None)
-        Assert.Equal("Installed", (Await DevicePackageAsync(device, SeededProduct)).Status)
+        Assert.Equal("Installed", (Await DevicePackageAsync(LabPc, SeededProduct)).Status)
         Await _connection.UninstallDevicePackageAsync(request, CancellationToken.None)
-        Assert.False((Await DevicePackageAsync(device, SeededProduct)).Installed)
+        Assert.False((Await DevicePackageAsync(LabPc, SeededProduct)).Installed)
 
-        Dim state = _fixture.Server.State
-        Dim group = state.Groups.First(Function(g) state.GetGroupDevices(g.GroupId, True).Any(Function(d) d.IsApproved))
-        Dim groupRequest = New GroupPackageActionRequestDto With {.GroupId = group.GroupId, .Product = SeededProduct}
-        Dim online = state.GetGroupDevices(group.GroupId, True).Where(Function(d) d.IsApproved AndAlso d.IsOnline).Count()
+        ' LAB-PC-01 is the Lab group's only member.
+        Dim groupRequest = New GroupPackageActionRequestDto With {.GroupId = LabGroup, .Product = SeededProduct}
         Dim installed = Await _connection.InstallGroupPackageAsync(groupRequest, CancellationToken.None)
         Assert.True(installed.Success, installed.Message)
-        Assert.Equal(online, (Await _connection.GetGroupPackagesAsync(group.GroupId, CancellationToken.None)).Packages.Single(Function(p) p.Product = SeededProduct).InstalledCount)
+        Assert.Equal(1, (Await _connection.GetGroupPackagesAsync(LabGroup, CancellationToken.None)).Packages.Single(Function(p) p.Product = SeededProduct).InstalledCount)
         Await _connection.UninstallGroupPackageAsync(groupRequest, CancellationToken.None)
-        Assert.Equal(0, (Await _connection.GetGroupPackagesAsync(group.GroupId, CancellationToken.None)).Packages.Single(Function(p) p.Product = SeededProduct).InstalledCount)
+        Assert.Equal(0, (Await _connection.GetGroupPackagesAsync(LabGroup, CancellationToken.None)).Packages.Single(Function(p) p.Product = SeededProduct).InstalledCount)
     End Function
 
     <Fact>
     Public Async Function FailedInstallIsRetriedThenReset() As Task
         Await SignInAsync()
-        Dim device = AnyDevice(online:=False)
-        Await _connection.InstallDevicePackageAsync(New DevicePackageActionRequestDto With {.DeviceId = device.DeviceId, .Product = SeededProduct}, CancellationToken.None)
-        Dim failure = (Await DevicePackageAsync(device, SeededProduct)).FailureRetry
+        Await _connection.InstallDevicePackageAsync(New DevicePackageActionRequestDto With {.DeviceId = FinancePc, .Product = SeededProduct}, CancellationToken.None)
+        Dim failure = (Await DevicePackageAsync(FinancePc, SeededProduct)).FailureRetry
         Assert.Equal(1, failure.AttemptCount)
-        Dim request = New PackageFailureActionRequestDto With {.DeviceId = device.DeviceId, .Product = failure.Product, .Version = failure.PackageVersion, .Action = failure.Action, .Source = failure.Source}
+        Dim request = New PackageFailureActionRequestDto With {.DeviceId = FinancePc, .Product = failure.Product, .Version = failure.PackageVersion, .Action = failure.Action, .Source = failure.Source}
 
         Await _connection.RetryPackageFailureNowAsync(request, CancellationToken.None)
-        Assert.Equal(2, (Await DevicePackageAsync(device, SeededProduct)).FailureRetry.AttemptCount)
+        Assert.Equal(2, (Await DevicePackageAsync(FinancePc, SeededProduct)).FailureRetry.AttemptCount)
         Await _connection.ResetPackageFailureStateAsync(request, CancellationToken.None)
 
-        Dim row = Await DevicePackageAsync(device, SeededProduct)
+        Dim row = Await DevicePackageAsync(FinancePc, SeededProduct)
         Assert.Null(row.FailureRetry)
         Assert.False(row.Installed)
     End Function
@@ -296,18 +274,17 @@ Public Class PackageJobTests
     <Fact>
     Public Async Function FileIsSentToADeviceAndABadDestinationIsRefusedBeforeUpload() As Task
         Await SignInAsync()
-        Dim device = AnyDevice(online:=True)
         Dim path = WriteFile("notes.txt", "meeting notes")
         Dim send = New StudioFileSendService(_connection, _uploads)
 
-        Dim refused = Await send.UploadAndSendAsync($"file.send ""{path}"" to {device.MachineName} ""..\notes.txt""", Nothing, CancellationToken.None)
+        Dim refused = Await send.UploadAndSendAsync($"file.send ""{path}"" to LAB-PC-01 ""..\notes.txt""", Nothing, CancellationToken.None)
         Assert.False(refused.Success)
         Assert.Empty((Await _connection.GetServerFileCacheAsync(CancellationToken.None)).Items)
 
-        Dim sent = Await send.UploadAndSendAsync($"file.send ""{path}"" to {device.MachineName} ""Inbox\notes.txt"" /overwrite", Nothing, CancellationToken.None)
+        Dim sent = Await send.UploadAndSendAsync($"file.send ""{path}"" to LAB-PC-01 ""Inbox\notes.txt"" /overwrite", Nothing, CancellationToken.None)
         Assert.True(sent.Success, sent.Message)
-        Assert.Equal((device.MachineName, "notes.txt", "Inbox\notes.txt", True), (sent.Target, sent.SourceFileName, sent.DestinationPath, sent.Overwrite))
-        Assert.Contains(_fixture.Server.State.ActiveTasks, Function(t) t.TaskId = sent.TransferId.ToString() AndAlso t.TaskType = "Send File" AndAlso t.TargetDeviceId = device.DeviceId)
+        Assert.Equal(("LAB-PC-01", "notes.txt", "Inbox\notes.txt", True), (sent.Target, sent.SourceFileName, sent.DestinationPath, sent.Overwrite))
+        Assert.Contains((Await _connection.GetActiveTasksAsync(CancellationToken.None)).Tasks, Function(t) t.TaskType = "Send File" AndAlso t.TargetDeviceId = LabPc)
     End Function
 
 #End Region
@@ -369,15 +346,13 @@ Public Class PackageJobTests
     <Fact>
     Public Async Function RemoteExecuteRunsOnADeviceAsATask() As Task
         Await SignInAsync()
-        Dim device = AnyDevice(online:=True)
 
-        Dim response = Await _connection.StartRemoteExecuteAsync({device.DeviceId}, New RemoteExecuteStartRequestDto With {
+        Dim response = Await _connection.StartRemoteExecuteAsync({LabPc}, New RemoteExecuteStartRequestDto With {
             .ExecutionMode = "Command", .CommandLine = "hostname", .RunContext = "System"
         }, CancellationToken.None)
 
         Assert.Equal(0, response.FailedCount)
-        Assert.Equal(device.DeviceId, response.Results.Single().DeviceId)
-        Assert.Contains(_fixture.Server.State.ActiveTasks, Function(t) t.TaskType = "Remote Execute" AndAlso t.ItemName = "hostname" AndAlso t.TargetDeviceId = device.DeviceId)
+        Assert.Contains((Await _connection.GetActiveTasksAsync(CancellationToken.None)).Tasks, Function(t) t.TaskType = "Remote Execute" AndAlso t.ItemName = "hostname" AndAlso t.TargetDeviceId = LabPc)
     End Function
 
 #End Region

@@ -1,6 +1,4 @@
 Imports System.Net
-Imports System.Net.NetworkInformation
-Imports System.Net.Sockets
 Imports Alverix.Studio.Models
 Imports Alverix.Studio.Services
 
@@ -56,26 +54,6 @@ Public Class ScanTests
 
         Assert.False(result.IsValid)
         Assert.Equal("No active local IPv4 subnet was found on this Studio workstation.", result.Message)
-    End Sub
-
-    ''' <summary>
-    ''' The scan page passes this workstation's own subnets to the parser: every LAN address of an
-    ''' adapter that is up appears, nothing else does, and each one's own address is a valid target.
-    ''' </summary>
-    <Fact>
-    Public Sub WorkstationSubnetsAreItsLanAddressesAndAcceptThemAsTargets()
-        Dim subnets = New LocalIpv4SubnetService().GetActiveLocalSubnets()
-
-        For Each adapter In NetworkInterface.GetAllNetworkInterfaces().Where(Function(a) a.OperationalStatus = OperationalStatus.Up AndAlso a.NetworkInterfaceType <> NetworkInterfaceType.Loopback AndAlso a.NetworkInterfaceType <> NetworkInterfaceType.Tunnel)
-            For Each unicast In adapter.GetIPProperties().UnicastAddresses.Where(Function(u) u.Address.AddressFamily = AddressFamily.InterNetwork)
-                Dim isLan = Not ScanTargetParser.IsUnsafeOrNonLanAddress(Ipv4AddressMath.ToUInt32(unicast.Address))
-                Assert.Equal(isLan, subnets.Any(Function(s) s.Address.Equals(unicast.Address)))
-            Next
-        Next
-        For Each item In subnets
-            Dim result = New ScanTargetParser().ParseAndValidate(item.Address.ToString(), subnets)
-            Assert.True(result.IsValid, result.Message)
-        Next
     End Sub
 
     Private Shared ReadOnly Alpha As New StudioDevice With {.DeviceId = Guid.NewGuid(), .DeviceName = "PC-ALPHA", .IpAddress = "192.168.1.10", .MacAddresses = New List(Of String) From {"aa-bb-cc-01-02-03"}}

@@ -14,6 +14,9 @@ Public MustInherit Class StandInServerTestBase
     Public Shared ReadOnly RebuiltPc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d3")    ' pending, rebuild of FinancePc
     Public Shared ReadOnly KioskPc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d4")      ' pending
     Public Shared ReadOnly LocalhostPc As New Guid("7d3e9a10-2b44-4c1e-8f00-0000000000d5")  ' approved, online; for Remote View
+    ' Groups of the same file.
+    Public Shared ReadOnly LabGroup As New Guid("1a0c6b2e-4f5d-4a8b-9c01-000000000a01")      ' LAB-PC-01 through its child Bench
+    Public Shared ReadOnly BenchGroup As New Guid("1a0c6b2e-4f5d-4a8b-9c01-000000000a02")
 
     Protected ReadOnly _fixture As New StandInServerFixture()
     Protected ReadOnly _connection As New StudioAdminConnection()
