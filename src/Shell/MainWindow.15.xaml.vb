@@ -210,8 +210,9 @@ Partial Public Class MainWindow
         If (SettingsServerPage.Visibility = Visibility.Visible) Then
             LoadTrustedServers()
             EnsureServerFileCacheLoadedAsync()
+            LoadNotificationSettingsAsync()
         End If
-        If (SettingsClientPage.Visibility = Visibility.Visible AndAlso _connectionState = StudioAdminConnectionState.Authenticated AndAlso _adminConnection.IsAuthenticated) Then
+        If ((SettingsServerPage.Visibility = Visibility.Visible OrElse SettingsClientPage.Visibility = Visibility.Visible) AndAlso _connectionState = StudioAdminConnectionState.Authenticated AndAlso _adminConnection.IsAuthenticated) Then
             LoadServerSettingsMetadataAsync()
         End If
         If (SettingsAgentPage.Visibility = Visibility.Visible AndAlso _connectionState = StudioAdminConnectionState.Authenticated AndAlso _adminConnection.IsAuthenticated) Then
@@ -375,6 +376,9 @@ Partial Public Class MainWindow
         ' A null response only updates the status text; the combos and the save button keep their
         ' previous state.
         ApplyGlobalAgentPolicyToCombos(response.EffectivePolicy)
+        If (GlobalAgentPolicyEffectiveText IsNot Nothing) Then
+            GlobalAgentPolicyEffectiveText.Text = FormatAgentPolicyEffectiveText(response.EffectivePolicy, "global policy")
+        End If
 
         If (GlobalAgentPolicySaveButton IsNot Nothing) Then
             GlobalAgentPolicySaveButton.IsEnabled = CanManageGlobalAgentPolicy()
