@@ -143,6 +143,7 @@ Namespace Shell
                     _remoteDesktopPortSource = If(response.Device.EffectiveRdpPortSourceDisplayName, String.Empty)
                     _remoteDesktopPortOverride = response.Device.RdpPortOverride
                     ApplyRemoteDesktopPortSettings(response.Device)
+                    ApplyDeviceAgentPolicySettings(response.Device)
                     UpdateStatusOrb(IsLiveState(_currentDeviceState))
                 ElseIf RemoteDesktopPortSettingsStatusText IsNot Nothing Then
                     RemoteDesktopPortSettingsStatusText.Text = "Device settings could not be loaded."

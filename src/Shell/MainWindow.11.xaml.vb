@@ -315,10 +315,12 @@ Partial Public Class MainWindow
         Dim token = cancellation.Token
         Dim lookupTask = Task.Run(
             Async Function() As Task
+                Dim acquired As Boolean = False
                 Try
                     ' The shared semaphore limits how many host-name lookups run at once. Queued
                     ' lookups wait here and give up when the scan's token is cancelled.
                     Await semaphore.WaitAsync(token)
+                    acquired = True
                     If token.IsCancellationRequested Then
                         Return
                     End If
@@ -340,7 +342,8 @@ Partial Public Class MainWindow
                 Catch ex As OperationCanceledException
                 Catch
                 Finally
-                    semaphore.Release()
+                    ' A wait cancelled before it took a slot has none to give back.
+                    If acquired Then semaphore.Release()
                 End Try
             End Function)
 

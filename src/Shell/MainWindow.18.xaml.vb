@@ -260,7 +260,7 @@ Partial Public Class MainWindow
             Return
         End If
 
-        OpenGroupDetailsWindow(item, "Packages")
+        OpenGroupDetailsWindow(item, "Winget Packages")
         StatusText.Text = $"Group properties opened for {item.Name}."
     End Sub
 
