@@ -23,7 +23,9 @@ Partial Public NotInheritable Class ServerState
     End Function
 
     ''' <summary>
-    ''' The matching findings grouped across devices, worst first, then by devices affected.
+    ''' The matching findings grouped across devices, worst first, then by devices affected. Each
+    ''' device's record of a finding is one occurrence; first and last seen are the earliest and
+    ''' latest time an occurrence was seen.
     ''' </summary>
     Public Function SearchPostureFindings(severity As String, category As String, textSearch As String, limit As Integer,
                                           Optional devices As IEnumerable(Of DeviceRecord) = Nothing) As List(Of SecurityPostureFindingSummaryDto)
@@ -36,7 +38,10 @@ Partial Public NotInheritable Class ServerState
                 .Category = g.First().Finding.Category,
                 .Title = g.First().Finding.Title,
                 .Recommendation = g.First().Finding.Recommendation,
-                .AffectedDeviceCount = g.Select(Function(f) f.Device).Distinct().Count()
+                .AffectedDeviceCount = g.Select(Function(f) f.Device).Distinct().Count(),
+                .OccurrenceCount = g.Count(),
+                .FirstSeenUtc = g.Min(Function(f) f.Finding.LastSeenUtc),
+                .LastSeenUtc = g.Max(Function(f) f.Finding.LastSeenUtc)
             }).
             OrderBy(Function(f) SeverityRank(f.Severity)).ThenByDescending(Function(f) f.AffectedDeviceCount).ThenBy(Function(f) f.Title, StringComparer.OrdinalIgnoreCase)
         Return If(limit > 0, found.Take(limit), found).ToList()
@@ -104,6 +109,10 @@ Partial Public NotInheritable Class ServerState
         Return response
     End Function
 
+    ''' <summary>
+    ''' A device's posture row. Its winget packages are the managed packages installed on it, the
+    ''' ones a group window lists under Winget Packages.
+    ''' </summary>
     Public Function ToPostureDeviceResult(device As DeviceRecord) As SecurityPostureDeviceSearchResultDto
         Dim findings = GetActiveFindings(device)
         Return New SecurityPostureDeviceSearchResultDto With {
@@ -113,7 +122,12 @@ Partial Public NotInheritable Class ServerState
             .WorstFindingTitle = findings.OrderBy(Function(f) SeverityRank(f.Severity)).Select(Function(f) f.Title).FirstOrDefault(),
             .ActiveFindingCount = findings.Count,
             .LastPostureCollectedUtc = device.SecurityPosture?.CollectedUtc,
-            .LastSeenUtc = device.LastSeenUtc
+            .LastSeenUtc = device.LastSeenUtc,
+            .CurrentUser = device.CurrentUser,
+            .Status = device.Status,
+            .OccurrenceCount = findings.Count,
+            .InventoryCollectedUtc = device.SoftwareInventoryCollectedAtUtc,
+            .WingetPackageCount = DevicePackages.Where(Function(p) p.DeviceId = device.DeviceId AndAlso Not String.IsNullOrEmpty(p.InstalledVersion)).Count()
         }
     End Function
 

@@ -302,6 +302,9 @@ Namespace Protocol.Admin
         Public Property Title As String
         Public Property Recommendation As String
         Public Property AffectedDeviceCount As Integer
+        Public Property OccurrenceCount As Integer
+        Public Property FirstSeenUtc As DateTimeOffset?
+        Public Property LastSeenUtc As DateTimeOffset?
     End Class
 
     Public Class SecurityPostureDeviceSearchResultDto
@@ -312,6 +315,11 @@ Namespace Protocol.Admin
         Public Property ActiveFindingCount As Integer
         Public Property LastPostureCollectedUtc As DateTimeOffset?
         Public Property LastSeenUtc As DateTimeOffset?
+        Public Property CurrentUser As String
+        Public Property Status As String
+        Public Property OccurrenceCount As Integer
+        Public Property InventoryCollectedUtc As DateTimeOffset?
+        Public Property WingetPackageCount As Integer
     End Class
 
     Public Class SecurityPostureFindingsSearchRequestDto
