@@ -48,6 +48,11 @@ Public Class GroupMonitorJobTests
         Assert.Equal((False, "Bench"), (device.EffectiveAgentPolicy.AllowRemoteView, device.EffectiveAgentPolicySourceDisplayName))
         Dim posture = Await _connection.GetGroupSecurityPostureSummaryAsync(LabGroup, _none)
         Assert.Equal((1, 1), (posture.Summary.AtRiskDevices, posture.DevicesNeedingAttention.Count))
+        ' The group window's posture grids bind these.
+        Dim attention = posture.DevicesNeedingAttention.Single()
+        Assert.Equal(("CONTOSO\alice", "Online", 2), (attention.CurrentUser, attention.Status, attention.OccurrenceCount))
+        Assert.Equal(1, posture.Summary.TopFindings(0).OccurrenceCount)
+        Assert.NotNull(posture.Summary.TopFindings(0).FirstSeenUtc)
     End Function
 
     <Fact>
