@@ -32,6 +32,11 @@ Public NotInheritable Class AdminSession
     ''' </summary>
     Public Property User As UserAccount
 
+    ''' <summary>
+    ''' How the user signed in (Password, Totp, RecoveryCode or TrustedDevice), for the audit.
+    ''' </summary>
+    Public Property AuthMode As String
+
     Friend Property PasswordChallenge As PendingPasswordChallenge
     Friend Property TwoFactorChallenge As PendingTwoFactorChallenge
 

@@ -26,11 +26,11 @@ Partial Public NotInheritable Class ServerState
     Public ReadOnly Property AuditEvents As New List(Of AuditEventDto)()
 
     ''' <summary>
-    ''' Records one change made by a signed-in user. Every area calls it for each mutation it
-    ''' performs; with the audit mode "off" nothing is kept. eventType is the command name, such
-    ''' as "security.user.create".
+    ''' Records one change made by the user signed in on session. Every area calls it for each
+    ''' mutation it performs; with the audit mode "off" nothing is kept. eventType is the command
+    ''' name, such as "security.user.create".
     ''' </summary>
-    Friend Function RecordAudit(actor As UserAccount,
+    Friend Function RecordAudit(session As AdminSession,
                                 eventType As String,
                                 category As String,
                                 targetType As String,
@@ -40,6 +40,7 @@ Partial Public NotInheritable Class ServerState
                                 Optional reason As String = "",
                                 Optional targetDeviceId As Guid? = Nothing) As AuditEventDto
         If String.Equals(GetSetting(AuditModeKey), "off", StringComparison.OrdinalIgnoreCase) Then Return Nothing
+        Dim actor = session?.User
         Dim auditEvent As New AuditEventDto With {
             .EventId = Guid.NewGuid(),
             .TimestampUtc = DateTimeOffset.UtcNow,
@@ -54,7 +55,7 @@ Partial Public NotInheritable Class ServerState
             .ActorUserId = actor?.UserId.ToString("D"),
             .Source = "Admin",
             .Authenticated = actor IsNot Nothing,
-            .AuthMode = "Password",
+            .AuthMode = session?.AuthMode,
             .TargetType = targetType,
             .TargetId = targetId,
             .TargetName = targetName,

@@ -371,7 +371,7 @@ Partial Public NotInheritable Class ServerState
                 .DesiredVersion = desiredVersion,
                 .ActualState = If(installed.Length > 0, "Installed", "NotInstalled"),
                 .ActualVersion = installed,
-                .SourceDescription = If(SameText(assignment.TargetType, "Device"), "Device policy", $"Group policy: {assignment.TargetName}"),
+                .SourceDescription = If(SameText(assignment.TargetType, "Device"), "DirectDevice", $"InheritedGroup: {assignment.TargetName}"),
                 .SourceAssignmentId = assignment.AssignmentId,
                 .FailureRetry = ToFailureSummary(pair.Key, state?.Failure)
             }

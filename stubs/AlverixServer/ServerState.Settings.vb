@@ -54,8 +54,8 @@ Partial Public NotInheritable Class ServerState
         BooleanSetting("PackagePolicyAutomaticEnforcement", "config.packagepolicyautomaticenforcementondeviceonline", "Enforce when a device comes online", "A device coming online is enforced at once.", False, {"package.policy.automatic_enforcement.manage"}),
         IntegerSetting("PackagePolicyAutomaticEnforcement", "config.packagepolicyautomaticenforcementmaxtasksperrun", "Maximum tasks per run", "Cap on the tasks one run starts.", 50, 1, 1000, {"package.policy.automatic_enforcement.manage"}),
         IntegerSetting("Uploads", "config.uploads.maxsinglemegabytes", "Largest upload (MB)", "Largest single file Studio may upload.", 2048, 1, 102400),
-        IntegerSetting("Transfers", "config.transfers.maxsinglemegabytes", "Largest file transfer (MB)", "Largest single file sent to a device.", 2048, 1, 102400),
-        BooleanSetting("Transfers", "config.transfers.allowFullClientDestinationPaths", "Allow full destination paths", "Files may be sent to any path, not only the device's transfer folder.", False, ServerManagePermissions),
+        IntegerSetting("FileTransfers", "config.transfers.maxsinglemegabytes", "Largest file transfer (MB)", "Largest single file sent to a device.", 2048, 1, 102400),
+        BooleanSetting("FileTransfers", "config.transfers.allowFullClientDestinationPaths", "Allow full destination paths", "Files may be sent to any path, not only the device's transfer folder.", False, ServerManagePermissions),
         IntegerSetting("Client", "config.client.remoteDesktop.defaultPort", "Remote Desktop default port", "Port Studio connects Remote Desktop to.", 3389, 1, 65535, {"Settings.Manage", "Settings.Client.Manage"})
     }
 

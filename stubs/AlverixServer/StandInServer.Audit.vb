@@ -125,9 +125,9 @@ Partial Public NotInheritable Class StandInServer
     ''' device id, or one event for the other target when no device is concerned.
     ''' </summary>
     Friend Sub AuditMutation(session As AdminSession, command As String, category As String, devices As IEnumerable(Of DeviceRecord), targetId As String, targetName As String, message As String, reason As String)
-        If Not devices.Any() Then State.RecordAudit(session.User, command, category, category, targetId, targetName, message, reason)
+        If Not devices.Any() Then State.RecordAudit(session, command, category, category, targetId, targetName, message, reason)
         For Each device In devices
-            State.RecordAudit(session.User, command, category, "Device", device.DeviceId.ToString("D"), device.MachineName, message, reason, device.DeviceId)
+            State.RecordAudit(session, command, category, "Device", device.DeviceId.ToString("D"), device.MachineName, message, reason, device.DeviceId)
         Next
     End Sub
 

@@ -115,7 +115,7 @@ Partial Public NotInheritable Class StandInServer
     End Function
 
     Private Function ExternalToolChanged(session As AdminSession, eventType As String, tool As ExternalToolDto, message As String, Optional reason As String = "") As AdminResponseEnvelope
-        State.RecordAudit(session.User, eventType, "ExternalTools", "ExternalTool", tool.ToolId.ToString("D"), tool.Name, message, reason)
+        State.RecordAudit(session, eventType, "ExternalTools", "ExternalTool", tool.ToolId.ToString("D"), tool.Name, message, reason)
         Return Ok(New ExternalToolMutationResponseDto With {.ToolId = tool.ToolId, .Message = message})
     End Function
 

@@ -71,7 +71,7 @@ Partial Public NotInheritable Class StandInServer
     End Function
 
     Private Function HardwareSupportLinkChanged(session As AdminSession, eventType As String, rule As HardwareSupportLinkRuleDto, message As String) As AdminResponseEnvelope
-        State.RecordAudit(session.User, eventType, "HardwareSupportLinks", "HardwareSupportLink", rule.Id.ToString("D"), rule.Name, message)
+        State.RecordAudit(session, eventType, "HardwareSupportLinks", "HardwareSupportLink", rule.Id.ToString("D"), rule.Name, message)
         Return Ok(New HardwareSupportLinkMutationResponseDto With {.RuleId = rule.Id, .Message = message})
     End Function
 

@@ -211,7 +211,7 @@ Partial Public NotInheritable Class StandInServer
     End Sub
 
     Private Function UserChanged(session As AdminSession, eventType As String, user As UserAccount, message As String, Optional reason As String = "") As AdminResponseEnvelope
-        State.RecordAudit(session.User, eventType, "Security", "User", user.UserId.ToString("D"), user.Username, message, reason)
+        State.RecordAudit(session, eventType, "Security", "User", user.UserId.ToString("D"), user.Username, message, reason)
         Return Ok(New SecurityUserMutationResponseDto With {.Message = message})
     End Function
 
@@ -355,7 +355,7 @@ Partial Public NotInheritable Class StandInServer
     End Function
 
     Private Function RoleChanged(session As AdminSession, eventType As String, role As RoleRecord, message As String, Optional reason As String = "") As AdminResponseEnvelope
-        State.RecordAudit(session.User, eventType, "Security", "Role", role.RoleId.ToString("D"), role.Name, message, reason)
+        State.RecordAudit(session, eventType, "Security", "Role", role.RoleId.ToString("D"), role.Name, message, reason)
         Return Ok(New SecurityRoleMutationResponseDto())
     End Function
 

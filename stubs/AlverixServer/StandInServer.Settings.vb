@@ -51,7 +51,7 @@ Partial Public NotInheritable Class StandInServer
             Dim changes = accepted.Where(Function(p) p.Value <> State.GetSetting(p.Key)).Select(Function(p) $"{p.Key}: {State.GetSetting(p.Key)} -> {p.Value}").ToList()
             State.ApplySettings(accepted, writeToStartup:=True)
             If changes.Count > 0 Then
-                State.RecordAudit(session.User, "config.settings.update", "Settings", "ServerSettings", ServerState.StartupFileName, "Server settings", String.Join("; ", changes), request.Reason)
+                State.RecordAudit(session, "config.settings.update", "Settings", "ServerSettings", ServerState.StartupFileName, "Server settings", String.Join("; ", changes), request.Reason)
             End If
             response.StatusMessage = $"{changes.Count} setting(s) changed, saved to {ServerState.StartupFileName} and applied."
         End If
@@ -101,7 +101,7 @@ Partial Public NotInheritable Class StandInServer
         State.StartupContent = request.Content
         State.StartupModifiedUtc = DateTimeOffset.UtcNow
         State.ApplySettings(accepted, writeToStartup:=False)
-        State.RecordAudit(session.User, "server.startupconfig.save", "Settings", "StartupConfig", ServerState.StartupFileName, ServerState.StartupFileName,
+        State.RecordAudit(session, "server.startupconfig.save", "Settings", "StartupConfig", ServerState.StartupFileName, ServerState.StartupFileName,
                           $"Saved {lines.Count} line(s); {accepted.Count} setting(s) applied.", request.Reason)
 
         Dim saved = BuildStartupConfigResponse()
@@ -118,7 +118,7 @@ Partial Public NotInheritable Class StandInServer
         Dim recognised = keys.Where(Function(k) ServerState.FindSettingDefinition(k) IsNot Nothing).Count()
         Dim blank = keys.Where(Function(k) k Is Nothing).Count()
         Dim retentionCutoff = DateTimeOffset.UtcNow.AddDays(-State.GetSettingInteger(ServerState.AuditRetentionDaysKey))
-        Dim memoryNote = "The stand-in server keeps its state in memory; nothing is written to disk."
+        Dim memoryNote = "The stand-in server keeps its state in memory; it writes nothing to disk but its certificate file."
         Return Ok(New SettingsDiagnosticsResponseDto With {
             .Network = New SettingsNetworkDiagnosticsDto With {
                 .AdminListenerPort = Port,
@@ -143,7 +143,7 @@ Partial Public NotInheritable Class StandInServer
             .Audit = New SettingsAuditDiagnosticsDto With {
                 .AuditStoreType = "Memory",
                 .Exists = True,
-                .Status = "Recording",
+                .Status = If(State.GetSetting(ServerState.AuditModeKey) = "off", "Off", "Recording"),
                 .AuditMode = State.GetSetting(ServerState.AuditModeKey),
                 .AuditRetentionDays = State.GetSettingInteger(ServerState.AuditRetentionDaysKey),
                 .RetentionCleanupStatus = "Not run",
@@ -158,7 +158,7 @@ Partial Public NotInheritable Class StandInServer
             .Storage = New SettingsStorageDiagnosticsDto With {.Warning = memoryNote},
             .Paths = New SettingsServerPathsDiagnosticsDto With {.Warning = memoryNote},
             .Certificate = New SettingsCertificateDiagnosticsDto With {
-                .CertificateStore = "Made at start-up",
+                .CertificateStore = If(CertificatePath, "Made at start-up"),
                 .Exists = True,
                 .Status = "Valid",
                 .Subject = Certificate.Subject,

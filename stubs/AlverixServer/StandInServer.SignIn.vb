@@ -76,7 +76,7 @@ Partial Public NotInheritable Class StandInServer
 
         If user.TwoFactorEnabled Then Return Ok(StartTwoFactor(session, user, TwoFactorRequiredState))
         If user.TwoFactorSetupRequired Then Return Ok(StartTwoFactor(session, user, TwoFactorSetupRequiredState))
-        Return Ok(CompleteSignIn(session, user, False, Nothing, Nothing, Nothing))
+        Return Ok(CompleteSignIn(session, user, "Password", False, Nothing, Nothing, Nothing))
     End Function
 
     Private Shared Function ProofMatches(user As UserAccount, nonce As Byte(), proof As Byte()) As Boolean
@@ -110,7 +110,7 @@ Partial Public NotInheritable Class StandInServer
         If Not VerifyTotpCode(challenge.User.TotpSecret, request.Code) Then
             Return CountFailedAttempt(session, challenge, "InvalidCode", "The authenticator code is not valid.")
         End If
-        Return Ok(CompleteSignIn(session, challenge.User, request.TrustThisDevice, request.TrustedDeviceName, request.TrustedDeviceWindowsUserName, request.TrustedDeviceClientLabel))
+        Return Ok(CompleteSignIn(session, challenge.User, ServerState.TwoFactorTotp, request.TrustThisDevice, request.TrustedDeviceName, request.TrustedDeviceWindowsUserName, request.TrustedDeviceClientLabel))
     End Function
 
     Private Function VerifyRecoveryCode(session As AdminSession, request As AdminTwoFactorVerifyRecoveryCodeRequestDto) As AdminResponseEnvelope
@@ -123,7 +123,7 @@ Partial Public NotInheritable Class StandInServer
         If Not ConsumeRecoveryCode(challenge.User, request.RecoveryCode) Then
             Return CountFailedAttempt(session, challenge, "InvalidCode", "The recovery code is not valid or was already used.")
         End If
-        Return Ok(CompleteSignIn(session, challenge.User, request.TrustThisDevice, request.TrustedDeviceName, request.TrustedDeviceWindowsUserName, request.TrustedDeviceClientLabel))
+        Return Ok(CompleteSignIn(session, challenge.User, "RecoveryCode", request.TrustThisDevice, request.TrustedDeviceName, request.TrustedDeviceWindowsUserName, request.TrustedDeviceClientLabel))
     End Function
 
     Private Function VerifyTrustedDevice(session As AdminSession, request As AdminTwoFactorTrustedDeviceVerifyRequestDto) As AdminResponseEnvelope
@@ -140,7 +140,7 @@ Partial Public NotInheritable Class StandInServer
         If device Is Nothing OrElse Not CryptographicOperations.FixedTimeEquals(Convert.FromHexString(device.TokenHash), Convert.FromHexString(tokenHash)) Then
             Return CountFailedAttempt(session, challenge, "TrustedDeviceInvalid", "This device is not trusted for the account, or its trust expired.")
         End If
-        Return Ok(CompleteSignIn(session, challenge.User, False, Nothing, Nothing, Nothing))
+        Return Ok(CompleteSignIn(session, challenge.User, "TrustedDevice", False, Nothing, Nothing, Nothing))
     End Function
 
     Private Function BeginSignInSetup(session As AdminSession, request As AdminTwoFactorSetupBeginRequestDto) As AdminResponseEnvelope
@@ -160,7 +160,7 @@ Partial Public NotInheritable Class StandInServer
             Return CountFailedAttempt(session, challenge, "InvalidCode", "The authenticator code is not valid.")
         End If
         Dim recoveryCodes = EnableTotp(challenge.User, challenge.SetupSecret)
-        Dim response = CompleteSignIn(session, challenge.User, False, Nothing, Nothing, Nothing)
+        Dim response = CompleteSignIn(session, challenge.User, ServerState.TwoFactorTotp, False, Nothing, Nothing, Nothing)
         response.RecoveryCodes = recoveryCodes
         Return Ok(response)
     End Function
@@ -194,14 +194,15 @@ Partial Public NotInheritable Class StandInServer
     End Function
 
     ''' <summary>
-    ''' Signs the session in; with trustThisDevice (and the server allowing it) it also issues a
-    ''' trusted-device token, of which only the hash is kept.
+    ''' Signs the session in by authMode, the step that completed it; with trustThisDevice (and the
+    ''' server allowing it) it also issues a trusted-device token, of which only the hash is kept.
     ''' </summary>
-    Private Function CompleteSignIn(session As AdminSession, user As UserAccount, trustThisDevice As Boolean,
+    Private Function CompleteSignIn(session As AdminSession, user As UserAccount, authMode As String, trustThisDevice As Boolean,
                                     deviceName As String, windowsUserName As String, clientLabel As String) As AdminAuthenticateResponseDto
         Dim now = DateTimeOffset.UtcNow
         session.TwoFactorChallenge = Nothing
         session.User = user
+        session.AuthMode = authMode
         user.LastLoginUtc = now
         ' A user with two-factor on only gets here through a verified second factor.
         If user.TwoFactorEnabled Then user.TwoFactorLastVerifiedUtc = now

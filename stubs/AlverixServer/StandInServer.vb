@@ -10,9 +10,9 @@ Imports Alverix.Protocol
 Imports Alverix.Protocol.Admin
 
 ''' <summary>
-''' The admin endpoint: TLS on 127.0.0.1 with a certificate made at start, one
-''' <see cref="AdminSession"/> per connection, and a table of request kinds that each area file
-''' fills from its own Register*Kinds method, each kind with the permissions it needs.
+''' The admin endpoint: TLS on 127.0.0.1 with a certificate made at start or kept from an earlier
+''' one, one <see cref="AdminSession"/> per connection, and a table of request kinds that each area
+''' file fills from its own Register*Kinds method, each kind with the permissions it needs.
 ''' </summary>
 Partial Public NotInheritable Class StandInServer
     Implements IDisposable
@@ -29,6 +29,11 @@ Partial Public NotInheritable Class StandInServer
     Public ReadOnly Property CertificateFingerprint As String
     Friend ReadOnly Property Certificate As X509Certificate2
 
+    ''' <summary>
+    ''' The file the certificate is kept in across restarts; Nothing when it lives in memory only.
+    ''' </summary>
+    Friend ReadOnly Property CertificatePath As String
+
     Private Sub New(state As ServerState)
         Me.State = state
         RegisterSignInKinds()
@@ -40,12 +45,17 @@ Partial Public NotInheritable Class StandInServer
     End Sub
 
     ''' <summary>
-    ''' Loads the seed, makes the certificate and starts listening on 127.0.0.1; port 0 takes any
-    ''' free port, which <see cref="Port"/> then tells.
+    ''' Loads the seed, takes the certificate and starts listening on 127.0.0.1; port 0 takes any
+    ''' free port, which <see cref="Port"/> then tells. The certificate is read from
+    ''' certificatePath, or made and saved there when the file is missing, so that a client's
+    ''' stored pin still matches after a restart; without a path it is made for this run only.
     ''' </summary>
-    Public Shared Function Start(port As Integer, seedPath As String) As StandInServer
+    Public Shared Function Start(port As Integer, seedPath As String, Optional certificatePath As String = Nothing) As StandInServer
         Dim server As New StandInServer(ServerState.Load(seedPath))
-        server._Certificate = CreateCertificate()
+        server._CertificatePath = certificatePath
+        Dim kept = certificatePath IsNot Nothing AndAlso File.Exists(certificatePath)
+        server._Certificate = If(kept, X509CertificateLoader.LoadPkcs12FromFile(certificatePath, Nothing), CreateCertificate())
+        If certificatePath IsNot Nothing AndAlso Not kept Then File.WriteAllBytes(certificatePath, server.Certificate.Export(X509ContentType.Pfx))
         server._CertificateFingerprint = Global.Alverix.Common.CertificateFingerprint.FromCertificate(server.Certificate)
         server._listener = New TcpListener(IPAddress.Loopback, port)
         server._listener.Start()
@@ -114,8 +124,9 @@ Partial Public NotInheritable Class StandInServer
         Using key = RSA.Create(2048)
             Dim request As New CertificateRequest("CN=Alverix Stand-in Server", key, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
             Using created = request.CreateSelfSigned(DateTimeOffset.UtcNow.AddDays(-1), DateTimeOffset.UtcNow.AddYears(1))
-                ' Re-imported from PFX so that SslStream can use the private key on every OS.
-                Return X509CertificateLoader.LoadPkcs12(created.Export(X509ContentType.Pfx), Nothing)
+                ' Re-imported from PFX so that SslStream can use the private key on every OS, and
+                ' exportable so that Start can keep it in a file.
+                Return X509CertificateLoader.LoadPkcs12(created.Export(X509ContentType.Pfx), Nothing, X509KeyStorageFlags.Exportable)
             End Using
         End Using
     End Function
