@@ -131,8 +131,9 @@ Partial Public NotInheritable Class StandInServer
     End Function
 
     ''' <summary>
-    ''' Replaces what the metadata editor edits, the version included; identity, approval state
-    ''' and content stay.
+    ''' Replaces what the metadata editor edits; identity, approval state and content stay. A
+    ''' changed version is saved as a new version beside the original, which is kept: a copy of its
+    ''' content that starts Imported.
     ''' </summary>
     Private Function UpdatePackageMetadata(session As AdminSession, request As PackageMetadataUpdateRequestDto) As AdminResponseEnvelope
         Dim record = State.FindPackage(If(request?.OriginalProduct, request?.OriginalPackageId), request?.OriginalVersion)
@@ -146,6 +147,10 @@ Partial Public NotInheritable Class StandInServer
             Return Ok(New PackageMetadataUpdateResponseDto With {.Message = $"{record.Metadata.Product} {updated.Version.Trim()} already exists."})
         End If
 
+        If clash Is Nothing Then
+            record = ServerState.ReadPackageZip(record.ZipBytes, Nothing)
+            State.PackageVersions.Add(record)
+        End If
         Dim m = record.Metadata
         m.Version = updated.Version.Trim()
         m.Name = updated.Name
