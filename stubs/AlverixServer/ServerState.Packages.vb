@@ -52,6 +52,7 @@ Public Class PackageFailureRecord
     Public Property FailureSummary As String = String.Empty
     Public Property AttemptCount As Integer
     Public Property NextRetryUtc As DateTimeOffset?
+    Public Property RelatedTaskId As Guid?
 End Class
 
 Partial Public NotInheritable Class ServerState
@@ -289,8 +290,9 @@ Partial Public NotInheritable Class ServerState
 
     ''' <summary>
     ''' Records a package install or uninstall as a task on the device. With no agents it succeeds
-    ''' at once on an online device and fails on an offline one; a failure is kept for retry and
-    ''' reset, and a retry of the task from the Tasks list runs the same action again.
+    ''' at once on an online device and fails on an offline one; a failure is kept, with the task
+    ''' that failed, for retry and reset, and a retry of the task from the Tasks list runs the same
+    ''' action again.
     ''' </summary>
     Public Function RunPackageTask(device As DeviceRecord, product As String, version As String, action As String, source As String) As ActiveTaskDto
         Dim run As Func(Of DeviceRecord, String) =
@@ -313,7 +315,10 @@ Partial Public NotInheritable Class ServerState
                 state.LastActionResult = $"{action} of {product} {version} succeeded."
                 Return Nothing
             End Function
-        Return RecordDeviceTask($"Package {action}", device, $"{product} {version}", run, PackageTaskSource)
+        Dim task = RecordDeviceTask($"Package {action}", device, $"{product} {version}", run, PackageTaskSource)
+        Dim failed = If(task.IsFailed, FindDevicePackage(device.DeviceId, product)?.Failure, Nothing)
+        If failed IsNot Nothing Then failed.RelatedTaskId = Guid.Parse(task.TaskId)
+        Return task
     End Function
 
     Public Shared Function ToFailureSummary(product As String, failure As PackageFailureRecord) As PackageFailureRetrySummaryDto
@@ -328,6 +333,7 @@ Partial Public NotInheritable Class ServerState
             .AttemptCount = failure.AttemptCount,
             .MaxAttempts = PackageMaxAttempts,
             .NextRetryUtc = failure.NextRetryUtc,
+            .RelatedTaskId = failure.RelatedTaskId,
             .RetryAllowed = True,
             .ResetAllowed = True
         }

@@ -16,7 +16,6 @@ Partial Public NotInheritable Class ServerState
     Public ReadOnly Property ActiveTasks As New List(Of ActiveTaskDto)()
 
     Private ReadOnly _taskRunners As New Dictionary(Of String, Func(Of DeviceRecord, String))(StringComparer.Ordinal)
-    Private _lastTaskNumber As Integer = 1000
 
     ''' <summary>
     ''' Records and runs one device's part of an action. run carries the action out on the device's
@@ -27,9 +26,8 @@ Partial Public NotInheritable Class ServerState
                                      itemName As String,
                                      run As Func(Of DeviceRecord, String),
                                      Optional source As String = DeviceActionSource) As ActiveTaskDto
-        _lastTaskNumber += 1
         Dim task As New ActiveTaskDto With {
-            .TaskId = _lastTaskNumber.ToString(Globalization.CultureInfo.InvariantCulture),
+            .TaskId = Guid.NewGuid().ToString("D"),
             .TaskType = taskType,
             .Direction = "ServerToDevice",
             .TargetDeviceId = device.DeviceId,
