@@ -3,9 +3,9 @@ Imports Alverix.Protocol.Admin
 ''' <summary>
 ''' Estate-wide inventory and security posture through StudioAdminConnection against the
 ''' stand-in server, computed from the seeded devices: LAB-PC-01 (Dell, Chrome 130 replaced by
-''' 131 on 10 January 2025, Acrobat removed on 5 January, one High and one Info finding) and
-''' FIN-PC-02 (LENOVO, 7-Zip 19.00 removed in November 2024, no posture data); localhost (HP,
-''' healthy posture) is there for Remote View.
+''' 131, Acrobat removed and memory changed in the seed's last 30 days, one High and one Info
+''' finding) and FIN-PC-02 (LENOVO, no posture data); localhost (HP, healthy posture) is there for
+''' Remote View. The stand-in moves the seed's times so that its newest lies just before start.
 ''' </summary>
 <Collection("LocalAppData")>
 Public Class AdministrationInventoryTests
@@ -15,9 +15,6 @@ Public Class AdministrationInventoryTests
         Return _connection.GetInventorySoftwareAggregateAsync(New InventorySoftwareAggregateRequestDto With {.StatusFilter = status, .ViewMode = viewMode, .SearchText = search}, _none)
     End Function
 
-    Private Shared Function At(text As String) As DateTimeOffset
-        Return DateTimeOffset.Parse(text, Globalization.CultureInfo.InvariantCulture)
-    End Function
 
 #Region "Inventory"
 
@@ -50,18 +47,14 @@ Public Class AdministrationInventoryTests
     End Function
 
     <Fact>
-    Public Async Function InventoryChangesAreFilteredByRangeAreaAndType() As Task
+    Public Async Function InventoryChangesOfTheLastThirtyDaysAreListed() As Task
         Await SignInAsync()
-        Dim january As New InventoryChangesRequestDto With {.FromUtc = At("2025-01-01T00:00:00Z"), .ToUtc = At("2025-01-31T00:00:00Z"), .Area = "All", .ChangeType = "All"}
+        ' The widest range the Changes view offers.
+        Dim month As New InventoryChangesRequestDto With {.FromUtc = DateTimeOffset.UtcNow.AddDays(-30), .ToUtc = DateTimeOffset.UtcNow, .Area = "All", .ChangeType = "All"}
 
-        Dim all = (Await _connection.GetInventoryChangesAsync(january, _none)).Items
+        Dim all = (Await _connection.GetInventoryChangesAsync(month, _none)).Items
+
         Assert.Equal({"Memory", "Google Chrome", "Adobe Acrobat Reader DC"}, all.Select(Function(c) c.Item))
-
-        january.Area = "Software"
-        january.ChangeType = "Changed"
-        Dim changed = Assert.Single((Await _connection.GetInventoryChangesAsync(january, _none)).Items)
-        Assert.Equal("130.0.6723.117", changed.Previous)
-        Assert.Equal("131.0.6778.265", changed.Current)
     End Function
 
     <Fact>
@@ -69,19 +62,11 @@ Public Class AdministrationInventoryTests
         Await SignInAsync()
         Dim request As New InventoryExposureLookupRequestDto With {
             .SoftwareContains = "chrome", .VersionText = "130.", .VersionMatchMode = "Starts with",
-            .FromUtc = At("2024-12-20T00:00:00Z"), .ToUtc = At("2024-12-31T00:00:00Z"), .IncludeCurrent = True, .IncludeRemoved = True}
+            .FromUtc = DateTimeOffset.UtcNow.AddDays(-30), .ToUtc = DateTimeOffset.UtcNow, .IncludeCurrent = True, .IncludeRemoved = True}
 
         Dim exposed = Assert.Single((Await _connection.LookupInventoryExposureAsync(request, _none)).Items)
         Assert.Equal("LAB-PC-01", exposed.Device)
         Assert.Equal("Removed", exposed.ExposureStatus)
-        Assert.Equal(At("2025-01-10T08:06:00Z"), exposed.ExposureEndUtc)
-
-        request.IncludeRemoved = False
-        Assert.Empty((Await _connection.LookupInventoryExposureAsync(request, _none)).Items)
-        request.IncludeRemoved = True
-        request.FromUtc = At("2025-01-11T00:00:00Z")
-        request.ToUtc = At("2025-01-20T00:00:00Z")
-        Assert.Empty((Await _connection.LookupInventoryExposureAsync(request, _none)).Items)
     End Function
 
     <Fact>

@@ -64,6 +64,8 @@ Public Class AdministrationSettingsTests
         Assert.Empty(updated.Errors)
         Assert.Equal("7", SettingValue(Await _connection.GetServerSettingsMetadataAsync(_none), "config.wakeonlanport"))
         Assert.Contains("config.wakeonlanport = 7", (Await _connection.GetServerStartupConfigAsync(_none)).Content)
+        ' The Server page builds its file-transfer section from this group.
+        Assert.Contains((Await _connection.GetServerSettingsMetadataAsync(_none)).Groups, Function(g) g.Key = "FileTransfers")
     End Function
 
     <Fact>
@@ -81,9 +83,12 @@ Public Class AdministrationSettingsTests
     Public Async Function DiagnosticsDescribeTheRunningServer() As Task
         Await SignInAsync()
 
+        Await SetSettingAsync("config.audit.mode", "off")
+
         Dim diagnostics = Await _connection.GetSettingsDiagnosticsAsync(_none)
 
         Assert.Equal(_fixture.Server.Port, diagnostics.Network.AdminListenerPort)
+        Assert.Equal("Off", diagnostics.Audit.Status)
     End Function
 
 #End Region

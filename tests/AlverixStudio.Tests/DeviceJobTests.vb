@@ -140,6 +140,7 @@ Public Class DeviceJobTests
 
     <Fact>
     Public Async Function HardwareInventoryRefreshRenewsItsTimes() As Task
+        Dim testStart = DateTimeOffset.UtcNow
         Await SignInAsync()
         Dim before = (Await _connection.GetDeviceHardwareInventoryAsync(LabPc, _none)).CollectedAtUtc
         Dim updated = NextEventAsync(Of DeviceUpdatedAdminEventDto)("DeviceUpdated")
@@ -150,7 +151,7 @@ Public Class DeviceJobTests
         Assert.True((Await _connection.GetDeviceHardwareInventoryAsync(LabPc, _none)).CollectedAtUtc > before)
         Assert.Contains("HardwareInventory", (Await updated).ChangedFields)
         Dim software = Await _connection.GetDeviceSoftwareInventoryAsync(LabPc, "", _none)
-        Assert.True(software.CollectedAtUtc < DateTimeOffset.UtcNow.AddDays(-1))
+        Assert.True(software.CollectedAtUtc < testStart)
     End Function
 
     <Fact>

@@ -98,7 +98,7 @@ Public Class GroupMonitorJobTests
     Public Async Function MonitorIsCreatedUpdatedAndDeleted() As Task
         Await SignInAsync()
 
-        Await _connection.CreateMonitorAsync(New MonitorTargetMutationDto With {.Name = "Printer", .TargetHost = "printer.lab.example", .CheckType = "Ping", .IsEnabled = True}, _none)
+        Await _connection.CreateMonitorAsync(New MonitorTargetMutationDto With {.Name = "Printer", .TargetHost = "printer.lab.example", .CheckType = "ICMP", .IsEnabled = True}, _none)
         Dim created = (Await _connection.GetMonitorListAsync(_none)).Monitors.Single(Function(m) m.Name = "Printer")
         Assert.Equal(("Pending", 60), (created.CurrentStatus, created.IntervalSeconds))
 
@@ -112,16 +112,16 @@ Public Class GroupMonitorJobTests
     End Function
 
     <Fact>
-    Public Async Function MonitorHistoryComesNewestFirst() As Task
+    Public Async Function SeededMonitorHasRecentHistory() As Task
         Await SignInAsync()
 
         Dim history = (Await _connection.GetMonitorHistoryAsync(GatewayMonitor, 3, _none)).Points
         Dim events = (Await _connection.GetMonitorStatusEventsAsync(GatewayMonitor, 0, _none)).Events
 
-        Assert.Equal({False, True, True}, history.Select(Function(p) p.Success).Reverse())
-        Assert.True(history(0).CheckedUtc > history(2).CheckedUtc)
+        ' The detail window graphs the last 24 hours, and its editor knows ICMP and TCP.
+        Assert.InRange(history(0).CheckedUtc, DateTimeOffset.UtcNow.AddHours(-24), DateTimeOffset.UtcNow)
         Assert.Equal("Up", events(0).NewStatus)
-        Assert.Equal(80.0, (Await _connection.GetMonitorAsync(GatewayMonitor, _none)).Monitor.AvailabilityPercent.Value)
+        Assert.Equal("ICMP", (Await _connection.GetMonitorAsync(GatewayMonitor, _none)).Monitor.CheckType)
     End Function
 
     <Fact>

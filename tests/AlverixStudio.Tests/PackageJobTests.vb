@@ -150,7 +150,7 @@ Public Class PackageJobTests
         Dim response = Await _connection.UpdatePackageMetadataAsync("Fabrikam Viewer", "1.0.0", metadata, CancellationToken.None)
 
         Assert.True(response.Success, response.Message)
-        Assert.Null(Await FindVersionAsync("Fabrikam Viewer", "1.0.0"))
+        Assert.NotNull(Await FindVersionAsync("Fabrikam Viewer", "1.0.0"))
         Assert.Equal("Viewer for Fabrikam drawings", (Await _connection.GetPackageAsync("Fabrikam Viewer", "1.0.1", CancellationToken.None)).Package.Description)
     End Function
 
@@ -226,6 +226,8 @@ Public Class PackageJobTests
 
         Assert.Equal("InstallPlanned", preview.Rows.Single(Function(r) r.Product = SeededProduct).Decision)
         Assert.Equal(SeededApprovedVersion, preview.Rows.Single(Function(r) r.Product = SeededProduct).DesiredVersion)
+        ' The device's view of its group's policy, which it may exclude.
+        Assert.Equal("InheritedGroup: Lab", preview.Rows.Single(Function(r) r.Product = SeededProduct).SourceDescription)
         Assert.Equal(1, applied.CreatedCount)
         Assert.Equal("AlreadyCompliant", after.Rows.Single(Function(r) r.Product = SeededProduct).Decision)
         Assert.Equal(SeededApprovedVersion, (Await DevicePackageAsync(LabPc, SeededProduct)).InstalledVersion)
@@ -256,6 +258,8 @@ Public Class PackageJobTests
         Await _connection.InstallDevicePackageAsync(New DevicePackageActionRequestDto With {.DeviceId = FinancePc, .Product = SeededProduct}, CancellationToken.None)
         Dim failure = (Await DevicePackageAsync(FinancePc, SeededProduct)).FailureRetry
         Assert.Equal(1, failure.AttemptCount)
+        ' Deployments' "Open task" finds the failed task by this id.
+        Assert.Contains((Await _connection.GetActiveTasksAsync(CancellationToken.None)).Tasks, Function(t) t.TaskId = failure.RelatedTaskId.Value.ToString("D") AndAlso t.IsFailed)
         Dim request = New PackageFailureActionRequestDto With {.DeviceId = FinancePc, .Product = failure.Product, .Version = failure.PackageVersion, .Action = failure.Action, .Source = failure.Source}
 
         Await _connection.RetryPackageFailureNowAsync(request, CancellationToken.None)

@@ -94,6 +94,9 @@ Public Class SignInTests
         Dim signedIn = Await _connection.VerifyTwoFactorRecoveryCodeAsync(pending.ChallengeId.Value, F.TotpRecoveryCode.ToLowerInvariant(), CancellationToken.None)
 
         Assert.True(signedIn.IsAuthenticated, signedIn.Message)
+        ' The audit tells how the user signed in.
+        Await _connection.CreateGroupAsync("Kiosks", CancellationToken.None)
+        Assert.Equal("RecoveryCode", (Await _connection.QueryAuditAsync(New Alverix.Protocol.Admin.AuditQueryRequestDto With {.EventType = "group.create"}, CancellationToken.None)).Events.Single().AuthMode)
     End Function
 
     <Fact>
@@ -151,6 +154,19 @@ Public Class SignInTests
         Assert.False(result.IsAuthenticated)
         Assert.False(_connection.IsConnected)
         Assert.Equal(pinned, _fixture.TrustStore.Find(F.Host, _fixture.Server.Port).CertificateFingerprint)
+
+        ' A server restarted with its certificate file keeps the certificate the program pinned.
+        Dim kept = IO.Path.Combine(IO.Path.GetTempPath(), $"{Guid.NewGuid():N}.pfx")
+        Dim seed = IO.Path.Combine(AppContext.BaseDirectory, "seed.json")
+        Dim firstFingerprint As String
+        Using first = Alverix.StandIn.StandInServer.Start(0, seed, kept)
+            firstFingerprint = first.CertificateFingerprint
+        End Using
+        Using restarted = Alverix.StandIn.StandInServer.Start(0, seed, kept)
+            _fixture.TrustStore.Save(F.Host, restarted.Port, firstFingerprint, "CN=Alverix Stand-in Server", "CN=Alverix Stand-in Server")
+            Assert.True((Await _connection.AuthenticateAndGetServerStatusAsync(F.Host, restarted.Port, F.AdminUser, F.AdminPassword, CancellationToken.None)).IsAuthenticated)
+        End Using
+        IO.File.Delete(kept)
     End Function
 
     <Fact>
