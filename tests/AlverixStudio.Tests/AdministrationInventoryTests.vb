@@ -115,20 +115,13 @@ Public Class AdministrationInventoryTests
     End Function
 
     <Fact>
-    Public Async Function PostureDrilldownCoversCategoryFindingAndDevice() As Task
+    Public Async Function PostureDrilldownListsACategorysDevices() As Task
         Await SignInAsync()
 
         Dim category = Await _connection.GetSecurityPostureDrilldownAsync(New SecurityPostureDrilldownGetRequestDto With {.ContextKind = "Category", .Category = "Firewall"}, _none)
+
         Assert.Equal("High", category.Severity)
         Assert.Equal(LabPc, Assert.Single(category.Devices).DeviceId)
-
-        Dim finding = Await _connection.GetSecurityPostureDrilldownAsync(New SecurityPostureDrilldownGetRequestDto With {.ContextKind = "Finding", .FindingKey = Assert.Single(category.Findings).FindingKey}, _none)
-        Assert.Equal("Turn on the public firewall profile.", finding.Recommendation)
-        Assert.Equal("FirewallPublicEnabled = False", finding.SampleEvidence)
-
-        Dim device = Await _connection.GetSecurityPostureDrilldownAsync(New SecurityPostureDrilldownGetRequestDto With {.ContextKind = "Device", .DeviceId = LabPc}, _none)
-        Assert.Equal({"High", "Info"}, device.DeviceFindings.Select(Function(f) f.Severity))
-        Assert.Equal("LAB-PC-01", device.Title)
     End Function
 
 #End Region

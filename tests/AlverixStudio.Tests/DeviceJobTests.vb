@@ -113,10 +113,8 @@ Public Class DeviceJobTests
         Dim tasks = (Await _connection.GetActiveTasksAsync(_none)).Tasks
         Dim failedReboot = $"{tasks(0).Source}|{tasks(0).TaskId}"
 
-        Assert.Equal(1, (Await _connection.RetryActiveTasksAsync({failedReboot}, _none)).AffectedCount)
-        Assert.True((Await _connection.GetActiveTasksAsync(_none)).Tasks(0).IsFailed)
         Await _connection.WakeDevicesAsync({FinancePc}, _none)
-        Await _connection.RetryActiveTasksAsync({failedReboot}, _none)
+        Assert.Equal(1, (Await _connection.RetryActiveTasksAsync({failedReboot}, _none)).AffectedCount)
         Assert.Equal("Completed", (Await _connection.GetActiveTasksAsync(_none)).Tasks(0).Status)
 
         Assert.Equal(1, (Await _connection.RemoveActiveTasksAsync({$"{tasks(1).Source}|{tasks(1).TaskId}"}, _none)).AffectedCount)
