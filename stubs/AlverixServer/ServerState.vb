@@ -17,10 +17,6 @@ Partial Public NotInheritable Class ServerState
 
     Public ReadOnly Property StartedUtc As DateTimeOffset = DateTimeOffset.UtcNow
 
-    ''' <summary>
-    ''' How far the seed's times were moved at load, so that its newest lies just before start.
-    ''' </summary>
-    Public ReadOnly Property SeedTimeShift As TimeSpan
 
     Private Sub New()
     End Sub
@@ -49,9 +45,9 @@ Partial Public NotInheritable Class ServerState
             If text.Length > 10 AndAlso text(10) = "T"c AndAlso DateTimeOffset.TryParse(text, CultureInfo.InvariantCulture, DateTimeStyles.None, time) Then times(value) = time
         Next
         If times.Count = 0 Then Return
-        _SeedTimeShift = StartedUtc.AddMinutes(-1) - times.Values.Max()
+        Dim shift = StartedUtc.AddMinutes(-1) - times.Values.Max()
         For Each pair In times
-            pair.Key.ReplaceWith(pair.Value.Add(SeedTimeShift).ToString("o", CultureInfo.InvariantCulture))
+            pair.Key.ReplaceWith(pair.Value.Add(shift).ToString("o", CultureInfo.InvariantCulture))
         Next
     End Sub
 
