@@ -121,6 +121,7 @@ Partial Public Class MainWindow
         If (_connectionState = StudioAdminConnectionState.Authenticated AndAlso _adminConnection.IsAuthenticated) Then
             If (CanViewSettingsArea("Server")) Then
                 LoadServerStartupConfigAsync()
+                LoadSettingsDiagnosticsAsync()
             End If
             If (CanViewSettingsArea("ExternalTools")) Then
                 LoadExternalToolsAsync(Guid.Empty)

@@ -173,6 +173,7 @@ Partial Public Class MainWindow
         End If
 
         LoadServerStartupConfigAsync()
+        LoadSettingsDiagnosticsAsync()
         LoadNotificationSettingsAsync()
     End Sub
 

@@ -94,7 +94,7 @@ Partial Public Class MainWindow
             Return
         End If
 
-        If Not CanViewSettingsArea("Advanced") Then
+        If Not CanViewSettingsArea("Server") Then
             ApplySettingsDiagnosticsUnavailable("You do not have permission to view settings diagnostics.")
             Return
         End If
