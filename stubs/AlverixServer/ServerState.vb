@@ -17,7 +17,6 @@ Partial Public NotInheritable Class ServerState
 
     Public ReadOnly Property StartedUtc As DateTimeOffset = DateTimeOffset.UtcNow
 
-
     Private Sub New()
     End Sub
 
