@@ -1056,6 +1056,14 @@ Namespace Controls.Console
 
         Private Shared Function HasAttachedSwitchValue(token As String, switchNames() As String) As Boolean
             Dim normalizedToken = If(token, String.Empty).Trim()
+            ' A token that is exactly one of the switch names carries no attached value, even when
+            ' a shorter name is its prefix.
+            For Each switchName In switchNames
+                If String.Equals(normalizedToken, switchName, StringComparison.OrdinalIgnoreCase) Then
+                    Return False
+                End If
+            Next
+
             For Each switchName In switchNames
                 If normalizedToken.StartsWith(switchName, StringComparison.OrdinalIgnoreCase) AndAlso normalizedToken.Length > switchName.Length Then
                     Return True
