@@ -192,7 +192,7 @@ Namespace Controls
             Dim primaryTextBrush = TryGetBrush("PrimaryTextBrush", Brushes.White)
             Dim secondaryBrush = TryGetBrush("SecondaryTextBrush", Brushes.Gray)
             Dim lineHeight = 34.0R
-            Dim totalHeight = slices.Count * lineHeight
+            Dim totalHeight = Math.Min(5, slices.Count) * lineHeight
             ' Clamped at 0 so a list taller than the control starts at the top.
             Dim y = Math.Max(0, (ActualHeight - totalHeight) / 2)
 
@@ -226,6 +226,7 @@ Namespace Controls
         Private Shared Sub DrawTrimmedText(drawingContext As DrawingContext, text As String, size As Double, brush As Brush, point As Point, maxWidth As Double, pixelsPerDip As Double)
             Dim formattedText As New FormattedText(If(text, String.Empty), System.Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface("Segoe UI"), size, brush, pixelsPerDip) With {
                 .MaxTextWidth = maxWidth,
+                .MaxLineCount = 1,
                 .Trimming = TextTrimming.CharacterEllipsis
             }
             drawingContext.DrawText(formattedText, point)
