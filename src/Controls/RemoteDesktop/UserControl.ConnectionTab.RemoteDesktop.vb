@@ -113,6 +113,11 @@ Public NotInheritable Class RemoteDesktopActiveXHost
         ' An existing or in-progress session is torn down before the Server property is changed.
         If IsConnected OrElse GetConnectedState() = 2 Then
             Disconnect()
+            ' The native Disconnect completes asynchronously, so messages are pumped until the
+            ' session has left the connected and connecting states.
+            Do While GetConnectedState() = 1 OrElse GetConnectedState() = 2
+                System.Windows.Forms.Application.DoEvents()
+            Loop
         End If
 
         ' _port must be assigned before ConfigureRdpDefaults, which reads it to set RDPPort.
