@@ -317,6 +317,7 @@ Namespace Models
             End If
 
             field = value
+            GetType(ActiveTaskRow).GetProperty(propertyName).SetValue(Me, value)
             OnPropertyChanged(propertyName)
             Return True
         End Function

@@ -1,6 +1,7 @@
 Imports Alverix.Common
 Imports Alverix.Protocol
 Imports Alverix.Protocol.Admin
+Imports Alverix.Studio.Models
 Imports Alverix.Studio.Services
 Imports F = Alverix.Studio.Tests.StandInServerFixture
 
@@ -112,10 +113,17 @@ Public Class DeviceJobTests
         Await _connection.FlushDnsCacheDevicesAsync({LabPc}, _none)
         Dim tasks = (Await _connection.GetActiveTasksAsync(_none)).Tasks
         Dim failedReboot = $"{tasks(0).Source}|{tasks(0).TaskId}"
+        ' The tasks pane's row, as its bindings read it when told of a change.
+        Dim row = ActiveTaskRow.FromDto(tasks(0))
+        Dim statusSeen As String = Nothing
+        AddHandler row.PropertyChanged, Sub(sender, e) If e.PropertyName = NameOf(ActiveTaskRow.Status) Then statusSeen = row.Status
 
         Await _connection.WakeDevicesAsync({FinancePc}, _none)
         Assert.Equal(1, (Await _connection.RetryActiveTasksAsync({failedReboot}, _none)).AffectedCount)
-        Assert.Equal("Completed", (Await _connection.GetActiveTasksAsync(_none)).Tasks(0).Status)
+        Dim retried = (Await _connection.GetActiveTasksAsync(_none)).Tasks(0)
+        Assert.Equal("Completed", retried.Status)
+        row.UpdateFromDto(retried)
+        Assert.Equal("Completed", statusSeen)
 
         Assert.Equal(1, (Await _connection.RemoveActiveTasksAsync({$"{tasks(1).Source}|{tasks(1).TaskId}"}, _none)).AffectedCount)
         Await _connection.RebootDevicesAsync({KioskPc}, _none, String.Empty, False)
