@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Net.NetworkInformation
 Imports System.Net.Sockets
+Imports System.Runtime.ExceptionServices
 Imports System.Threading
 Imports System.Threading.Tasks
 
@@ -76,6 +77,8 @@ Namespace Services
                 Dim completed As Integer = 0
                 Dim totalCount As Integer = addresses.Count
                 Dim probeTasks As New List(Of Task)()
+                Dim loopFailure As ExceptionDispatchInfo = Nothing
+                Try
                 For Each addressValue In addresses
                     cancellationToken.ThrowIfCancellationRequested()
                     ' Each probe takes a permit before it starts and releases it in Finally, so at
@@ -99,6 +102,19 @@ Namespace Services
                                                 End Try
                                             End Function, cancellationToken))
                 Next
+                Catch ex As Exception
+                    loopFailure = ExceptionDispatchInfo.Capture(ex)
+                End Try
+
+                If loopFailure IsNot Nothing Then
+                    ' Probes already started still hold permits; they must finish before the
+                    ' semaphore is disposed.
+                    Try
+                        Await Task.WhenAll(probeTasks).ConfigureAwait(False)
+                    Catch
+                    End Try
+                    loopFailure.Throw()
+                End If
 
                 Await Task.WhenAll(probeTasks).ConfigureAwait(False)
             End Using
