@@ -243,10 +243,11 @@ Namespace Services
             Try
                 Using document As JsonDocument = JsonDocument.Parse(File.ReadAllText(packagePath))
                     Dim schemaVersion As JsonElement
+                    Dim schemaVersionValue As Integer
 
                     ' The version must be a JSON number equal to 2. A string "2" or a missing
                     ' property fails.
-                    If Not document.RootElement.TryGetProperty("schemaVersion", schemaVersion) OrElse schemaVersion.ValueKind <> JsonValueKind.Number OrElse schemaVersion.GetInt32() <> 2 Then
+                    If Not document.RootElement.TryGetProperty("schemaVersion", schemaVersion) OrElse schemaVersion.ValueKind <> JsonValueKind.Number OrElse Not schemaVersion.TryGetInt32(schemaVersionValue) OrElse schemaVersionValue <> 2 Then
                         validationMessage = "package.json is not schemaVersion 2."
                         Return False
                     End If

@@ -132,6 +132,8 @@ Public Class StoreTests
             FillDraft(staleInvalid, "{ ""schemaVersion"": ""2"" }")
             Directory.SetLastWriteTimeUtc(staleInvalid, DateTime.UtcNow.AddMinutes(-10))
             Dim freshInvalid = PackageDraftStore.CreateDraftRoot()
+            Dim fractionalVersion = PackageDraftStore.CreateDraftRoot()
+            FillDraft(fractionalVersion, "{ ""schemaVersion"": 2.5 }")
 
             Assert.Empty(PackageDraftStore.ListDrafts())
 
@@ -139,6 +141,7 @@ Public Class StoreTests
             Assert.False(Directory.Exists(staleInvalid))
             Assert.True(File.Exists(Path.Combine(PackageDraftStore.CorruptRoot, Path.GetFileName(staleInvalid), "package.json")))
             Assert.True(Directory.Exists(freshInvalid))
+            Assert.True(Directory.Exists(fractionalVersion))
         End Using
     End Sub
 
