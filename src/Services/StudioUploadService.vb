@@ -160,6 +160,7 @@ Namespace Services
                 Return Failure("Upload failed.")
             Finally
                 Interlocked.Decrement(_activeUploadCount)
+                RaiseUploadActivityChanged()
             End Try
         End Function
 

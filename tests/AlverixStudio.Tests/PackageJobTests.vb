@@ -81,6 +81,8 @@ Public Class PackageJobTests
     Public Async Function SecondUploadOfTheSameContentReusesTheServersCopy() As Task
         Await SignInAsync()
         Dim path = WriteFile("report.txt", New String("x"c, 600 * 1024))
+        Dim countsSeen As New List(Of Integer)()
+        AddHandler _uploads.UploadActivityChanged, Sub(sender, e) countsSeen.Add(_uploads.ActiveUploadCount)
 
         Dim first = Await _uploads.UploadLocalFileAsync(path, CancellationToken.None)
         Dim second = Await _uploads.UploadLocalFileAsync(WriteFile("copy.txt", File.ReadAllText(path)), CancellationToken.None)
@@ -90,6 +92,8 @@ Public Class PackageJobTests
         Assert.Equal(600 * 1024, first.SizeBytes)
         Assert.True(second.ServerUploadCacheReused)
         Assert.Equal(first.PayloadId, second.PayloadId)
+        ' The last activity event tells listeners that no upload is running any more.
+        Assert.Equal(0, countsSeen.Last())
     End Function
 
     <Fact>
