@@ -213,7 +213,19 @@ Namespace Shell
             ' alone.
             _expandedGroupIds.Add(groupRow.GroupId)
             _statusText.Text = $"Loading devices for {groupRow.Name}..."
-            Await LoadDeviceRowsForGroupAsync(groupRow)
+            Try
+                Await LoadDeviceRowsForGroupAsync(groupRow)
+            Catch ex As OperationCanceledException
+                _expandedGroupIds.Remove(groupRow.GroupId)
+                RenderMatrix()
+                _statusText.Text = $"Loading devices for {groupRow.Name} cancelled."
+                Return
+            Catch ex As Exception
+                _expandedGroupIds.Remove(groupRow.GroupId)
+                RenderMatrix()
+                _statusText.Text = $"Devices for {groupRow.Name} are not available. {ex.Message}"
+                Return
+            End Try
             RenderMatrix()
             _statusText.Text = $"{groupRow.Name} expanded."
         End Sub
@@ -451,7 +463,7 @@ Namespace Shell
                     .VerticalAlignment = VerticalAlignment.Center
                 }
                 empty.SetResourceReference(TextBlock.ForegroundProperty, "SecondaryTextBrush")
-                Grid.SetRow(empty, 1)
+                Grid.SetRow(empty, rowIndex)
                 Grid.SetColumnSpan(empty, Math.Max(1, visibleProducts.Count + 1))
                 _matrixHost.Children.Add(empty)
             End If
@@ -671,12 +683,15 @@ Namespace Shell
             End If
 
             Dim rowText As New TextBlock() With {
-                .Text = row.DisplayName,
+                .Text = If(String.IsNullOrWhiteSpace(row.LoadError), row.DisplayName, $"{row.DisplayName} - packages not loaded"),
                 .VerticalAlignment = VerticalAlignment.Center,
                 .FontWeight = If(row.IsGroup, FontWeights.SemiBold, FontWeights.Normal),
                 .TextTrimming = TextTrimming.CharacterEllipsis,
-                .ToolTip = row.Name
+                .ToolTip = If(String.IsNullOrWhiteSpace(row.LoadError), row.Name, $"{row.Name}: {row.LoadError}")
             }
+            If Not String.IsNullOrWhiteSpace(row.LoadError) Then
+                rowText.SetResourceReference(TextBlock.ForegroundProperty, "EventSeverityErrorBrush")
+            End If
             rowContent.Children.Add(rowText)
 
             For index = 0 To products.Count - 1
@@ -1184,7 +1199,8 @@ Namespace Shell
                     OrderBy(Function(packageItem) packageItem.Product, StringComparer.OrdinalIgnoreCase)
                 Dim latestApprovedVersion = (If(item.Versions, New List(Of PackageVersionSummaryDto)()).
                     Where(Function(version) String.Equals(version.ApprovalState, "Approved", StringComparison.OrdinalIgnoreCase)).
-                    OrderByDescending(Function(version) version.Version, StringComparer.OrdinalIgnoreCase).
+                    OrderByDescending(Function(version) ParseVersionOrNothing(version.Version)).
+                    ThenByDescending(Function(version) version.Version, StringComparer.OrdinalIgnoreCase).
                     FirstOrDefault())
                 If latestApprovedVersion Is Nothing Then
                     Continue For
@@ -1206,6 +1222,14 @@ Namespace Shell
             Next
 
             Return columns
+        End Function
+
+        Private Shared Function ParseVersionOrNothing(text As String) As System.Version
+            Dim parsed As System.Version = Nothing
+            If System.Version.TryParse(If(text, String.Empty).Trim(), parsed) Then Return parsed
+            Dim major As Integer
+            If Integer.TryParse(If(text, String.Empty).Trim(), NumberStyles.None, CultureInfo.InvariantCulture, major) Then Return New System.Version(major, 0)
+            Return Nothing
         End Function
 
         Private Shared Function IsCustomGroup(group As GroupSummaryDto) As Boolean
@@ -1350,8 +1374,8 @@ Namespace Shell
                     ' IsNoPolicyState, so reordering these checks changes all of them at once.
                     Dim normalized = If(Status, String.Empty).ToLowerInvariant()
                     If normalized.Contains("failed") Then Return "Failed"
-                    If normalized.Contains("installing") Then Return "Installing"
                     If normalized.Contains("uninstalling") Then Return "Uninstalling"
+                    If normalized.Contains("installing") Then Return "Installing"
                     If normalized.Contains("pending") OrElse normalized.Contains("running") Then Return "Pending"
                     If normalized.Contains("required") AndAlso normalized.Contains("missing") Then Return "Required but missing"
                     If normalized.Contains("update") Then Return "Update required"
