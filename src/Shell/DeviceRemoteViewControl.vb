@@ -253,6 +253,7 @@ Namespace Shell
                 .Margin = New Thickness(0, 4, 0, 0)
             }
             footer.Children.Add(_stateText)
+            footer.Children.Add(_diagnosticsText)
             footer.Children.Add(limitationText)
             Grid.SetRow(footer, 2)
             layout.Children.Add(footer)
@@ -482,11 +483,13 @@ Namespace Shell
             Dim lastError As Exception = Nothing
             Do While DateTimeOffset.UtcNow < deadline
                 cancellationToken.ThrowIfCancellationRequested()
+                Dim client As TcpClient = Nothing
                 Try
-                    Dim client As New TcpClient() With {.NoDelay = True}
+                    client = New TcpClient() With {.NoDelay = True}
                     client.Connect(host, port)
                     Return client
                 Catch ex As Exception
+                    client?.Dispose()
                     lastError = ex
                     Thread.Sleep(250)
                 End Try
@@ -1100,15 +1103,17 @@ Namespace Shell
                         writer.Write(CInt(MapVirtualKey(CUInt(vk), 0)))
                         writer.Write(0)
                     End Using
-                    WriteMediaInput(buffer.ToArray())
-                    ' The pressed set is only updated after a successful write, so
-                    ' ReleaseRemotePressedKeys sends KeyUps only for keys the remote actually
-                    ' received.
-                    If action = KeyboardInputAction.KeyDown Then
-                        _remotePressedKeys.Add(vk)
-                    Else
-                        _remotePressedKeys.Remove(vk)
-                    End If
+                    SyncLock _remotePressedKeys
+                        WriteMediaInput(buffer.ToArray())
+                        ' The pressed set is only updated after a successful write, so
+                        ' ReleaseRemotePressedKeys sends KeyUps only for keys the remote actually
+                        ' received.
+                        If action = KeyboardInputAction.KeyDown Then
+                            _remotePressedKeys.Add(vk)
+                        Else
+                            _remotePressedKeys.Remove(vk)
+                        End If
+                    End SyncLock
                     e.Handled = True
                 End Using
             Catch ex As Exception
@@ -1160,12 +1165,14 @@ Namespace Shell
         ''' ignored and the set is always emptied.
         ''' </summary>
         Private Sub ReleaseRemotePressedKeys()
-            If _remotePressedKeys.Count = 0 Then
+            Dim keys As List(Of Integer)
+            SyncLock _remotePressedKeys
+                keys = _remotePressedKeys.ToList()
                 _remotePressedKeys.Clear()
-                Return
-            End If
+            End SyncLock
+            If keys.Count = 0 Then Return
             ' Iterates a copy, so the set is not enumerated while other code changes it.
-            For Each vk In _remotePressedKeys.ToList()
+            For Each vk In keys
                 Try
                     Using buffer As New MemoryStream(32)
                         Using writer As New BinaryWriter(buffer, Encoding.ASCII, True)
@@ -1182,7 +1189,6 @@ Namespace Shell
                 Catch
                 End Try
             Next
-            _remotePressedKeys.Clear()
         End Sub
 
         ''' <summary>
