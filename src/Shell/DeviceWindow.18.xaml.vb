@@ -180,6 +180,9 @@ Partial Public Class DeviceWindow
             Return
         Catch ex As Exception
             resultSummary = $"Service startup type change failed: {ex.Message}"
+        Finally
+            ServicesRefreshButton.IsEnabled = Not _cancellation.IsCancellationRequested AndAlso IsLiveState(_currentDeviceState)
+            UpdateServiceStartupControls()
         End Try
 
         ' Reloads after both success and failure, so the grid shows the device's actual startup
