@@ -510,7 +510,7 @@ Partial Public Class DeviceWindow
         ' The 0.5 px tolerance avoids re-setting Width and triggering layout passes over rounding
         ' differences.
         Dim desiredWidth As Double = Math.Max(GetSoftwareInventoryMinimumWidth(), viewportWidth)
-        If Math.Abs(SoftwareInventoryGrid.Width - desiredWidth) > 0.5 Then
+        If Double.IsNaN(SoftwareInventoryGrid.Width) OrElse Math.Abs(SoftwareInventoryGrid.Width - desiredWidth) > 0.5 Then
             SoftwareInventoryGrid.Width = desiredWidth
         End If
     End Sub
