@@ -101,8 +101,9 @@ Partial Public Class DeviceWindow
         End If
 
         If RemoteConsoleShellSelector IsNot Nothing Then
-            ' The shell cannot be changed while a console reason is still pending.
-            RemoteConsoleShellSelector.IsEnabled = Not showRemoteConsoleReason
+            ' The shell cannot be changed while a console reason is still pending, the device is
+            ' offline or a command runs.
+            RemoteConsoleShellSelector.IsEnabled = Not showRemoteConsoleReason AndAlso IsLiveState(_currentDeviceState) AndAlso Not _remoteConsoleRunning
         End If
 
         If RemoteDesktopReasonPanel IsNot Nothing Then
