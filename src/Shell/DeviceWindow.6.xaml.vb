@@ -230,13 +230,13 @@ Partial Public Class DeviceWindow
         ' tolerance avoids setting a size that has not really changed.
         If _remoteDesktopFullscreenHost Is Nothing AndAlso
            Not RemoteDesktopWindowsFormsHost Is Nothing AndAlso
-           Math.Abs(RemoteDesktopWindowsFormsHost.Width - surfaceWidth) > 0.5 Then
+           (Double.IsNaN(RemoteDesktopWindowsFormsHost.Width) OrElse Math.Abs(RemoteDesktopWindowsFormsHost.Width - surfaceWidth) > 0.5) Then
             RemoteDesktopWindowsFormsHost.Width = surfaceWidth
         End If
 
         If _remoteDesktopFullscreenHost Is Nothing AndAlso
            Not RemoteDesktopWindowsFormsHost Is Nothing AndAlso
-           Math.Abs(RemoteDesktopWindowsFormsHost.Height - surfaceHeight) > 0.5 Then
+           (Double.IsNaN(RemoteDesktopWindowsFormsHost.Height) OrElse Math.Abs(RemoteDesktopWindowsFormsHost.Height - surfaceHeight) > 0.5) Then
             RemoteDesktopWindowsFormsHost.Height = surfaceHeight
         End If
 
@@ -309,7 +309,9 @@ Partial Public Class DeviceWindow
                 End Select
 
                 UpdateRemoteAccessReasonVisibility()
-                SetRemoteDesktopButtonsEnabled(Not String.IsNullOrWhiteSpace(_remoteDesktopTarget),
+                SetRemoteDesktopButtonsEnabled(Not String.IsNullOrWhiteSpace(_remoteDesktopTarget) AndAlso
+                                               Not _remoteDesktopConnected AndAlso
+                                               HasRemoteDesktopReason(),
                                                _remoteDesktopConnected,
                                                _remoteDesktopConnected)
             End Sub))
@@ -341,7 +343,7 @@ Partial Public Class DeviceWindow
                 RemoteDesktopEmptyText.Visibility = Visibility.Visible
                 RemoteDesktopEmptyText.Text = "Remote Desktop is disconnected."
             End If
-            SetRemoteDesktopButtonsEnabled(Not String.IsNullOrWhiteSpace(_remoteDesktopTarget), False)
+            SetRemoteDesktopButtonsEnabled(Not String.IsNullOrWhiteSpace(_remoteDesktopTarget) AndAlso HasRemoteDesktopReason(), False)
         End Try
     End Sub
 
