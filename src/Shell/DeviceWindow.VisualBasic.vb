@@ -385,9 +385,9 @@ Partial Public Class DeviceWindow
             ' the clicked row is added to the selection so multi-row Kill Task still works.
             If (Keyboard.Modifiers And (ModifierKeys.Control Or ModifierKeys.Shift)) = ModifierKeys.None Then
                 TaskListGrid.SelectedItems.Clear()
+                TaskListGrid.SelectedItem = row.Item
             End If
             row.IsSelected = True
-            TaskListGrid.SelectedItem = row.Item
         End If
     End Sub
 
