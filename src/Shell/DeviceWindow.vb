@@ -228,8 +228,8 @@ Partial Public Class DeviceWindow
             .Free = FormatBytes(freeBytes),
             .Used = FormatBytes(usedBytes),
             .UsagePercent = usagePercent,
-            .UsageText = If(totalBytes.HasValue AndAlso totalBytes.Value > 0L, $"{usagePercent:0}%", "Unknown"),
-            .DetailText = If(totalBytes.HasValue AndAlso totalBytes.Value > 0L,
+            .UsageText = If(usedBytes.HasValue, $"{usagePercent:0}%", "Unknown"),
+            .DetailText = If(usedBytes.HasValue,
                              $"{FormatBytes(usedBytes)} used of {FormatBytes(totalBytes)} | {FormatBytes(freeBytes)} free",
                              "Usage unknown"),
             .UsageBrush = GetUsageBrush(usagePercent)
