@@ -51,9 +51,9 @@ Public NotInheritable Class ExternalToolEditorDialog
 
     Public ReadOnly Property Tool As ExternalToolDto
         Get
-            ' Each read builds a new DTO from the current inputs. Enabled is always True. Id,
+            ' Each read builds a new DTO from the current inputs. Id, enabled state,
             ' owner, sort order and timestamps are copied from the tool passed in.
-            Return New ExternalToolDto With {.ToolId = _originalTool.ToolId, .Visibility = GetSelectedVisibility(), .OwnerUserId = _originalTool.OwnerUserId, .Name = _nameBox.Text, .CommandTemplate = _commandBox.Text, .AvailableOnManagedDevices = _managedDeviceCheck.IsChecked.GetValueOrDefault(False), .AvailableOnNetworkScanResults = _scanCheck.IsChecked.GetValueOrDefault(False), .Enabled = True, .SortOrder = _originalTool.SortOrder, .CreatedByUserId = _originalTool.CreatedByUserId, .CreatedUtc = _originalTool.CreatedUtc, .UpdatedUtc = _originalTool.UpdatedUtc}
+            Return New ExternalToolDto With {.ToolId = _originalTool.ToolId, .Visibility = GetSelectedVisibility(), .OwnerUserId = _originalTool.OwnerUserId, .Name = _nameBox.Text, .CommandTemplate = _commandBox.Text, .AvailableOnManagedDevices = _managedDeviceCheck.IsChecked.GetValueOrDefault(False), .AvailableOnNetworkScanResults = _scanCheck.IsChecked.GetValueOrDefault(False), .Enabled = _originalTool.Enabled, .SortOrder = _originalTool.SortOrder, .CreatedByUserId = _originalTool.CreatedByUserId, .CreatedUtc = _originalTool.CreatedUtc, .UpdatedUtc = _originalTool.UpdatedUtc}
         End Get
     End Property
 
