@@ -370,7 +370,7 @@ Friend Partial Class InventoryOverviewControl
             Dim expected As Date
             ' If either side fails to parse, the row is excluded. Values are compared as full
             ' date-times, not just days.
-            If Not Date.TryParse(text, CultureInfo.CurrentCulture, DateTimeStyles.None, actual) OrElse
+            If Not TryParseDisplayedDate(text, actual) OrElse
                Not Date.TryParse(Value1, CultureInfo.CurrentCulture, DateTimeStyles.None, expected) Then
                 Return False
             End If
@@ -383,6 +383,14 @@ Friend Partial Class InventoryOverviewControl
                 Case Else
                     Return actual < expected
             End Select
+        End Function
+
+        Private Shared Function TryParseDisplayedDate(text As String, ByRef result As Date) As Boolean
+            ' Cells are shown day first, so that layout is tried before the culture's own order.
+            If Date.TryParseExact(text, {"dd/MM/yyyy HH:mm", "dd/MM/yyyy"}, CultureInfo.CurrentCulture, DateTimeStyles.None, result) Then
+                Return True
+            End If
+            Return Date.TryParse(text, CultureInfo.CurrentCulture, DateTimeStyles.None, result)
         End Function
     End Class
 
