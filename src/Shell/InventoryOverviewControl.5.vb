@@ -114,12 +114,23 @@ Partial Friend Class InventoryOverviewControl
         Dim previouslySelected = _selectedSoftwareRow
         _statusText.Text = "Loading software inventory..."
 
-        Dim dto = Await _connection.GetInventorySoftwareAggregateAsync(
+        Dim loadTask = _connection.GetInventorySoftwareAggregateAsync(
             New InventorySoftwareAggregateRequestDto With {
                 .SearchText = _softwareSearchBox.Text,
                 .StatusFilter = SelectedComboText(_softwareStatusBox),
                 .ViewMode = SelectedSoftwareViewMode()
             }, cancellationToken)
+        Try
+            Await loadTask
+        Catch ex As OperationCanceledException
+            Throw
+        Catch ex As Exception
+            If refreshGeneration = _softwareRefreshGeneration Then
+                _statusText.Text = "Could not load software inventory: " & ex.Message
+            End If
+            Return
+        End Try
+        Dim dto = Await loadTask
 
         Dim response = dto
         If refreshGeneration <> _softwareRefreshGeneration Then
