@@ -50,6 +50,7 @@ Namespace Shell
         Private Async Function ExportAsync(request As InventoryCsvExportRequestDto) As Task
             ' The server call runs before the dialog opens, so cancelling the dialog discards an
             ' export that was already built. CancellationToken.None means it cannot be cancelled.
+            Try
             Dim result = Await _connection.ExportInventoryCsvAsync(request, CancellationToken.None)
             Dim dialog As New SaveFileDialog With {
                 .FileName = result.FileName,
@@ -63,6 +64,9 @@ Namespace Shell
                 File.WriteAllText(dialog.FileName, result.CsvText)
                 _statusText.Text = $"Exported {result.TotalRows} row(s)."
             End If
+            Catch ex As Exception
+                _statusText.Text = $"Export failed: {ex.Message}"
+            End Try
         End Function
 
         Public Async Function LoadAsync(cancellationToken As CancellationToken) As Task
