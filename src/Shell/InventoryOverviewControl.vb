@@ -177,7 +177,7 @@ Namespace Shell
             ApplyDefaultAggregateSort()
             _aggregateGrid.SelectedItem = _selectedExposureRow
             ShowDetailsPlaceholder()
-            _statusText.Text = "Exposure results: 0"
+            _statusText.Text = $"Exposure results: {_exposureRows.Count}"
         End Sub
 
         ''' <summary>
