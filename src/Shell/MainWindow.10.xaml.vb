@@ -67,8 +67,9 @@ Partial Public Class MainWindow
         ' MonitorSparklineHistoryLimit.
         Dim responsePoints = points.
                              Where(Function(point) point IsNot Nothing AndAlso point.Success AndAlso point.ResponseTimeMs.HasValue).
-                             OrderBy(Function(point) point.CheckedUtc).
+                             OrderByDescending(Function(point) point.CheckedUtc).
                              Take(MonitorSparklineHistoryLimit).
+                             OrderBy(Function(point) point.CheckedUtc).
                              ToList()
         If responsePoints.Count = 0 Then
             row.TrendPoints = New PointCollection()
