@@ -105,7 +105,9 @@ Partial Public Class MainWindow
             _previousNotificationsWidth = NotificationsPaneColumn.ActualWidth
             ExpandNotificationsPane()
         ElseIf _isNotificationsExpanded AndAlso NotificationsPaneColumn.ActualWidth <= 46 Then
+            Dim widthBeforeDrag = _previousNotificationsWidth
             CollapseNotificationsPane()
+            _previousNotificationsWidth = widthBeforeDrag
         ElseIf _isNotificationsExpanded Then
             _previousNotificationsWidth = Math.Max(240, NotificationsPaneColumn.ActualWidth)
         End If
