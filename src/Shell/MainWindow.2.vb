@@ -46,6 +46,12 @@ Namespace Shell
             ' saved.
             If _scriptsPanel IsNot Nothing AndAlso _scriptsPanel.Visibility = Visibility.Visible AndAlso Not String.Equals(item.Name, "Scripts", StringComparison.OrdinalIgnoreCase) Then
                 If Not _scriptsPanel.ConfirmDiscardDirty() Then
+                    _isUpdatingRailSelection = True
+                    Try
+                        Me.RailList.SelectedItem = _railItems.FirstOrDefault(Function(railItem) String.Equals(railItem.Name, "Scripts", StringComparison.OrdinalIgnoreCase))
+                    Finally
+                        _isUpdatingRailSelection = False
+                    End Try
                     Return
                 End If
             End If
