@@ -138,6 +138,12 @@ Partial Public Class MainWindow
         ClearActiveTaskRows()
         ClearNotificationRows()
         ClearPackageRows()
+
+        If DeploymentsOverviewHost IsNot Nothing Then
+            DeploymentsOverviewHost.Content = Nothing
+        End If
+
+        _deploymentsOverviewControl = Nothing
         ClearMonitorRows()
         StopDashboardAutoRefresh()
         UpdateDashboardAvailability()
@@ -342,7 +348,9 @@ Partial Public Class MainWindow
 
         ' With no item or bucket change, the pane view is still re-filtered on every call.
         If Not viewChanged Then
+            Dim unchangedPaneKeys = CaptureActiveTaskSelection(ActiveTasksPaneGrid)
             _activeTaskPaneView.Refresh()
+            RestoreActiveTaskSelection(ActiveTasksPaneGrid, unchangedPaneKeys)
             UpdateActiveTasksEmptyState()
         End If
 
