@@ -95,12 +95,13 @@ Namespace Shell
             Try
                 ' Remove returns False when no record exists for this host and port. The grid is
                 ' reloaded in both cases so it matches the store.
-                If _studioServerTrustStore.Remove(row.Host, row.Port) Then
+                Dim removed = _studioServerTrustStore.Remove(row.Host, row.Port)
+                LoadTrustedServers()
+                If removed Then
                     TrustedServersStatusText.Text = $"Removed local Studio trust for {row.Host}:{row.Port}."
                 Else
                     TrustedServersStatusText.Text = $"No local Studio trust record was found for {row.Host}:{row.Port}."
                 End If
-                LoadTrustedServers()
             Catch ex As Exception
                 TrustedServersStatusText.Text = $"Could not remove local Studio trust. {ex.Message}"
             End Try
@@ -411,10 +412,6 @@ Namespace Shell
             updated.ConsoleCommandHelpHintsEnabled = StudioConsoleHelpHintsCheckBox.IsChecked.GetValueOrDefault(False)
             updated.ConsoleCommandHelpHintDelayMs = hintDelayMs
             _settingsStore.Save(updated)
-            ' The credential is only deleted when Remember credentials ends up unchecked. It uses
-            ' previousSettings, so a host or port edited in this save still finds the entry stored
-            ' under the old target.
-            If Not updated.RememberCredentials Then DeleteStoredAdminCredential(previousSettings)
             _themeMode = updated.ThemeMode
             StudioThemeManager.ApplyTheme(_themeMode)
             UpdateThemeModeButtons()
@@ -425,6 +422,10 @@ Namespace Shell
             ' Reloads the controls from the store so they show the saved, trimmed values.
             LoadStudioSettingsControls()
             StudioSettingsStatusText.Text = "Studio settings saved. Connection changes apply the next time Studio connects."
+            ' The credential is only deleted when Remember credentials ends up unchecked. It uses
+            ' previousSettings, so a host or port edited in this save still finds the entry stored
+            ' under the old target.
+            If Not updated.RememberCredentials Then DeleteStoredAdminCredential(previousSettings)
             ShowSettingsSavedButtonFeedback(StudioSettingsSaveButton, "Save Studio settings")
         End Sub
 
@@ -448,9 +449,9 @@ Namespace Shell
             ' Forced off, because no username remains to store a credential under.
             updated.RememberCredentials = False
             _settingsStore.Save(updated)
-            DeleteStoredAdminCredential(previousSettings)
             LoadStudioSettingsControls()
             StudioSettingsStatusText.Text = "Last username cleared."
+            DeleteStoredAdminCredential(previousSettings)
         End Sub
 
         Private Sub SettingsResetDashboardCardsButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
