@@ -236,7 +236,7 @@ Partial Public Class MainWindow
 
             ' Errors are shown even when Success is false, and the file details above are updated
             ' either way.
-            ServerConfigSettingsStatusText.Text = If(statusParts.Count = 0, "Startup.lvb saved.", String.Join(" ", statusParts))
+            ServerConfigSettingsStatusText.Text = If(statusParts.Count = 0, If(response.Success, "Startup.lvb saved.", "Startup.lvb was not saved."), String.Join(" ", statusParts))
             ' The editor status mirrors the settings status, so both show the same outcome.
             ServerStartupConfigEditorStatusText.Text = ServerConfigSettingsStatusText.Text
             ' The saved feedback on the button appears only when the server reports success.
