@@ -191,6 +191,12 @@ Partial Public Class MainWindow
             ' A bare name can match several groups, for example two "Servers" groups under
             ' different parents. The full path then picks one.
             If matches.Count > 1 Then
+                Dim fullPathMatches = matches.Where(Function(scope) String.Equals(scope.FullPath, destinationPath, StringComparison.OrdinalIgnoreCase)).ToList()
+                If fullPathMatches.Count = 1 Then
+                    matches = fullPathMatches
+                End If
+            End If
+            If matches.Count > 1 Then
                 AlverixDialogService.ShowInfo(Me, "Move Group", "That parent name is ambiguous. Use the full group path.")
                 Return
             End If
