@@ -232,10 +232,11 @@ Namespace Shell
         End Sub
 
         ''' <summary>
-        ''' Refreshes only the startup-config controls, and only while SettingsPanel is visible.
+        ''' Refreshes the notification and startup-config controls, only while SettingsPanel is visible.
         ''' </summary>
         Private Sub UpdateNotificationSettingsAvailability()
             If SettingsPanel IsNot Nothing AndAlso SettingsPanel.Visibility = Visibility.Visible Then
+                SetNotificationSettingsControlsEnabled(Not _isLoadingNotificationSettings)
                 SetServerStartupConfigControlsEnabled(Not _isLoadingServerStartupConfig)
             End If
         End Sub
