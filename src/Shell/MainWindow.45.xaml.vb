@@ -115,6 +115,7 @@ Partial Public Class MainWindow
             If isAutomaticRefresh Then
                 If Not _monitorAutoRefreshFailureShown Then
                     _monitorAutoRefreshFailureShown = True
+                    StatusText.Text = $"Automatic Monitor refresh failed; showing last loaded data. {ex.Message}"
                 End If
             Else
                 _monitorLoadedFromServer = False
