@@ -57,6 +57,7 @@ Partial Public Class MainWindow
             ' The counter is raised before the Try, so this Finally also balances the early
             ' Returns from a cancelled dialog; the clamp keeps it from going below zero.
             _monitorEditorOpenCount = Math.Max(0, _monitorEditorOpenCount - 1)
+            UpdateMonitorActionStates()
         End Try
     End Sub
 
@@ -116,6 +117,7 @@ Partial Public Class MainWindow
             AlverixDialogService.ShowError(Me, "Edit Monitor", ex.Message)
         Finally
             _monitorEditorOpenCount = Math.Max(0, _monitorEditorOpenCount - 1)
+            UpdateMonitorActionStates()
         End Try
     End Sub
 
@@ -193,6 +195,7 @@ Partial Public Class MainWindow
             AlverixDialogService.ShowError(Me, "Delete Monitor", ex.Message)
         Finally
             _monitorEditorOpenCount = Math.Max(0, _monitorEditorOpenCount - 1)
+            UpdateMonitorActionStates()
         End Try
     End Sub
 End Class
