@@ -29,7 +29,7 @@ Namespace Shell
                 StatusText.Text = "Monitor alert acknowledgement was cancelled."
             Catch ex As Exception
                 StatusText.Text = $"Unable to acknowledge monitor alert(s). {ex.Message}"
-                acknowledged = True
+                acknowledged = False
             End Try
 
             If Not acknowledged Then
