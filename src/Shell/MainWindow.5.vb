@@ -94,7 +94,7 @@ Namespace Shell
                 ' Shows the server's message when there is one, otherwise a fixed text.
                 StatusText.Text = If(String.IsNullOrWhiteSpace(response?.StatusMessage), "Group membership updated.", response.StatusMessage)
             Catch ex As OperationCanceledException
-                Throw
+                StatusText.Text = "Group membership change cancelled."
             Catch ex As Exception
                 ShowGroupManagementError("Groups", ex.Message)
             End Try
@@ -148,7 +148,7 @@ Namespace Shell
                 RestoreDeviceGridSelection(deviceIds)
                 StatusText.Text = "Group membership updated."
             Catch ex As OperationCanceledException
-                Throw
+                StatusText.Text = "Group membership change cancelled."
             Catch ex As Exception
                 ShowGroupManagementError("Manage Groups", ex.Message)
             End Try
