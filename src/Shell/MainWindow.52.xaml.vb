@@ -126,10 +126,13 @@ Partial Public Class MainWindow
         Await LoadPackageDetailsAsync(selectedRow.Product, selectedRow.Version)
     End Sub
 
+    Private _packageDetailsRequest As Integer
+
     Private Async Function LoadPackageDetailsAsync(product As String, version As String) As Task
-        ' Selections made while details are loading are ignored, so the details shown can belong
-        ' to an earlier version.
-        If _isLoadingPackageDetails Then Return
+        ' A selection made while details are loading supersedes the earlier request, whose
+        ' result is then discarded.
+        _packageDetailsRequest += 1
+        Dim request = _packageDetailsRequest
         If _connectionState <> StudioAdminConnectionState.Authenticated OrElse _adminConnection.IsAuthenticated = False Then
             ClearPackageDetails("Package metadata", "Connect to Alverix Server to view package metadata.")
             PackageStatusText.Text = "Connect to Alverix Server to view package metadata."
@@ -140,6 +143,7 @@ Partial Public Class MainWindow
         PackageStatusText.Text = "Loading package metadata..."
         Try
             Dim response = Await _adminConnection.GetPackageAsync(product, version, _connectionCancellation.Token)
+            If request <> _packageDetailsRequest Then Return
             If response Is Nothing OrElse response.Success = False OrElse response.Package Is Nothing Then
                 ClearPackageDetails("Package metadata", If(response Is Nothing OrElse String.IsNullOrWhiteSpace(response.Message), "Package metadata could not be loaded.", response.Message))
                 ' The subheading is read after ClearPackageDetails, so the status line matches
@@ -150,13 +154,14 @@ Partial Public Class MainWindow
 
             ApplyPackageDetails(response.Package)
             PackageStatusText.Text = If(String.IsNullOrWhiteSpace(response.Message), "Package metadata loaded from Alverix Server.", response.Message)
+        Catch ex As Exception When request <> _packageDetailsRequest
         Catch ex As OperationCanceledException
             PackageStatusText.Text = "Package metadata load was cancelled."
         Catch ex As Exception
             ClearPackageDetails("Package metadata", $"Package metadata could not be loaded. {ex.Message}")
             PackageStatusText.Text = PackageDetailsSubheading.Text
         Finally
-            _isLoadingPackageDetails = False
+            If request = _packageDetailsRequest Then _isLoadingPackageDetails = False
         End Try
     End Function
 End Class
