@@ -181,21 +181,21 @@ Partial Public Class MainWindow
             Return
         End If
 
-        ' The reason is asked for only after the delete is confirmed. Cancelling either prompt
-        ' leaves the Server untouched.
-        Dim deleteReason = Await StudioReasonPromptService.EnsureReasonAsync(
-            Me,
-            _adminConnection,
-            "package.delete.version",
-            "Delete Package Version",
-            $"{row.Product} {row.Version}",
-            _connectionCancellation.Token)
-        If deleteReason.Cancelled Then
-            PackageStatusText.Text = "Delete version cancelled."
-            Return
-        End If
-
         Try
+            ' The reason is asked for only after the delete is confirmed. Cancelling either prompt
+            ' leaves the Server untouched.
+            Dim deleteReason = Await StudioReasonPromptService.EnsureReasonAsync(
+                Me,
+                _adminConnection,
+                "package.delete.version",
+                "Delete Package Version",
+                $"{row.Product} {row.Version}",
+                _connectionCancellation.Token)
+            If deleteReason.Cancelled Then
+                PackageStatusText.Text = "Delete version cancelled."
+                Return
+            End If
+
             PackageStatusText.Text = $"Deleting {row.Product} {row.Version}..."
             ' PackageId repeats Product here, the same as in the import request.
             Dim response = Await _adminConnection.DeletePackageVersionAsync(New PackageDeleteVersionRequestDto() With {
