@@ -44,7 +44,7 @@ Namespace Shell
                 Return If(second, String.Empty)
             End If
             If String.IsNullOrWhiteSpace(second) Then
-                Return first
+                Return first.Trim()
             End If
             Return String.Format("{0}{1}{2}{3}", first.Trim(), Environment.NewLine, Environment.NewLine, second.Trim())
         End Function
