@@ -457,6 +457,9 @@ Partial Public Class MainWindow
         SetComboBoxSelectedText(MonitorCheckTypeFilterBox, "All check types")
         SetComboBoxSelectedText(MonitorSourceFilterBox, "All monitors")
         RefreshMonitorFilter()
+        If MonitorAlertsToggle IsNot Nothing Then
+            MonitorAlertsToggle.IsChecked = True
+        End If
         StatusText.Text = message
     End Sub
 
