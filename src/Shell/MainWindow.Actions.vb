@@ -176,6 +176,7 @@ Partial Public Class MainWindow
         ' Tokens are {name} with letters, digits, underscore or dot, e.g. {device.ip}. A token
         ' with no value, or a blank one, is left in the command as written and recorded as
         ' missing. A token used twice is recorded twice.
+        Dim launchesThroughShell = ShouldLaunchCommandThroughShell(If(tool.CommandTemplate, String.Empty).Trim())
         Dim expandedCommand = Regex.Replace(
             If(tool.CommandTemplate, String.Empty),
             "\{([A-Za-z0-9_.]+)\}",
@@ -189,8 +190,13 @@ Partial Public Class MainWindow
                     Return match.Value
                 End If
 
-                ' Every substituted value is quoted, or escaped if the template already quotes it,
-                ' so a value with spaces stays one argument.
+                ' A UNC path or URI is handed to the shell whole, so its values go in as they are.
+                If launchesThroughShell Then
+                    Return tokenValue
+                End If
+
+                ' Every other substituted value is quoted, or escaped if the template already quotes
+                ' it, so a value with spaces stays one argument.
                 Return EscapeExternalToolTokenValue(tokenValue, tool.CommandTemplate, match)
             End Function)
 
