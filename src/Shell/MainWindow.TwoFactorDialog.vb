@@ -226,8 +226,8 @@ Friend NotInheritable Class CurrentUserTwoFactorSetupDialog
             Dim result = Await VerifyHandler(code)
             ' A null result counts as a failure, the same as Success being False.
             If result Is Nothing OrElse Not result.Success Then
-                _errorText.Text = "Two-factor setup could not be completed. Check the code and try again."
                 _codeBox.Text = String.Empty
+                _errorText.Text = "Two-factor setup could not be completed. Check the code and try again."
                 Return
             End If
 
@@ -242,8 +242,8 @@ Friend NotInheritable Class CurrentUserTwoFactorSetupDialog
             ' other failures get.
             DialogResult = False
         Catch ex As Exception
-            _errorText.Text = "Two-factor setup could not be completed. Check the code and try again."
             _codeBox.Text = String.Empty
+            _errorText.Text = "Two-factor setup could not be completed. Check the code and try again."
         Finally
             _verifyButton.Content = "Verify setup"
             ' The button is re-enabled from the current text, so after a failed attempt has
