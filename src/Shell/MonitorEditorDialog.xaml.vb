@@ -73,7 +73,7 @@ Partial Public Class MonitorEditorDialog
         CheckTypeBox.SelectedIndex = If(String.Equals(row.CheckType, "TCP", StringComparison.OrdinalIgnoreCase), 1, 0)
         PortBox.Text = If(row.Port.HasValue, row.Port.Value.ToString(CultureInfo.InvariantCulture), String.Empty)
         IntervalSecondsBox.Text = Math.Max(30, row.IntervalSeconds).ToString(CultureInfo.InvariantCulture)
-        TimeoutMillisecondsBox.Text = Math.Max(1, row.TimeoutMilliseconds).ToString(CultureInfo.InvariantCulture)
+        TimeoutMillisecondsBox.Text = Math.Max(100, row.TimeoutMilliseconds).ToString(CultureInfo.InvariantCulture)
         WarningThresholdBox.Text = If(row.WarningThresholdMs.HasValue, row.WarningThresholdMs.Value.ToString(CultureInfo.InvariantCulture), String.Empty)
         DownAfterFailuresBox.Text = Math.Max(1, row.DownAfterFailures).ToString(CultureInfo.InvariantCulture)
         EnabledCheckBox.IsChecked = row.IsEnabled
