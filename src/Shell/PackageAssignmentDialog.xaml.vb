@@ -25,25 +25,42 @@ Namespace Shell
                 Return
             End If
 
-            Dim result = Await _adminConnection.DeletePackageAssignmentAsync(New PackageAssignmentDeleteRequestDto With {
-                .AssignmentId = assignment.AssignmentId
-            }, _cancellationToken)
-            _statusText.Text = result.Message
-            Await RefreshAssignmentsAsync()
-            ' The reconciliation preview exists only for a device target, so groups skip it.
-            If _isDeviceTarget Then Await PreviewReconciliationAsync()
+            Try
+                Dim result = Await _adminConnection.DeletePackageAssignmentAsync(New PackageAssignmentDeleteRequestDto With {
+                    .AssignmentId = assignment.AssignmentId
+                }, _cancellationToken)
+                _statusText.Text = If(result?.Message, "Package policy could not be removed.")
+            Catch ex As Exception
+                _statusText.Text = $"Package policy could not be removed. {ex.Message}"
+                Return
+            End Try
+            Try
+                Await RefreshAssignmentsAsync()
+                ' The reconciliation preview exists only for a device target, so groups skip it.
+                If _isDeviceTarget Then Await PreviewReconciliationAsync()
+            Catch ex As Exception
+                _statusText.Text = $"Package data could not be loaded. {ex.Message}"
+            End Try
         End Sub
 
         Private Async Sub Refresh_Click(sender As Object, e As RoutedEventArgs)
-            Await RefreshAssignmentsAsync()
-            If _isDeviceTarget Then
-                Await PreviewReconciliationAsync()
-            End If
+            Try
+                Await RefreshAssignmentsAsync()
+                If _isDeviceTarget Then
+                    Await PreviewReconciliationAsync()
+                End If
+            Catch ex As Exception
+                _statusText.Text = $"Package data could not be loaded. {ex.Message}"
+            End Try
         End Sub
 
         Private Async Sub GroupPackagesRefresh_Click(sender As Object, e As RoutedEventArgs)
-            Await LoadPackageChoicesAsync()
-            Await LoadGroupPackageRowsAsync()
+            Try
+                Await LoadPackageChoicesAsync()
+                Await LoadGroupPackageRowsAsync()
+            Catch ex As Exception
+                _statusText.Text = $"Package data could not be loaded. {ex.Message}"
+            End Try
         End Sub
 
         Private Async Sub GroupInstall_Click(sender As Object, e As RoutedEventArgs)
