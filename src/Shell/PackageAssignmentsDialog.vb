@@ -594,7 +594,7 @@ Namespace Shell
                 _versionModeBox.SelectedItem = PackageAssignmentsDialog.FormatVersionMode(If(System.String.IsNullOrWhiteSpace(Assignment.VersionMode), "LatestApproved", Assignment.VersionMode))
 
                 RefreshProductChoices()
-                _productBox.SelectedItem = Assignment.PackageId
+                _productBox.SelectedItem = If(_productBox.Items.OfType(Of String)().FirstOrDefault(Function(item) StringComparer.OrdinalIgnoreCase.Equals(item, Assignment.PackageId)), Assignment.PackageId)
                 RefreshVersionChoices()
                 _versionBox.SelectedItem = Assignment.PackageVersion
                 ' Handlers are attached only after the initial selections are made. The refresh
@@ -620,7 +620,7 @@ Namespace Shell
                 ' Otherwise the first product is picked, and an empty list leaves the selection as
                 ' WPF resets it.
                 If choices.Contains(current, StringComparer.OrdinalIgnoreCase) Then
-                    _productBox.SelectedItem = current
+                    _productBox.SelectedItem = choices.First(Function(item) StringComparer.OrdinalIgnoreCase.Equals(item, current))
                 ElseIf choices.Count > 0 Then
                     _productBox.SelectedIndex = 0
                 End If
