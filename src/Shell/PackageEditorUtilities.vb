@@ -379,10 +379,10 @@ Module PackageEditorUtilities
             If propertyValue.StartsWith("""", StringComparison.Ordinal) AndAlso propertyValue.EndsWith("""", StringComparison.Ordinal) Then
                 result.Add($"{propertyName}={propertyValue}")
             ElseIf propertyValue.Contains(" "c) OrElse propertyValue.Contains(ControlChars.Tab) Then
-                ' Only spaces and tabs cause quoting, and embedded quotes are then escaped as \".
+                ' Only spaces and tabs cause quoting, and embedded quotes are then doubled as "".
                 ' Example: INSTALLDIR=C:\Program Files\App becomes INSTALLDIR="C:\Program
                 ' Files\App".
-                Dim escaped = propertyValue.Replace("""", "\""")
+                Dim escaped = propertyValue.Replace("""", """""")
                 result.Add($"{propertyName}=""{escaped}""")
             Else
                 result.Add($"{propertyName}={propertyValue}")

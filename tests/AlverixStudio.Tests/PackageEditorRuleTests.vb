@@ -33,7 +33,7 @@ Public Class PackageEditorRuleTests
     Public Sub MsiPropertyLinesAreQuotedOnlyWhenTheValueHasBlanks()
         Dim arguments = PackageEditorUtilities.BuildMsiPropertyArguments(
             "INSTALLDIR=C:\Program Files\App" & vbLf & "  " & vbCr & "TITLE=""a b""" & vbCrLf & "NOTE=say ""hi"" there" & vbLf & "=kept as written" & vbLf & "LOG=1")
-        Assert.Equal({"INSTALLDIR=""C:\Program Files\App""", "TITLE=""a b""", "NOTE=""say \""hi\"" there""", "=kept as written", "LOG=1"}, arguments)
+        Assert.Equal({"INSTALLDIR=""C:\Program Files\App""", "TITLE=""a b""", "NOTE=""say """"hi"""" there""", "=kept as written", "LOG=1"}, arguments)
         Assert.False(PackageEditorUtilities.LooksLikeMsiProperty("allusers=1"))
         Assert.True(PackageEditorUtilities.IsMsiUiOrRestartSwitch("""/norestart"""))
     End Sub
