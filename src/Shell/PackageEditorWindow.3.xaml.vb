@@ -428,6 +428,7 @@ Partial Public Class PackageEditorWindow
             ' Parsed names count as hand-entered, so auto-fill will not replace them for the same
             ' file and architecture.
             _msixProvisionedPackageNameAutoFilled = False
+            _lastMsixProvisionedPackageAutoFillKey = $"{TryCast(MsixFileBox.SelectedItem, String)}|{GetSelectedComboTag(ArchitectureBox)}"
         Finally
             _isUpdatingMsixHelper = False
         End Try
@@ -616,8 +617,11 @@ Partial Public Class PackageEditorWindow
             Try
                 Using document = JsonDocument.Parse(File.ReadAllText(metadataPath))
                     Dim createdElement As JsonElement
+                    Dim parsedCreatedUtc As DateTimeOffset
                     If document.RootElement.TryGetProperty("createdUtc", createdElement) Then
-                        DateTimeOffset.TryParse(If(createdElement.ValueKind = JsonValueKind.String, createdElement.GetString(), String.Empty), createdUtc)
+                        If DateTimeOffset.TryParse(If(createdElement.ValueKind = JsonValueKind.String, createdElement.GetString(), String.Empty), parsedCreatedUtc) Then
+                            createdUtc = parsedCreatedUtc
+                        End If
                     End If
 
                     source = GetJsonString(document.RootElement, "source")
