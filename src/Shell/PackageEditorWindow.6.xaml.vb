@@ -180,7 +180,7 @@ Partial Public Class PackageEditorWindow
                                     ' Entries match on Product, or on PackageId when Product is
                                     ' empty. Both names and versions compare case-insensitively.
                                     If String.Equals(FirstNonEmpty(item.Product, item.PackageId), product, StringComparison.OrdinalIgnoreCase) Then
-                                        Return item.Versions.Any(Function(packageVersion)
+                                        Return item.Versions IsNot Nothing AndAlso item.Versions.Any(Function(packageVersion)
                                                                      Return String.Equals(packageVersion.Version, version, StringComparison.OrdinalIgnoreCase)
                                                                  End Function)
                                     End If
