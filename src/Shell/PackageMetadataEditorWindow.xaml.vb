@@ -126,13 +126,13 @@ Partial Public Class PackageMetadataEditorWindow
             Me.InferMsixHelperFieldsFromCommands
             PackageEditorUtilities.SetComboSelectedTag(Me.RebootBehaviourBox, PackageMetadataEditorWindow.NormalizeRebootBehaviourForEditor(PackageMetadataEditorWindow.ReadJsonProperty(package.RebootJson, "behaviour")))
             PackageEditorUtilities.SetComboSelectedTag(Me.RebootWhenBox, PackageMetadataEditorWindow.NormalizeRebootWhenForEditor(PackageMetadataEditorWindow.ReadJsonProperty(package.RebootJson, "when")))
+            Me.StatusText.Text = String.Empty
             Me.LoadDetection(package.DetectionJson)
             Me.LoadDependencies(package.DependenciesJson)
             Me.UpdatePackageTypeModeVisibility
             ' Cleared last so nothing done during the load counts as a user edit.
             Me._msiCommandFieldsDirty = False
             Me._msixCommandFieldsDirty = False
-            Me.StatusText.Text = String.Empty
         Finally
             Me._isLoadingPackage = False
         End Try
@@ -959,6 +959,7 @@ Partial Public Class PackageMetadataEditorWindow
             ' A name read from the stored uninstall command counts as user-supplied, so auto-fill
             ' will not replace it until the path or architecture changes.
             Me._msixProvisionedPackageNameAutoFilled = False
+            Me._lastMsixProvisionedPackageAutoFillKey = $"{(If(Me.MsixFilePathBox.Text, String.Empty)).Trim}|{Me.GetSelectedComboTag(Me.ArchitectureBox)}"
         Finally
             Me._isUpdatingMsixHelper = False
         End Try
@@ -1131,7 +1132,7 @@ Partial Public Class PackageMetadataEditorWindow
                 For Each pkg In packages.Packages
                     Dim product As String = PackageMetadataEditorWindow.FirstNonEmpty(pkg.Product, pkg.PackageId)
                     If Not String.IsNullOrWhiteSpace(product) Then
-                        Dim versions As List(Of String) = pkg.Versions.Select(Function(version) version.Version).Where(Function(version) Not String.IsNullOrWhiteSpace(version)).Distinct(StringComparer.OrdinalIgnoreCase).OrderBy(Function(version) version, StringComparer.OrdinalIgnoreCase).ToList()
+                        Dim versions As List(Of String) = If(pkg.Versions, New List(Of PackageVersionSummaryDto)).Select(Function(version) version.Version).Where(Function(version) Not String.IsNullOrWhiteSpace(version)).Distinct(StringComparer.OrdinalIgnoreCase).OrderBy(Function(version) version, StringComparer.OrdinalIgnoreCase).ToList()
                         ' Keys compare without regard to case, so a later package whose product
                         ' differs only in case replaces the earlier entry.
                         Me._packageVersionsByProduct(product) = versions
@@ -1207,7 +1208,7 @@ Partial Public Class PackageMetadataEditorWindow
                 Me._isUpdatingMsixHelper = False
             End Try
         Catch ex As OperationCanceledException
-            Throw
+            Return
         Catch ex As Exception
             ' On a failed listing the current path is still added so the combo keeps its value.
             If (Not String.IsNullOrWhiteSpace(selectedMsiPath) AndAlso Not Me._msiContentFiles.Contains(selectedMsiPath)) Then
