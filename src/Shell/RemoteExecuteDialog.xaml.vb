@@ -432,6 +432,10 @@ Namespace Shell
                 Return Integer.MaxValue
             End If
 
+            If seconds < Integer.MinValue Then
+                Return Integer.MinValue
+            End If
+
             Return CInt(seconds)
         End Function
 
@@ -624,7 +628,7 @@ Namespace Shell
             TimeoutBox.IsEnabled = waitForCompletion
             WorkingDirectoryLabel.Visibility = If(system, Visibility.Visible, Visibility.Collapsed)
             WorkingDirectoryBox.Visibility = If(system, Visibility.Visible, Visibility.Collapsed)
-            HiddenCheckBox.Visibility = Visibility.Visible
+            HiddenCheckBox.Visibility = If(system, Visibility.Collapsed, Visibility.Visible)
         End Sub
 
         Private Sub UpdateTemplateButtons()
