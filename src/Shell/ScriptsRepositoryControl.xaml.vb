@@ -207,7 +207,13 @@ Partial Public Class ScriptsRepositoryControl
     ''' Synchronous entry for the host. It returns False when the user cancels or the save fails.
     ''' </summary>
     Public Function ConfirmDiscardDirty() As Boolean
-        Return ConfirmSaveDiscardCancelAsync().GetAwaiter().GetResult()
+        Dim confirmTask = ConfirmSaveDiscardCancelAsync()
+        If Not confirmTask.IsCompleted Then
+            Dim frame = New System.Windows.Threading.DispatcherFrame()
+            confirmTask.ContinueWith(Sub(t) frame.Continue = False, System.Threading.Tasks.TaskScheduler.Default)
+            System.Windows.Threading.Dispatcher.PushFrame(frame)
+        End If
+        Return confirmTask.GetAwaiter().GetResult()
     End Function
 
     Private Sub ScriptsRepositoryControl_Loaded(sender As Object, e As RoutedEventArgs)
@@ -838,6 +844,8 @@ Partial Public Class ScriptsRepositoryControl
 
     Private Async Function LoadSelectedScriptAsync(scriptId As Guid) As Task
         Dim response = Await _connection.GetScriptAsync(scriptId, GetCancellationToken())
+        Dim currentRows = GetSelectedScriptRows()
+        If currentRows.Count <> 1 OrElse currentRows(0).ScriptId <> scriptId Then Return
         _selectedScript = response.Script
         PopulateEditor(_selectedScript)
     End Function
@@ -866,11 +874,13 @@ Partial Public Class ScriptsRepositoryControl
             ' Dirty is cleared before the list reload, so the reselection below never prompts.
             _isDirty = False
             UpdateEditorState()
-            ' The list reloads without clearing the editor. Reselecting the saved row then takes
-            ' the same-script shortcut in ScriptGrid_SelectionChanged instead of loading the
-            ' script again.
+            ' The list reloads without clearing the editor, and the single row selected before
+            ' the reload is selected again. When that is the saved row, ScriptGrid_SelectionChanged
+            ' takes the same-script shortcut instead of loading the script again.
+            Dim rowsBeforeReload = GetSelectedScriptRows()
+            Dim reselectScriptId = If(rowsBeforeReload.Count = 1, rowsBeforeReload(0).ScriptId, savedScriptId)
             Await LoadScriptsForSelectedFolderAsync(False, False)
-            SelectScriptById(savedScriptId)
+            SelectScriptById(reselectScriptId)
             StatusText.Text = "Script saved."
             Return True
         Catch ex As Exception
@@ -914,14 +924,28 @@ Partial Public Class ScriptsRepositoryControl
         ' Ignores selection changes made while BuildFolderTree and SelectFolderById rebuild the
         ' tree.
         If _isLoadingFolderTree Then Return
-        ' On cancel, _selectedFolder and the script list stay on the previous folder.
+        ' On cancel, the tree selection returns to the previous folder, and _selectedFolder and
+        ' the script list stay on it.
         If Not Await ConfirmSaveDiscardCancelAsync() Then
+            Dim previousFolder = _selectedFolder
+            _isLoadingFolderTree = True
+            Try
+                ClearFolderSelection()
+                If previousFolder IsNot Nothing Then previousFolder.IsSelected = True
+                _selectedFolder = previousFolder
+            Finally
+                _isLoadingFolderTree = False
+            End Try
             e.Handled = True
             Return
         End If
 
         _selectedFolder = TryCast(FolderTree.SelectedItem, ScriptFolderNode)
-        Await LoadScriptsForSelectedFolderAsync()
+        Try
+            Await LoadScriptsForSelectedFolderAsync()
+        Catch ex As Exception
+            ShowError("Scripts", ex.Message)
+        End Try
         UpdateEditorState()
     End Sub
 
@@ -947,7 +971,11 @@ Partial Public Class ScriptsRepositoryControl
             ClearEditor()
             Return
         End If
-        Await LoadSelectedScriptAsync(selectedRows(0).ScriptId)
+        Try
+            Await LoadSelectedScriptAsync(selectedRows(0).ScriptId)
+        Catch ex As Exception
+            ShowError("Scripts", ex.Message)
+        End Try
     End Sub
 
     Private Async Sub NewFolderMenuItem_Click(sender As Object, e As RoutedEventArgs)
@@ -1016,6 +1044,7 @@ Partial Public Class ScriptsRepositoryControl
 
     Private Async Sub NewScriptButton_Click(sender As Object, e As RoutedEventArgs)
         If _selectedFolder Is Nothing Then Return
+        If Not Await ConfirmSaveDiscardCancelAsync() Then Return
 
         Dim scriptName = PromptText("New Script", "Script name:", "New Script")
         If String.IsNullOrWhiteSpace(scriptName) Then Return
@@ -1034,6 +1063,7 @@ Partial Public Class ScriptsRepositoryControl
         If selectedScripts.Count <> 1 Then Return
 
         Dim selectedScript = selectedScripts(0)
+        If Not Await ConfirmSaveDiscardCancelAsync() Then Return
         Dim scriptName = PromptText("Rename Script", "Script name:", selectedScript.Name)
         If String.IsNullOrWhiteSpace(scriptName) Then Return
 
@@ -1051,6 +1081,7 @@ Partial Public Class ScriptsRepositoryControl
         If selectedScripts.Count <> 1 Then Return
 
         Dim selectedScript = selectedScripts(0)
+        If Not Await ConfirmSaveDiscardCancelAsync() Then Return
         Dim scriptName = PromptText("Duplicate Script", "New script name:", selectedScript.Name & " Copy")
         If String.IsNullOrWhiteSpace(scriptName) Then Return
 
@@ -1067,6 +1098,7 @@ Partial Public Class ScriptsRepositoryControl
         Dim selectedScripts = GetSelectedScriptRows()
         If selectedScripts.Count = 0 Then Return
 
+        If Not Await ConfirmSaveDiscardCancelAsync() Then Return
         Dim target = PromptFolder(If(selectedScripts.Count = 1, "Move Script", "Move Scripts"), "Select the destination folder.", True, Nothing)
         If target.Cancelled Then Return
 
@@ -1086,6 +1118,7 @@ Partial Public Class ScriptsRepositoryControl
     Private Async Sub DeleteScriptButton_Click(sender As Object, e As RoutedEventArgs)
         Dim selectedScripts = GetSelectedScriptRows()
         If selectedScripts.Count = 0 Then Return
+        If Not Await ConfirmSaveDiscardCancelAsync() Then Return
         Dim message = If(selectedScripts.Count = 1, $"Delete script '{selectedScripts(0).Name}'?", $"Delete {selectedScripts.Count.ToString(System.Globalization.CultureInfo.InvariantCulture)} selected scripts?")
         If Not Confirm(If(selectedScripts.Count = 1, "Delete Script", "Delete Scripts"), message) Then Return
 
@@ -1103,7 +1136,12 @@ Partial Public Class ScriptsRepositoryControl
     End Sub
 
     Private Async Sub RefreshScriptsMenuItem_Click(sender As Object, e As RoutedEventArgs)
-        Await LoadScriptsForSelectedFolderAsync()
+        If Not Await ConfirmSaveDiscardCancelAsync() Then Return
+        Try
+            Await LoadScriptsForSelectedFolderAsync()
+        Catch ex As Exception
+            ShowError("Scripts", ex.Message)
+        End Try
     End Sub
 
     Private Async Sub SaveButton_Click(sender As Object, e As RoutedEventArgs)
