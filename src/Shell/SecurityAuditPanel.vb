@@ -50,6 +50,7 @@ Namespace Shell
         Private _targetTextBox As TextBox
         Private _loadedOnce As Boolean
         Private _offset As Integer
+        Private _loadGeneration As Integer
         Private _lastPageSize As Integer = DefaultPageSize
 
         Public Sub New(owner As Window,
@@ -618,6 +619,8 @@ Namespace Shell
             Dim request = BuildRequest()
             request.Offset = _offset
             _lastPageSize = request.Limit
+            _loadGeneration += 1
+            Dim generation = _loadGeneration
 
             Try
                 SetStatus("Loading audit events...")
@@ -626,6 +629,8 @@ Namespace Shell
                 ' or a cancellation it stays disabled until the next search.
                 _loadMoreButton.IsEnabled = False
                 Dim response = Await connection.QueryAuditAsync(request, _cancellationTokenProvider.Invoke())
+                ' A newer load has started since this request was sent, so its page is discarded.
+                If generation <> _loadGeneration Then Return
                 ' A null Events list is treated as an empty page.
                 For Each auditEvent In If(response.Events, New List(Of AuditEventDto)())
                     _rows.Add(New SecurityAuditRow(auditEvent))
