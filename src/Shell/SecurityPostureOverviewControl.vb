@@ -93,6 +93,7 @@ Namespace Shell
         Private _drilldownDevicesGrid As DataGrid
         Private _drilldownDeviceFindingsGrid As DataGrid
         Private _drilldownOpenDeviceButton As Button
+        Private _drilldownScrollViewer As ScrollViewer
         Private ReadOnly _contentScrollViewer As ScrollViewer
         Private ReadOnly _mainColumn As ColumnDefinition
         Private ReadOnly _splitterColumn As ColumnDefinition
@@ -101,6 +102,7 @@ Namespace Shell
         Private ReadOnly _drilldownPanel As Border
         Private _isLoading As Boolean
         Private _isLoadingDrilldown As Boolean
+        Private _tablesLoadVersion As Integer
         Private _headerStatusText As String = "Not loaded"
         Private _selectedDrilldownDevice As SecurityPostureDeviceRow
 
@@ -182,10 +184,10 @@ Namespace Shell
             ' The handlers are attached after CreateFilterCombo has set SelectedIndex 0, so
             ' building the filters triggers no load. After that, every selection and every
             ' keystroke in the search box reloads the tables at once.
-            AddHandler _severityFilter.SelectionChanged, Async Sub(sender As Object, e As SelectionChangedEventArgs) Await LoadTablesAsync(False)
-            AddHandler _categoryFilter.SelectionChanged, Async Sub(sender As Object, e As SelectionChangedEventArgs) Await LoadTablesAsync(False)
-            AddHandler _statusFilter.SelectionChanged, Async Sub(sender As Object, e As SelectionChangedEventArgs) Await LoadTablesAsync(False)
-            AddHandler _searchBox.TextChanged, Async Sub(sender As Object, e As TextChangedEventArgs) Await LoadTablesAsync(False)
+            AddHandler _severityFilter.SelectionChanged, Sub(sender As Object, e As SelectionChangedEventArgs) ReloadTablesFromFilters()
+            AddHandler _categoryFilter.SelectionChanged, Sub(sender As Object, e As SelectionChangedEventArgs) ReloadTablesFromFilters()
+            AddHandler _statusFilter.SelectionChanged, Sub(sender As Object, e As SelectionChangedEventArgs) ReloadTablesFromFilters()
+            AddHandler _searchBox.TextChanged, Sub(sender As Object, e As TextChangedEventArgs) ReloadTablesFromFilters()
 
             AddFilter(filters, "Severity", _severityFilter, 0)
             AddFilter(filters, "Category", _categoryFilter, 2)
@@ -357,6 +359,7 @@ Namespace Shell
                 .HorizontalScrollBarVisibility = ScrollBarVisibility.Disabled
             }
             ApplySecurityPostureScrollBarStyle(scroller)
+            _drilldownScrollViewer = scroller
             Dim stack As New StackPanel() With {.Margin = New Thickness(12, 0, 12, 12)}
 
             _drilldownRecommendationText = New TextBlock() With {.TextWrapping = TextWrapping.Wrap, .Margin = New Thickness(0, 0, 0, 8)}
@@ -923,14 +926,15 @@ Namespace Shell
             End If
 
             ' Otherwise the grid's own ScrollViewer would consume the wheel. Marking the event
-            ' handled and raising MouseWheel again on the outer viewer scrolls the whole page,
-            ' even when the pointer is over a grid.
+            ' handled and raising MouseWheel again on the outer viewer scrolls the page or side
+            ' panel that holds the grid, even when the pointer is over a grid.
             e.Handled = True
+            Dim target As ScrollViewer = If(sender Is _drilldownFindingsGrid OrElse sender Is _drilldownDevicesGrid OrElse sender Is _drilldownDeviceFindingsGrid, _drilldownScrollViewer, _contentScrollViewer)
             Dim forwarded As New MouseWheelEventArgs(e.MouseDevice, e.Timestamp, e.Delta) With {
                 .RoutedEvent = MouseWheelEvent,
                 .Source = sender
             }
-            _contentScrollViewer.RaiseEvent(forwarded)
+            target.RaiseEvent(forwarded)
         End Sub
 
         ''' <summary>
@@ -1134,6 +1138,8 @@ Namespace Shell
             If _isLoading AndAlso Not allowDuringSummaryLoad OrElse _cancellationToken.IsCancellationRequested Then
                 Return
             End If
+            _tablesLoadVersion += 1
+            Dim loadVersion = _tablesLoadVersion
             Dim severity = GetSelectedFilter(_severityFilter)
             Dim category = GetSelectedFilter(_categoryFilter)
             Dim status = GetSelectedFilter(_statusFilter)
@@ -1157,6 +1163,9 @@ Namespace Shell
                 .IncludeUnknownDevices = includeUnknownDevices,
                 .Limit = 100
             }, _cancellationToken)
+            If loadVersion <> _tablesLoadVersion Then
+                Return
+            End If
 
             ApplyFilteredCategorySummary(findingsResponse?.Findings)
 
@@ -1170,6 +1179,15 @@ Namespace Shell
                 _deviceRows.Add(New SecurityPostureDeviceRow(device))
             Next
         End Function
+
+        Private Async Sub ReloadTablesFromFilters()
+            Try
+                Await LoadTablesAsync(False)
+            Catch ex As OperationCanceledException
+            Catch ex As Exception
+                SetHeaderStatus("Load failed")
+            End Try
+        End Sub
 
         Private Async Sub CategoryGrid_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
             Dim selectedCategory = TryCast(_categoryGrid.SelectedItem, SecurityPostureCategoryRow)
@@ -1241,7 +1259,7 @@ Namespace Shell
                 Dim drilldown = Await _adminConnection.GetSecurityPostureDrilldownAsync(request, _cancellationToken)
                 ApplyDrilldown(drilldown)
             Catch ex As OperationCanceledException
-                Throw
+                Return
             Catch ex As Exception
                 If IsUnsupportedDrilldownError(ex) Then
                     useFallback = True
@@ -1258,10 +1276,16 @@ Namespace Shell
             End Try
 
             ' The fallback is awaited outside the Try, after _isLoadingDrilldown has been cleared.
-            ' Its exceptions are not handled by the Catch above, and selection handlers are not
+            ' Its exceptions are handled by its own Catch, and selection handlers are not
             ' held back while it runs.
             If useFallback Then
-                Await LoadFallbackDrilldownAsync(request)
+                Try
+                    Await LoadFallbackDrilldownAsync(request)
+                Catch ex As OperationCanceledException
+                Catch ex As Exception
+                    _drilldownTitleText.Text = "Details could not be loaded"
+                    _drilldownMetaText.Text = ex.Message
+                End Try
             End If
         End Function
 
