@@ -56,18 +56,18 @@ Partial Public Class MainWindow
             Exit Sub
         End If
 
-        Dim reasonResult = Await StudioReasonPromptService.EnsureReasonAsync(Me,
-                                                                             _adminConnection,
-                                                                             "package.product.rename",
-                                                                             "Rename Package Product",
-                                                                             oldProduct,
-                                                                             _connectionCancellation.Token)
-        If reasonResult.Cancelled Then
-            PackageStatusText.Text = "Rename product cancelled."
-            Exit Sub
-        End If
-
         Try
+            Dim reasonResult = Await StudioReasonPromptService.EnsureReasonAsync(Me,
+                                                                                 _adminConnection,
+                                                                                 "package.product.rename",
+                                                                                 "Rename Package Product",
+                                                                                 oldProduct,
+                                                                                 _connectionCancellation.Token)
+            If reasonResult.Cancelled Then
+                PackageStatusText.Text = "Rename product cancelled."
+                Exit Sub
+            End If
+
             PackageStatusText.Text = $"Renaming product {oldProduct}..."
             ' The package id is always sent equal to the product name, for both the old and the
             ' new value.
@@ -121,18 +121,18 @@ Partial Public Class MainWindow
             Exit Sub
         End If
 
-        Dim reasonResult = Await StudioReasonPromptService.EnsureReasonAsync(Me,
-                                                                             _adminConnection,
-                                                                             "package.delete.product",
-                                                                             "Delete Package Product",
-                                                                             selectedRow.Product,
-                                                                             _connectionCancellation.Token)
-        If reasonResult.Cancelled Then
-            PackageStatusText.Text = "Delete product cancelled."
-            Exit Sub
-        End If
-
         Try
+            Dim reasonResult = Await StudioReasonPromptService.EnsureReasonAsync(Me,
+                                                                                 _adminConnection,
+                                                                                 "package.delete.product",
+                                                                                 "Delete Package Product",
+                                                                                 selectedRow.Product,
+                                                                                 _connectionCancellation.Token)
+            If reasonResult.Cancelled Then
+                PackageStatusText.Text = "Delete product cancelled."
+                Exit Sub
+            End If
+
             PackageStatusText.Text = $"Deleting product {selectedRow.Product}..."
             ' Force is always False, so the server applies its normal deletion checks.
             Dim request As New PackageDeleteProductRequestDto With {
