@@ -21,10 +21,18 @@ Namespace Shell
             Dim selectedRow = _selectedHardwareRow
             _statusText.Text = "Loading hardware inventory..."
 
-            Dim response = Await _connection.GetInventoryHardwareAggregateAsync(New InventoryHardwareAggregateRequestDto With {
-                .ComponentType = SelectedComboText(_hardwareComponentBox),
-                .SearchText = _hardwareSearchBox.Text
-            }, cancellationToken)
+            Dim response As InventoryHardwareAggregateResponseDto
+            Try
+                response = Await _connection.GetInventoryHardwareAggregateAsync(New InventoryHardwareAggregateRequestDto With {
+                    .ComponentType = SelectedComboText(_hardwareComponentBox),
+                    .SearchText = _hardwareSearchBox.Text
+                }, cancellationToken)
+            Catch ex As OperationCanceledException
+                Throw
+            Catch ex As Exception
+                If requestId = _hardwareRefreshGeneration Then _statusText.Text = "Could not load hardware inventory: " & ex.Message
+                Return
+            End Try
 
             ' A newer hardware refresh started during the await, so this response is ignored and
             ' the rows and selection it would have set are left alone.
@@ -59,13 +67,21 @@ Namespace Shell
             Dim dateRange = GetSelectedChangesDateRange()
             _statusText.Text = "Loading inventory changes..."
 
-            Dim response = Await _connection.GetInventoryChangesAsync(New InventoryChangesRequestDto With {
-                .FromUtc = dateRange.Item1,
-                .ToUtc = dateRange.Item2,
-                .Area = SelectedComboText(_changesAreaBox),
-                .ChangeType = SelectedComboText(_changesTypeBox),
-                .SearchText = _changesSearchBox.Text
-            }, cancellationToken)
+            Dim response As InventoryChangesResponseDto
+            Try
+                response = Await _connection.GetInventoryChangesAsync(New InventoryChangesRequestDto With {
+                    .FromUtc = dateRange.Item1,
+                    .ToUtc = dateRange.Item2,
+                    .Area = SelectedComboText(_changesAreaBox),
+                    .ChangeType = SelectedComboText(_changesTypeBox),
+                    .SearchText = _changesSearchBox.Text
+                }, cancellationToken)
+            Catch ex As OperationCanceledException
+                Throw
+            Catch ex As Exception
+                If requestId = _changesRefreshGeneration Then _statusText.Text = "Could not load inventory changes: " & ex.Message
+                Return
+            End Try
 
             ' Same stale-response guard as the hardware refresh, using its own generation counter.
             If requestId <> _changesRefreshGeneration Then Return
