@@ -289,6 +289,7 @@ Namespace Shell
                 AlverixDialogService.ShowError(Me, title, ex.Message)
             Finally
                 _monitorEditorOpenCount = Math.Max(0, _monitorEditorOpenCount - 1)
+                UpdateMonitorActionStates()
             End Try
         End Sub
 
