@@ -67,8 +67,13 @@ Partial Public NotInheritable Class PackageAssignmentsDialog
             ' policy on this dialog's target.
             assignment.TargetType = If(_isDeviceTarget, "Device", "Group")
             assignment.TargetId = _targetId
-            Dim response = Await _adminConnection.CreatePackageAssignmentAsync(New PackageAssignmentMutationRequestDto With {.Assignment = assignment}, _cancellationToken)
-            _statusText.Text = response.Message
+            Try
+                  Dim response = Await _adminConnection.CreatePackageAssignmentAsync(New PackageAssignmentMutationRequestDto With {.Assignment = assignment}, _cancellationToken)
+                  _statusText.Text = If(response?.Message, String.Empty)
+            Catch ex As Exception
+                  _statusText.Text = $"Package policy could not be saved. {ex.Message}"
+                  Return
+            End Try
             ' Assignments refresh before the preview so both lists reflect the change.
             Await RefreshAssignmentsAsync()
             If _isDeviceTarget Then Await PreviewReconciliationAsync()
@@ -98,8 +103,13 @@ Partial Public NotInheritable Class PackageAssignmentsDialog
             End If
             Dim dialog As New PackageAssignmentEditorDialog(_allProducts, _approvedVersionsByProduct, assignment) With {.Owner = GetDialogOwner()}
             If Not dialog.ShowDialog() Then Return
-            Dim response = Await _adminConnection.UpdatePackageAssignmentAsync(New PackageAssignmentMutationRequestDto With {.Assignment = dialog.Assignment}, _cancellationToken)
-            _statusText.Text = response.Message
+            Try
+                  Dim response = Await _adminConnection.UpdatePackageAssignmentAsync(New PackageAssignmentMutationRequestDto With {.Assignment = dialog.Assignment}, _cancellationToken)
+                  _statusText.Text = If(response?.Message, String.Empty)
+            Catch ex As Exception
+                  _statusText.Text = $"Package policy could not be saved. {ex.Message}"
+                  Return
+            End Try
             Await RefreshAssignmentsAsync()
             If _isDeviceTarget Then Await PreviewReconciliationAsync()
       End Function

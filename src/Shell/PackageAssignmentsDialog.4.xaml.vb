@@ -27,7 +27,13 @@ Partial Public NotInheritable Class PackageAssignmentsDialog
         ' OrElse short-circuits: the id is parsed only after confirmation, and cancelling or a
         ' non-GUID id sends nothing.
         If Not Services.AlverixDialogService.ConfirmDanger(GetDialogOwner(), "Enforce Package Policy", "Enforce package policy for this device? Tasks will be created only when required. Detailed progress remains in Tasks.") OrElse Not Guid.TryParse(_targetId, targetDeviceId) Then Return
-        Dim response = Await _adminConnection.ApplyPackageReconciliationAsync(New PackageReconciliationRequestDto With {.DeviceId = targetDeviceId}, _cancellationToken)
+        Dim response As PackageReconciliationResponseDto
+        Try
+            response = Await _adminConnection.ApplyPackageReconciliationAsync(New PackageReconciliationRequestDto With {.DeviceId = targetDeviceId}, _cancellationToken)
+        Catch ex As Exception
+            _statusText.Text = $"Package policy could not be enforced. {ex.Message}"
+            Return
+        End Try
         ' A null response or row list yields an empty grid, not the previous result.
         _reconciliationRows = If(response?.Rows, New List(Of PackageReconciliationRowDto))
         _reconciliationDisplayRows = _reconciliationRows.Select(Function(item) New PackagePolicyReconciliationRow(item)).ToList()
