@@ -87,8 +87,8 @@ Partial Public Class PackageEditorWindow
         ' While _isInitializing is True, the selection handlers raised by the defaults and by the
         ' manifest do not mark the type or architecture as user-set. They also do not regenerate
         ' MSI or MSIX commands.
-        LoadDraftManifestIfPresent()
         StatusText.Text = "Draft package ready."
+        LoadDraftManifestIfPresent()
         RefreshContentRows()
         InitializeContentWatcher()
         ' This call is not awaited, so the constructor can finish before the dependency choices
