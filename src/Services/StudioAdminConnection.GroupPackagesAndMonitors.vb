@@ -18,21 +18,19 @@ Partial Public Class StudioAdminConnection
         ' Package calls use the upload timeout instead of the fixed 5 seconds used by the monitor
         ' calls.
         Dim response = Await SendRequestWithTimeoutAsync("Group.Package.Install", If(request, New GroupPackageActionRequestDto()), cancellationToken, UploadRequestTimeoutSeconds)
-        Dim typed = response
         ' A blank or whitespace-only Message falls back to ErrorCode, so the exception always
         ' carries some server text when either field is filled.
-        If Not typed.Success Then Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(typed.Message), typed.ErrorCode, typed.Message))
+        If Not response.Success Then Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(response.Message), response.ErrorCode, response.Message))
         ' The payload is parsed only after Success is confirmed, so a failed reply never reaches
         ' the deserializer.
-        Return JsonProtocolSerializer.DeserializeObject(Of GroupPackageActionResponseDto)(typed.PayloadJson)
+        Return JsonProtocolSerializer.DeserializeObject(Of GroupPackageActionResponseDto)(response.PayloadJson)
     End Function
 
     Public Async Function UninstallGroupPackageAsync(request As GroupPackageActionRequestDto, cancellationToken As CancellationToken) As Task(Of GroupPackageActionResponseDto)
         EnsureAuthenticated()
         Dim response = Await SendRequestWithTimeoutAsync("Group.Package.Uninstall", If(request, New GroupPackageActionRequestDto()), cancellationToken, UploadRequestTimeoutSeconds)
-        Dim typed = response
-        If Not typed.Success Then Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(typed.Message), typed.ErrorCode, typed.Message))
-        Return JsonProtocolSerializer.DeserializeObject(Of GroupPackageActionResponseDto)(typed.PayloadJson)
+        If Not response.Success Then Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(response.Message), response.ErrorCode, response.Message))
+        Return JsonProtocolSerializer.DeserializeObject(Of GroupPackageActionResponseDto)(response.PayloadJson)
     End Function
 
     ''' <summary>
@@ -42,44 +40,39 @@ Partial Public Class StudioAdminConnection
     Public Async Function GetMonitorListAsync(cancellationToken As CancellationToken, Optional includeDisabled As Boolean = True) As Task(Of MonitorListResponseDto)
         EnsureAuthenticated()
         Dim response = Await SendRequestWithTimeoutAsync("Monitor.List", New MonitorListRequestDto() With {.IncludeDisabled = includeDisabled}, cancellationToken, 5)
-        Dim typed = response
-        If Not typed.Success Then Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(typed.Message), typed.ErrorCode, typed.Message))
-        Return JsonProtocolSerializer.DeserializeObject(Of MonitorListResponseDto)(typed.PayloadJson)
+        If Not response.Success Then Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(response.Message), response.ErrorCode, response.Message))
+        Return JsonProtocolSerializer.DeserializeObject(Of MonitorListResponseDto)(response.PayloadJson)
     End Function
 
     Public Async Function GetMonitorAsync(monitorId As Guid, cancellationToken As CancellationToken) As Task(Of MonitorGetResponseDto)
         EnsureAuthenticated()
         Dim response = Await SendRequestWithTimeoutAsync("Monitor.Get", New MonitorGetRequestDto() With {.MonitorId = monitorId}, cancellationToken, 5)
-        Dim typed = response
-        If Not typed.Success Then Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(typed.Message), typed.ErrorCode, typed.Message))
-        Return JsonProtocolSerializer.DeserializeObject(Of MonitorGetResponseDto)(typed.PayloadJson)
+        If Not response.Success Then Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(response.Message), response.ErrorCode, response.Message))
+        Return JsonProtocolSerializer.DeserializeObject(Of MonitorGetResponseDto)(response.PayloadJson)
     End Function
 
     Public Async Function CreateMonitorAsync(monitor As MonitorTargetMutationDto, cancellationToken As CancellationToken) As Task(Of MonitorCreateResponseDto)
         EnsureAuthenticated()
         ' Unlike the package calls, a null monitor is passed on unchanged.
         Dim response = Await SendRequestWithTimeoutAsync("Monitor.Create", New MonitorCreateRequestDto() With {.Monitor = monitor}, cancellationToken, 5)
-        Dim typed = response
-        If Not typed.Success Then Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(typed.Message), typed.ErrorCode, typed.Message))
-        Return JsonProtocolSerializer.DeserializeObject(Of MonitorCreateResponseDto)(typed.PayloadJson)
+        If Not response.Success Then Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(response.Message), response.ErrorCode, response.Message))
+        Return JsonProtocolSerializer.DeserializeObject(Of MonitorCreateResponseDto)(response.PayloadJson)
     End Function
 
     Public Async Function UpdateMonitorAsync(monitorId As Guid, monitor As MonitorTargetMutationDto, cancellationToken As CancellationToken, Optional reason As String = "") As Task(Of MonitorUpdateResponseDto)
         EnsureAuthenticated()
         ' A null reason becomes an empty string, so Reason is never sent as null.
         Dim response = Await SendRequestWithTimeoutAsync("Monitor.Update", New MonitorUpdateRequestDto() With {.MonitorId = monitorId, .Monitor = monitor, .Reason = If(reason, String.Empty)}, cancellationToken, 5)
-        Dim typed = response
-        If Not typed.Success Then Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(typed.Message), typed.ErrorCode, typed.Message))
-        Return JsonProtocolSerializer.DeserializeObject(Of MonitorUpdateResponseDto)(typed.PayloadJson)
+        If Not response.Success Then Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(response.Message), response.ErrorCode, response.Message))
+        Return JsonProtocolSerializer.DeserializeObject(Of MonitorUpdateResponseDto)(response.PayloadJson)
     End Function
 
     Public Async Function DeleteMonitorAsync(monitorId As Guid, cancellationToken As CancellationToken, Optional reason As String = "") As Task(Of MonitorDeleteResponseDto)
         EnsureAuthenticated()
         ' A null reason is sent as an empty string here as well.
         Dim response = Await SendRequestWithTimeoutAsync("Monitor.Delete", New MonitorDeleteRequestDto() With {.MonitorId = monitorId, .Reason = If(reason, String.Empty)}, cancellationToken, 5)
-        Dim typed = response
-        If Not typed.Success Then Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(typed.Message), typed.ErrorCode, typed.Message))
-        Return JsonProtocolSerializer.DeserializeObject(Of MonitorDeleteResponseDto)(typed.PayloadJson)
+        If Not response.Success Then Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(response.Message), response.ErrorCode, response.Message))
+        Return JsonProtocolSerializer.DeserializeObject(Of MonitorDeleteResponseDto)(response.PayloadJson)
     End Function
 
 End Class

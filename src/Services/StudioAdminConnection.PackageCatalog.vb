@@ -31,16 +31,15 @@ Namespace Services
                 5
             )
 
-            Dim envelope = response
-            If Not envelope.Success Then
+            If Not response.Success Then
                 ' When the server leaves Message blank or whitespace, ErrorCode becomes the
                 ' exception text instead, so the caller still gets something to show.
-                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(envelope.Message), envelope.ErrorCode, envelope.Message))
+                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(response.Message), response.ErrorCode, response.Message))
             End If
 
             ' The payload is parsed only after Success is confirmed. A failed response's payload
             ' is never deserialized.
-            Return JsonProtocolSerializer.DeserializeObject(Of PackageGetResponseDto)(envelope.PayloadJson)
+            Return JsonProtocolSerializer.DeserializeObject(Of PackageGetResponseDto)(response.PayloadJson)
         End Function
 
         ''' <summary>
@@ -60,12 +59,11 @@ Namespace Services
                 5
             )
 
-            Dim envelope = response
-            If Not envelope.Success Then
-                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(envelope.Message), envelope.ErrorCode, envelope.Message))
+            If Not response.Success Then
+                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(response.Message), response.ErrorCode, response.Message))
             End If
 
-            Return JsonProtocolSerializer.DeserializeObject(Of PackageContentListResponseDto)(envelope.PayloadJson)
+            Return JsonProtocolSerializer.DeserializeObject(Of PackageContentListResponseDto)(response.PayloadJson)
         End Function
 
         ''' <summary>
@@ -87,12 +85,11 @@ Namespace Services
                 5
             )
 
-            Dim envelope = response
-            If Not envelope.Success Then
-                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(envelope.Message), envelope.ErrorCode, envelope.Message))
+            If Not response.Success Then
+                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(response.Message), response.ErrorCode, response.Message))
             End If
 
-            Return JsonProtocolSerializer.DeserializeObject(Of PackageMetadataUpdateResponseDto)(envelope.PayloadJson)
+            Return JsonProtocolSerializer.DeserializeObject(Of PackageMetadataUpdateResponseDto)(response.PayloadJson)
         End Function
 
         ''' <summary>
@@ -107,12 +104,11 @@ Namespace Services
                 UploadRequestTimeoutSeconds
             )
 
-            Dim envelope = response
-            If Not envelope.Success Then
-                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(envelope.Message), envelope.ErrorCode, envelope.Message))
+            If Not response.Success Then
+                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(response.Message), response.ErrorCode, response.Message))
             End If
 
-            Return JsonProtocolSerializer.DeserializeObject(Of PackageDownloadChunkResponseDto)(envelope.PayloadJson)
+            Return JsonProtocolSerializer.DeserializeObject(Of PackageDownloadChunkResponseDto)(response.PayloadJson)
         End Function
 
         Public Async Function DeletePackageVersionAsync(request As PackageDeleteVersionRequestDto, cancellationToken As CancellationToken) As Task(Of PackageDeleteVersionResponseDto)
@@ -124,12 +120,11 @@ Namespace Services
                 UploadRequestTimeoutSeconds
             )
 
-            Dim envelope = response
-            If Not envelope.Success Then
-                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(envelope.Message), envelope.ErrorCode, envelope.Message))
+            If Not response.Success Then
+                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(response.Message), response.ErrorCode, response.Message))
             End If
 
-            Return JsonProtocolSerializer.DeserializeObject(Of PackageDeleteVersionResponseDto)(envelope.PayloadJson)
+            Return JsonProtocolSerializer.DeserializeObject(Of PackageDeleteVersionResponseDto)(response.PayloadJson)
         End Function
 
         Public Async Function DeletePackageProductAsync(request As PackageDeleteProductRequestDto, cancellationToken As CancellationToken) As Task(Of PackageDeleteProductResponseDto)
@@ -141,12 +136,11 @@ Namespace Services
                 UploadRequestTimeoutSeconds
             )
 
-            Dim envelope = response
-            If Not envelope.Success Then
-                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(envelope.Message), envelope.ErrorCode, envelope.Message))
+            If Not response.Success Then
+                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(response.Message), response.ErrorCode, response.Message))
             End If
 
-            Return JsonProtocolSerializer.DeserializeObject(Of PackageDeleteProductResponseDto)(envelope.PayloadJson)
+            Return JsonProtocolSerializer.DeserializeObject(Of PackageDeleteProductResponseDto)(response.PayloadJson)
         End Function
 
         Public Async Function RenamePackageProductAsync(request As PackageRenameProductRequestDto, cancellationToken As CancellationToken) As Task(Of PackageRenameProductResponseDto)
@@ -158,12 +152,11 @@ Namespace Services
                 UploadRequestTimeoutSeconds
             )
 
-            Dim envelope = response
-            If Not envelope.Success Then
-                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(envelope.Message), envelope.ErrorCode, envelope.Message))
+            If Not response.Success Then
+                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(response.Message), response.ErrorCode, response.Message))
             End If
 
-            Return JsonProtocolSerializer.DeserializeObject(Of PackageRenameProductResponseDto)(envelope.PayloadJson)
+            Return JsonProtocolSerializer.DeserializeObject(Of PackageRenameProductResponseDto)(response.PayloadJson)
         End Function
 
     End Class
