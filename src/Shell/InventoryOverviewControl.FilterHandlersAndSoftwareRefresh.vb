@@ -114,14 +114,14 @@ Partial Friend Class InventoryOverviewControl
         Dim previouslySelected = _selectedSoftwareRow
         _statusText.Text = "Loading software inventory..."
 
-        Dim loadTask = _connection.GetInventorySoftwareAggregateAsync(
-            New InventorySoftwareAggregateRequestDto With {
-                .SearchText = _softwareSearchBox.Text,
-                .StatusFilter = SelectedComboText(_softwareStatusBox),
-                .ViewMode = SelectedSoftwareViewMode()
-            }, cancellationToken)
+        Dim response As InventorySoftwareAggregateResponseDto
         Try
-            Await loadTask
+            response = Await _connection.GetInventorySoftwareAggregateAsync(
+                New InventorySoftwareAggregateRequestDto With {
+                    .SearchText = _softwareSearchBox.Text,
+                    .StatusFilter = SelectedComboText(_softwareStatusBox),
+                    .ViewMode = SelectedSoftwareViewMode()
+                }, cancellationToken)
         Catch ex As OperationCanceledException
             Throw
         Catch ex As Exception
@@ -130,9 +130,7 @@ Partial Friend Class InventoryOverviewControl
             End If
             Return
         End Try
-        Dim dto = Await loadTask
 
-        Dim response = dto
         If refreshGeneration <> _softwareRefreshGeneration Then
             Return
         End If

@@ -502,15 +502,12 @@ Partial Friend Class InventoryOverviewControl
     ''' </summary>
     Private Function AggregateRowMatchesFilters(row As Object) As Boolean
         For Each filterItem In GetFiltersForCurrentView()
-            ' The lambda below captures this local.
-            Dim _filterPair = filterItem
-
-            Dim column = _aggregateColumnSpecs.FirstOrDefault(Function(candidate) String.Equals(candidate.Key, _filterPair.Key, StringComparison.OrdinalIgnoreCase))
+            Dim column = _aggregateColumnSpecs.FirstOrDefault(Function(candidate) String.Equals(candidate.Key, filterItem.Key, StringComparison.OrdinalIgnoreCase))
             If column Is Nothing Then
                 Continue For
             End If
 
-            If Not _filterPair.Value.Matches(GetColumnDisplayValue(row, column), column.DataType) Then
+            If Not filterItem.Value.Matches(GetColumnDisplayValue(row, column), column.DataType) Then
                 Return False
             End If
         Next

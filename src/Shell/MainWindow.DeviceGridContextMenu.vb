@@ -20,8 +20,7 @@ Partial Public Class MainWindow
     Private Sub UpdateDeviceGridContextMenuVisibility()
         ' The approve item serves as the check that the menu exists. It is dereferenced without a
         ' null test further down.
-        Dim deviceGridContextMenu = DeviceGridApproveMenuItem
-        If deviceGridContextMenu Is Nothing Then
+        If DeviceGridApproveMenuItem Is Nothing Then
             Return
         End If
 
@@ -30,7 +29,7 @@ Partial Public Class MainWindow
         Dim selectedCount = sendDevices.Count
         Dim isPendingSelection = IsPendingApprovalScopeSelected()
         Dim hasAnySelection = selectedCount > 0
-        Dim allSelectedOffline = sendDevices.Any(Function(device) IsOfflineState(device.Status))
+        Dim anySelectedOffline = sendDevices.Any(Function(device) IsOfflineState(device.Status))
         Dim anySelectedOnline = sendDevices.Any(Function(device) IsOnlineState(device.Status))
         ' Send-style actions need at least one online device. A mixed selection of online and
         ' offline devices still enables them.
@@ -83,7 +82,7 @@ Partial Public Class MainWindow
         End If
 
         If DeviceGridWakeMenuItem IsNot Nothing Then
-            SetMenuItemVisibilityByPermission(DeviceGridWakeMenuItem, Not isPendingSelection, hasAnySelection AndAlso allSelectedOffline AndAlso CanRunDeviceAction("devices.wake", selectedCount))
+            SetMenuItemVisibilityByPermission(DeviceGridWakeMenuItem, Not isPendingSelection, hasAnySelection AndAlso anySelectedOffline AndAlso CanRunDeviceAction("devices.wake", selectedCount))
         End If
 
         If DeviceGridGroupsSeparator IsNot Nothing Then

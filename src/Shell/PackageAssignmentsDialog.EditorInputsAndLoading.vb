@@ -83,12 +83,11 @@ Partial Public NotInheritable Class PackageAssignmentsDialog
 
     Private Async Function LoadPackageChoicesAsync() As Task
         Dim response = Await _adminConnection.GetPackagesAsync(_cancellationToken)
-        Dim result = response
         _approvedVersionsByProduct.Clear()
         _allProducts.Clear()
 
         ' A null response leaves both collections empty rather than keeping earlier data.
-        For Each package In If(result?.Packages, New List(Of PackageSummaryDto)())
+        For Each package In If(response?.Packages, New List(Of PackageSummaryDto)())
             ' Falls back to PackageId when Product is blank; packages with neither are skipped.
             Dim product = FirstNonEmpty(package.Product, package.PackageId)
             If String.IsNullOrWhiteSpace(product) Then

@@ -47,8 +47,7 @@ Namespace Shell
         End Function
 
         Private Shared Function MakeButton(text As String) As Button
-            Dim b = New Button() With {.Content = text, .MinHeight = 30, .Padding = New System.Windows.Thickness(12, 0, 12, 0)}
-            Return b
+            Return New Button() With {.Content = text, .MinHeight = 30, .Padding = New System.Windows.Thickness(12, 0, 12, 0)}
         End Function
 
         Private Shared Function FirstNonEmpty(first As String, second As String) As String
