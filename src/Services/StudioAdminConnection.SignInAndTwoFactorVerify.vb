@@ -32,7 +32,7 @@ Partial Public Class StudioAdminConnection
             ' disposed at End Using, so the later requests run on the caller's token with their
             ' own timeout argument.
             Using timeoutCts As CancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken)
-                timeoutCts.CancelAfter(TimeSpan.FromSeconds(15))
+                timeoutCts.CancelAfter(TimeSpan.FromSeconds(ConnectTimeoutSeconds))
 
                 Logger.Debug("Studio admin TCP connect started. Attempt={0}; ConnectionInstance={1}; Generation={2}; Target={3}:{4}", attemptId, Me.InstanceId, connectionGeneration, serverHost, adminPort)
                 _client = Await ConnectTcpClientAsync(serverHost, adminPort, timeoutCts.Token, attemptId, connectionGeneration)
