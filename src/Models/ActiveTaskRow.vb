@@ -242,60 +242,60 @@ Namespace Models
 
             ' Or, not OrElse, so every SetProperty still runs and raises its event after changed
             ' is already True.
-            changed = changed Or SetProperty(TaskId, dto.TaskId, NameOf(TaskId))
-            If SetProperty(TaskType, dto.TaskType, NameOf(TaskType)) Then
+            changed = changed Or SetProperty(_TaskId, dto.TaskId, NameOf(TaskId))
+            If SetProperty(_TaskType, dto.TaskType, NameOf(TaskType)) Then
                 changed = True
                 OnPropertyChanged(NameOf(EffectiveCanRetry))
                 OnPropertyChanged(NameOf(FileSizeVisibility))
             End If
 
-            changed = changed Or SetProperty(Direction, dto.Direction, NameOf(Direction))
-            changed = changed Or SetProperty(TargetDeviceId, dto.TargetDeviceId, NameOf(TargetDeviceId))
-            changed = changed Or SetProperty(Target, dto.Target, NameOf(Target))
-            changed = changed Or SetProperty(ItemName, dto.ItemName, NameOf(ItemName))
-            changed = changed Or SetProperty(Status, FormatStatus(dto.Status, dto.IsFailed), NameOf(Status))
-            If SetProperty(ProgressPercent, dto.ProgressPercent, NameOf(ProgressPercent)) Then
+            changed = changed Or SetProperty(_Direction, dto.Direction, NameOf(Direction))
+            changed = changed Or SetProperty(_TargetDeviceId, dto.TargetDeviceId, NameOf(TargetDeviceId))
+            changed = changed Or SetProperty(_Target, dto.Target, NameOf(Target))
+            changed = changed Or SetProperty(_ItemName, dto.ItemName, NameOf(ItemName))
+            changed = changed Or SetProperty(_Status, FormatStatus(dto.Status, dto.IsFailed), NameOf(Status))
+            If SetProperty(_ProgressPercent, dto.ProgressPercent, NameOf(ProgressPercent)) Then
                 changed = True
                 OnPropertyChanged(NameOf(ProgressBarValue))
                 OnPropertyChanged(NameOf(HasProgress))
             End If
             ' Up to two decimals: 42.5 gives "42.5%", 33.333 gives "33.33%" and 50 gives "50%".
-            changed = changed Or SetProperty(ProgressText, If(dto.ProgressPercent.HasValue, $"{dto.ProgressPercent.Value:0.##}%", String.Empty), NameOf(ProgressText))
-            changed = changed Or SetProperty(BytesText, FormatBytes(dto.BytesDone, dto.BytesTotal), NameOf(BytesText))
-            If SetProperty(TotalBytesText, FormatTotalBytes(dto.BytesTotal), NameOf(TotalBytesText)) Then
+            changed = changed Or SetProperty(_ProgressText, If(dto.ProgressPercent.HasValue, $"{dto.ProgressPercent.Value:0.##}%", String.Empty), NameOf(ProgressText))
+            changed = changed Or SetProperty(_BytesText, FormatBytes(dto.BytesDone, dto.BytesTotal), NameOf(BytesText))
+            If SetProperty(_TotalBytesText, FormatTotalBytes(dto.BytesTotal), NameOf(TotalBytesText)) Then
                 changed = True
                 OnPropertyChanged(NameOf(FileSizeVisibility))
             End If
-            changed = changed Or SetProperty(StartedText, FormatDateTime(dto.StartedAtUtc), NameOf(StartedText))
-            changed = changed Or SetProperty(StartedAtUtc, dto.StartedAtUtc, NameOf(StartedAtUtc))
-            changed = changed Or SetProperty(UpdatedText, FormatDateTime(If(dto.CompletedAtUtc, dto.UpdatedAtUtc)), NameOf(UpdatedText))
-            changed = changed Or SetProperty(UpdatedAtUtc, dto.UpdatedAtUtc, NameOf(UpdatedAtUtc))
-            changed = changed Or SetProperty(CompletedAtUtc, dto.CompletedAtUtc, NameOf(CompletedAtUtc))
-            changed = changed Or SetProperty(ResultSummary, dto.ResultSummary, NameOf(ResultSummary))
-            If SetProperty(IsActive, dto.IsActive, NameOf(IsActive)) Then
+            changed = changed Or SetProperty(_StartedText, FormatDateTime(dto.StartedAtUtc), NameOf(StartedText))
+            changed = changed Or SetProperty(_StartedAtUtc, dto.StartedAtUtc, NameOf(StartedAtUtc))
+            changed = changed Or SetProperty(_UpdatedText, FormatDateTime(If(dto.CompletedAtUtc, dto.UpdatedAtUtc)), NameOf(UpdatedText))
+            changed = changed Or SetProperty(_UpdatedAtUtc, dto.UpdatedAtUtc, NameOf(UpdatedAtUtc))
+            changed = changed Or SetProperty(_CompletedAtUtc, dto.CompletedAtUtc, NameOf(CompletedAtUtc))
+            changed = changed Or SetProperty(_ResultSummary, dto.ResultSummary, NameOf(ResultSummary))
+            If SetProperty(_IsActive, dto.IsActive, NameOf(IsActive)) Then
                 changed = True
                 OnPropertyChanged(NameOf(DetailStateText))
             End If
-            If SetProperty(IsWaiting, dto.IsWaiting, NameOf(IsWaiting)) Then
+            If SetProperty(_IsWaiting, dto.IsWaiting, NameOf(IsWaiting)) Then
                 changed = True
                 OnPropertyChanged(NameOf(DetailStateText))
             End If
-            If SetProperty(IsFailed, dto.IsFailed, NameOf(IsFailed)) Then
+            If SetProperty(_IsFailed, dto.IsFailed, NameOf(IsFailed)) Then
                 changed = True
                 OnPropertyChanged(NameOf(EffectiveCanRetry))
                 OnPropertyChanged(NameOf(DetailStateText))
             End If
-            If SetProperty(IsCompleted, dto.IsCompleted, NameOf(IsCompleted)) Then
+            If SetProperty(_IsCompleted, dto.IsCompleted, NameOf(IsCompleted)) Then
                 changed = True
                 OnPropertyChanged(NameOf(DetailStateText))
             End If
-            changed = changed Or SetProperty(CanClear, dto.CanClear, NameOf(CanClear))
-            If SetProperty(CanRetry, dto.CanRetry, NameOf(CanRetry)) Then
+            changed = changed Or SetProperty(_CanClear, dto.CanClear, NameOf(CanClear))
+            If SetProperty(_CanRetry, dto.CanRetry, NameOf(CanRetry)) Then
                 changed = True
                 OnPropertyChanged(NameOf(EffectiveCanRetry))
             End If
-            changed = changed Or SetProperty(RetryUnavailableReason, dto.RetryUnavailableReason, NameOf(RetryUnavailableReason))
-            If SetProperty(Source, dto.Source, NameOf(Source)) Then
+            changed = changed Or SetProperty(_RetryUnavailableReason, dto.RetryUnavailableReason, NameOf(RetryUnavailableReason))
+            If SetProperty(_Source, dto.Source, NameOf(Source)) Then
                 changed = True
                 OnPropertyChanged(NameOf(EffectiveCanRetry))
                 OnPropertyChanged(NameOf(FileSizeVisibility))
@@ -317,7 +317,6 @@ Namespace Models
             End If
 
             field = value
-            GetType(ActiveTaskRow).GetProperty(propertyName).SetValue(Me, value)
             OnPropertyChanged(propertyName)
             Return True
         End Function
