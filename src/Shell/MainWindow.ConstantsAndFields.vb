@@ -347,7 +347,7 @@ Namespace Shell
         Private _activeTaskTypeSearchUtc As DateTimeOffset
         Private _packagesLoadedFromServer As Boolean
         Private _isLoadingPackages As Boolean
-        Private _isLoadingPackageDetails As Boolean
+        Private _packageDetailsRequest As Integer
         Private _isLoadingNotificationSettings As Boolean
         Private _isLoadingSettingsDiagnostics As Boolean
         Private _isLoadingServerSettingsMetadata As Boolean

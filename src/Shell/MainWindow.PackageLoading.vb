@@ -126,8 +126,6 @@ Partial Public Class MainWindow
         Await LoadPackageDetailsAsync(selectedRow.Product, selectedRow.Version)
     End Sub
 
-    Private _packageDetailsRequest As Integer
-
     Private Async Function LoadPackageDetailsAsync(product As String, version As String) As Task
         ' A selection made while details are loading supersedes the earlier request, whose
         ' result is then discarded.
@@ -139,7 +137,6 @@ Partial Public Class MainWindow
             Return
         End If
 
-        _isLoadingPackageDetails = True
         PackageStatusText.Text = "Loading package metadata..."
         Try
             Dim response = Await _adminConnection.GetPackageAsync(product, version, _connectionCancellation.Token)
@@ -160,8 +157,6 @@ Partial Public Class MainWindow
         Catch ex As Exception
             ClearPackageDetails("Package metadata", $"Package metadata could not be loaded. {ex.Message}")
             PackageStatusText.Text = PackageDetailsSubheading.Text
-        Finally
-            If request = _packageDetailsRequest Then _isLoadingPackageDetails = False
         End Try
     End Function
 End Class
