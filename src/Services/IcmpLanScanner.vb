@@ -106,17 +106,13 @@ Namespace Services
                     loopFailure = ExceptionDispatchInfo.Capture(ex)
                 End Try
 
-                If loopFailure IsNot Nothing Then
-                    ' Probes already started still hold permits; they must finish before the
-                    ' semaphore is disposed.
-                    Try
-                        Await Task.WhenAll(probeTasks).ConfigureAwait(False)
-                    Catch
-                    End Try
-                    loopFailure.Throw()
-                End If
-
-                Await Task.WhenAll(probeTasks).ConfigureAwait(False)
+                ' Probes already started still hold permits, so they finish before the semaphore is
+                ' disposed, also when starting the rest failed; that failure is then the one thrown.
+                Try
+                    Await Task.WhenAll(probeTasks).ConfigureAwait(False)
+                Catch When loopFailure IsNot Nothing
+                End Try
+                loopFailure?.Throw()
             End Using
         End Function
 
