@@ -215,15 +215,12 @@ Namespace Shell
             _statusText.Text = $"Loading devices for {groupRow.Name}..."
             Try
                 Await LoadDeviceRowsForGroupAsync(groupRow)
-            Catch ex As OperationCanceledException
-                _expandedGroupIds.Remove(groupRow.GroupId)
-                RenderMatrix()
-                _statusText.Text = $"Loading devices for {groupRow.Name} cancelled."
-                Return
             Catch ex As Exception
                 _expandedGroupIds.Remove(groupRow.GroupId)
                 RenderMatrix()
-                _statusText.Text = $"Devices for {groupRow.Name} are not available. {ex.Message}"
+                _statusText.Text = If(TypeOf ex Is OperationCanceledException,
+                                      $"Loading devices for {groupRow.Name} cancelled.",
+                                      $"Devices for {groupRow.Name} are not available. {ex.Message}")
                 Return
             End Try
             RenderMatrix()
