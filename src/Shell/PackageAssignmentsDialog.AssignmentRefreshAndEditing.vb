@@ -75,8 +75,12 @@ Partial Public NotInheritable Class PackageAssignmentsDialog
                   Return
             End Try
             ' Assignments refresh before the preview so both lists reflect the change.
-            Await RefreshAssignmentsAsync()
-            If _isDeviceTarget Then Await PreviewReconciliationAsync()
+            Try
+                  Await RefreshAssignmentsAsync()
+                  If _isDeviceTarget Then Await PreviewReconciliationAsync()
+            Catch ex As Exception
+                  _statusText.Text = $"Package data could not be loaded. {ex.Message}"
+            End Try
       End Function
 
       ''' <summary>
@@ -110,8 +114,12 @@ Partial Public NotInheritable Class PackageAssignmentsDialog
                   _statusText.Text = $"Package policy could not be saved. {ex.Message}"
                   Return
             End Try
-            Await RefreshAssignmentsAsync()
-            If _isDeviceTarget Then Await PreviewReconciliationAsync()
+            Try
+                  Await RefreshAssignmentsAsync()
+                  If _isDeviceTarget Then Await PreviewReconciliationAsync()
+            Catch ex As Exception
+                  _statusText.Text = $"Package data could not be loaded. {ex.Message}"
+            End Try
       End Function
 End Class
 End Namespace

@@ -13,7 +13,11 @@ Partial Public NotInheritable Class PackageAssignmentsDialog
             _statusText.Text = "You do not have permission to check package policy compliance."
             Return
         End If
-        Await PreviewReconciliationAsync()
+        Try
+            Await PreviewReconciliationAsync()
+        Catch ex As Exception
+            _statusText.Text = $"Package data could not be loaded. {ex.Message}"
+        End Try
     End Sub
 
     Private Async Sub Apply_Click(sender As Object, e As RoutedEventArgs)
